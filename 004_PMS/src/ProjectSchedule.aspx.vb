@@ -1,0 +1,44 @@
+Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
+Imports SmarTeam.Std.Foundation
+Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
+Imports SmarTeam.Std.Interop.SmarTeam.SmartFlow
+Imports SmarTeam.Std.Interop.SmarTeam.SmUtil
+Imports System
+Imports System.Data.SqlClient
+Imports System.Security.Principal
+Imports System.Web.Security
+
+Public Class ProjectSchedule
+    Inherits System.Web.UI.Page
+    Public URL1, URL2 As String
+
+#Region " Web Form Designer Generated Code "
+
+    'This call is required by the Web Form Designer.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+
+    End Sub
+
+    'NOTE: The following placeholder declaration is required by the Web Form Designer.
+    'Do not delete or move it.
+    Private designerPlaceholderDeclaration As System.Object
+
+    Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
+        'CODEGEN: This method call is required by the Web Form Designer
+        'Do not modify it using the code editor.
+        InitializeComponent()
+    End Sub
+
+#End Region
+
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        If CStr(Request.QueryString("coid")) = "0,0" Then
+            URL1 = "/WebEditor/PMS/blank.htm"
+            URL2 = "/WebEditor/PMS/blank.htm"
+        Else
+            URL1 = "/WebEditor/PMS/ProjectScheduleInfo.aspx?coid=" & CStr(Request.QueryString("coid"))
+            URL2 = "/WebEditor/PMS/ProjectScheduleChart.aspx?coid=" & CStr(Request.QueryString("coid"))
+        End If
+    End Sub
+
+End Class
