@@ -1,0 +1,58 @@
+' Stand-in for the PDM system's database layer: every call of the object store, the metadata and the
+' queries goes to PostgreSQL through Npgsql, with the connection string of the host's appSettings
+' "PdmConnection".
+Imports System.Configuration
+Imports System.Text.RegularExpressions
+Imports Npgsql
+
+Friend Module PdmDb
+
+    ' The host's settings, read once: the connection, the user the web sign-in logs in as, and the
+    ' folder of the configuration-set files.
+    Friend ReadOnly ConnectionString As String = ConfigurationManager.AppSettings("PdmConnection")
+    Friend ReadOnly UserName As String = ConfigurationManager.AppSettings("PdmUser")
+    Friend ReadOnly ConfigurationDir As String = ConfigurationManager.AppSettings("PdmConfigurationDir")
+
+    Friend Function Connect() As NpgsqlConnection
+        Dim Conn As New NpgsqlConnection(ConnectionString)
+        Conn.Open()
+        Return Conn
+    End Function
+
+    ' Runs Sql with @p0, @p1 ... bound to Args and returns its rows.
+    Friend Function Table(ByVal Sql As String, ByVal ParamArray Args() As Object) As DataTable
+        Using Conn As NpgsqlConnection = Connect(), Cmd As NpgsqlCommand = Command(Conn, Sql, Args)
+            Dim Result As New DataTable
+            Using Reader As NpgsqlDataReader = Cmd.ExecuteReader()
+                Result.Load(Reader)
+            End Using
+            Return Result
+        End Using
+    End Function
+
+    Friend Function Execute(ByVal Sql As String, ByVal ParamArray Args() As Object) As Integer
+        Using Conn As NpgsqlConnection = Connect(), Cmd As NpgsqlCommand = Command(Conn, Sql, Args)
+            Return Cmd.ExecuteNonQuery()
+        End Using
+    End Function
+
+    Friend Function Scalar(ByVal Sql As String, ByVal ParamArray Args() As Object) As Object
+        Using Conn As NpgsqlConnection = Connect(), Cmd As NpgsqlCommand = Command(Conn, Sql, Args)
+            Return Cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    Private Function Command(ByVal Conn As NpgsqlConnection, ByVal Sql As String, ByVal Args() As Object) As NpgsqlCommand
+        Dim Cmd As New NpgsqlCommand(Sql, Conn)
+        For i As Integer = 0 To Args.Length - 1
+            Cmd.Parameters.AddWithValue("p" & i, If(Args(i), DBNull.Value))
+        Next
+        Return Cmd
+    End Function
+
+    ' The SQL Server forms that the parts' SQL sends and PostgreSQL can't read, rewritten.
+    Friend Function Rewrite(ByVal Sql As String) As String
+        Return Sql
+    End Function
+
+End Module

@@ -1,0 +1,81 @@
+Imports System.Collections.Specialized
+Imports System.Web.SessionState
+Imports System.Web.UI
+
+' Helpers of the APQP tests: a fresh PDM database, and a page object in a request of its own whose
+' code is called directly, behind the licence check that the stand-in always refuses.
+Module Pages
+
+    Private ReadOnly Loaded As New Lazy(Of Boolean)(AddressOf LoadDatabase)
+
+    ' Loads the stand-in's and the parts' SQL into a fresh database, once a test run.
+    Private Function LoadDatabase() As Boolean
+        Dim Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+        Dim Info As New ProcessStartInfo("bash", Path.Combine(Root, "stubs", "Pdm", "db", "load.sh") & " --fresh")
+        Info.UseShellExecute = False
+        Info.RedirectStandardOutput = True
+        Dim P As Process = Process.Start(Info)
+        P.StandardOutput.ReadToEnd()
+        P.WaitForExit()
+        If P.ExitCode <> 0 Then Throw New Exception("load.sh failed")
+        Return True
+    End Function
+
+    Public Sub FreshDatabase()
+        Dim Done As Boolean = Loaded.Value
+    End Sub
+
+    ' The test's folder as the root of a web application, so that pages can be made outside a web host.
+    Private ReadOnly Hosted As New Lazy(Of Boolean)(Function()
+                                                         AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
+                                                         AppDomain.CurrentDomain.SetData(".appVPath", "/")
+                                                         AppDomain.CurrentDomain.SetData(".appId", "APQP.Tests")
+                                                         AppDomain.CurrentDomain.SetData(".appDomain", "*")
+                                                         AppDomain.CurrentDomain.SetData(".hostingVirtualPath", "/")
+                                                         AppDomain.CurrentDomain.SetData(".hostingInstallDir", Path.GetDirectoryName(GetType(Object).Assembly.Location))
+                                                         Return True
+                                                     End Function)
+
+    ' A page of type T in a request for its page with the query and the posted form fields given;
+    ' its server controls are plain new controls.
+    Public Function NewPage(Of T As Page)(ByVal Query As String, Optional ByVal Form As NameValueCollection = Nothing) As T
+        FreshDatabase()
+        ' Signed in before the folder becomes a web application, whose web.config Mono won't read here.
+        Dim Session As Object = SmarTeam.Std.Foundation.SessionUtility.SmSession
+        Dim Done As Boolean = Hosted.Value
+        Dim Writer As New StringWriter
+        Dim Ctx As New HttpContext(New HttpRequest(GetType(T).Name & ".aspx", "http://127.0.0.1/WebEditor/APQP/" & GetType(T).Name & ".aspx", Query), New HttpResponse(Writer))
+        SessionStateUtility.AddHttpSessionStateToContext(Ctx, New HttpSessionStateContainer("test", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
+        If Form IsNot Nothing Then
+            Dim Fields As NameValueCollection = Ctx.Request.Form
+            GetType(NameObjectCollectionBase).GetProperty("IsReadOnly", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Fields, False)
+            Fields.Add(Form)
+        End If
+        HttpContext.Current = Ctx
+        Dim P As T = Activator.CreateInstance(Of T)()
+        GetType(Page).GetMethod("SetContext", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(P, New Object() {Ctx})
+        For Each Prop As PropertyInfo In GetType(T).GetProperties(BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public Or BindingFlags.DeclaredOnly)
+            If GetType(Control).IsAssignableFrom(Prop.PropertyType) AndAlso Prop.CanWrite AndAlso Prop.GetValue(P) Is Nothing Then Prop.SetValue(P, Activator.CreateInstance(Prop.PropertyType))
+        Next
+        Return P
+    End Function
+
+    ' Calls a member of the page's own code, public or not.
+    Public Function [Call](ByVal Target As Object, ByVal Name As String, ByVal ParamArray Args() As Object) As Object
+        Try
+            Return Target.GetType().GetMethod(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Target, Args)
+        Catch ex As TargetInvocationException
+            Throw ex.InnerException
+        End Try
+    End Function
+
+    ' A server control of the page (the code declares them Protected).
+    Public Function Ctl(ByVal Target As Object, ByVal Name As String) As Object
+        Return Target.GetType().GetProperty(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Target)
+    End Function
+
+    Public Function Field(ByVal Target As Object, ByVal Name As String) As Object
+        Return Target.GetType().GetField(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Target)
+    End Function
+
+End Module
