@@ -36,6 +36,14 @@ Module Pages
                                                          Return True
                                                      End Function)
 
+    Private LastOutput As StringWriter
+
+    ' What the last page made has sent so far.
+    Public Function Output(ByVal P As Page) As String
+        P.Response.Flush()
+        Return LastOutput.ToString()
+    End Function
+
     ' A page of type T in a request for its page with the query and the posted form fields given;
     ' its server controls are plain new controls.
     Public Function NewPage(Of T As Page)(ByVal Query As String, Optional ByVal Form As NameValueCollection = Nothing) As T
@@ -44,6 +52,7 @@ Module Pages
         Dim Session As Object = SmarTeam.Std.Foundation.SessionUtility.SmSession
         Dim Done As Boolean = Hosted.Value
         Dim Writer As New StringWriter
+        LastOutput = Writer
         Dim Ctx As New HttpContext(New HttpRequest(GetType(T).Name & ".aspx", "http://127.0.0.1/WebEditor/APQP/" & GetType(T).Name & ".aspx", Query), New HttpResponse(Writer))
         SessionStateUtility.AddHttpSessionStateToContext(Ctx, New HttpSessionStateContainer("test", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         If Form IsNot Nothing Then
