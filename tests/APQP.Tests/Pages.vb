@@ -4,6 +4,9 @@ Imports System.Web.UI
 
 ' Helpers of the APQP tests: a fresh PDM database, and a page object in a request of its own whose
 ' code is called directly, behind the licence check that the stand-in always refuses.
+' Pages share the process's sign-in and database: one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Module Pages
 
     Private ReadOnly Loaded As New Lazy(Of Boolean)(AddressOf LoadDatabase)
@@ -30,9 +33,6 @@ Module Pages
                                                          AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
                                                          AppDomain.CurrentDomain.SetData(".appVPath", "/")
                                                          AppDomain.CurrentDomain.SetData(".appId", "APQP.Tests")
-                                                         AppDomain.CurrentDomain.SetData(".appDomain", "*")
-                                                         AppDomain.CurrentDomain.SetData(".hostingVirtualPath", "/")
-                                                         AppDomain.CurrentDomain.SetData(".hostingInstallDir", Path.GetDirectoryName(GetType(Object).Assembly.Location))
                                                          Return True
                                                      End Function)
 
