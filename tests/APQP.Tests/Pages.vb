@@ -53,7 +53,7 @@ Module Pages
         Dim Done As Boolean = Hosted.Value
         Dim Writer As New StringWriter
         LastOutput = Writer
-        Dim Ctx As New HttpContext(New HttpRequest(GetType(T).Name & ".aspx", "http://127.0.0.1/WebEditor/APQP/" & GetType(T).Name & ".aspx", Query), New HttpResponse(Writer))
+        Dim Ctx As New HttpContext(New Hosting.SimpleWorkerRequest("WebEditor/APQP/" & GetType(T).Name & ".aspx", Query, Writer))
         SessionStateUtility.AddHttpSessionStateToContext(Ctx, New HttpSessionStateContainer("test", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         If Form IsNot Nothing Then
             Dim Fields As NameValueCollection = Ctx.Request.Form
@@ -74,7 +74,8 @@ Module Pages
         Try
             Return Target.GetType().GetMethod(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(Target, Args)
         Catch ex As TargetInvocationException
-            Throw ex.InnerException
+            Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(ex.InnerException).Throw()
+            Return Nothing
         End Try
     End Function
 
