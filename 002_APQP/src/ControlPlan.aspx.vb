@@ -216,7 +216,7 @@ Public Class ControlPlan
                 AddItems()
             End If
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone()
-            Behavior.ConfirmOperations = ConfirmOperationEnum.CONFIRMYES
+            Behavior.ConfirmOperations = ConfirmOperationEnum.SmConfirmOperationYesToAll
             Behavior.InvokeScripts = True
         End If
     End Sub
@@ -259,7 +259,7 @@ Public Class ControlPlan
 
         If Not (ControlPlanObj.Data.Value("CN_SUPPLIER_CODE") Is System.DBNull.Value) Then intSupplier = ControlPlanObj.Data.Value("CN_SUPPLIER_CODE")
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.RUN_ASYNC
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sqlStr = "SELECT OBJECT_ID, TDM_DESCRIPTION FROM " & MasterTableName & " WHERE CLASS_ID = " & SupplierClassId
         SimpleQuery.SelectStatement = sqlStr
         SimpleQuery.Run()
@@ -409,7 +409,7 @@ Public Class ControlPlan
     Private Sub makePartNameList()
         Dim tableName As String = PartNameClass.TableName
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.RUN_ASYNC
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sqlStr = "SELECT OBJECT_ID, CN_STD_NAME FROM " & tableName
         SimpleQuery.SelectStatement = sqlStr
         SimpleQuery.Run()
@@ -429,7 +429,7 @@ Public Class ControlPlan
 
     Private Sub makeProcessFlowList()
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.RUN_ASYNC
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sqlStr = "SELECT OBJECT_ID, TDM_NAME FROM " & ProcessFlowTable & " ORDER BY VALUE_ORDER"
         SimpleQuery.SelectStatement = sqlStr
         SimpleQuery.Run()
@@ -450,7 +450,7 @@ Public Class ControlPlan
 
     Private Sub MakeSupplierList()
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.RUN_ASYNC
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sqlStr = "SELECT OBJECT_ID FROM " & SupplierTable
         SimpleQuery.SelectStatement = sqlStr
         SimpleQuery.Run()
@@ -512,7 +512,7 @@ Public Class ControlPlan
         OS = SmSession.ObjectStore
         id = CotrolPlanItemClass.ClassId
         Behavior = OS.DefaultBehavior.Clone
-        Behavior.ConfirmOperations = ConfirmOperationEnum.CONFIRMYES
+        Behavior.ConfirmOperations = ConfirmOperationEnum.SmConfirmOperationYesToAll
         Behavior.InvokeScripts = False
 
         ControlPlanItemObj = OS.NewObject(id)
@@ -593,8 +593,8 @@ Public Class ControlPlan
                 Obj = SmSession.ObjectStore.RetrieveObject(ClassIdArr(i), ObjectIdArr(i))
                 Behavior = SmSession.ObjectStore.DefaultBehavior.Clone()
                 Behavior.InvokeScripts = False
-                Behavior.ConfirmAttachedFileDeletion = ConfirmOperationEnum.CONFIRMYES
-                Behavior.ConfirmOperations = ConfirmOperationEnum.CONFIRMYES
+                Behavior.ConfirmAttachedFileDeletion = ConfirmOperationEnum.SmConfirmOperationYesToAll
+                Behavior.ConfirmOperations = ConfirmOperationEnum.SmConfirmOperationYesToAll
                 Obj.DeleteEx(Behavior)
                 count = count + 1
             Next
@@ -613,7 +613,7 @@ Public Class ControlPlan
         tableName3 = ControlPlanTreeClass.TableName
 
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.RUN_ASYNC
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sqlStr = "SELECT d.CN_NO FROM " & tableName & " a, " & tableName3 & " b, "
         sqlStr = sqlStr & tableName & " c, " & tableName2 & " d"
         sqlStr = sqlStr & " WHERE a.OBJECT_ID = b.OBJECT_ID1 AND c.OBJECT_ID = b.OBJECT_ID2"
@@ -663,7 +663,7 @@ Public Class ControlPlan
             Dim Behavior As ISmBehavior
             Dim ControlPlanItemObj As ISmObject
             Behavior = OS.DefaultBehavior.Clone
-            Behavior.ConfirmOperations = ConfirmOperationEnum.CONFIRMYES
+            Behavior.ConfirmOperations = ConfirmOperationEnum.SmConfirmOperationYesToAll
             Behavior.InvokeScripts = False
             ControlPlanElementObj = OS.NewObject(ElementClassId)
             ControlPlanElementObj.AddAllAttributes()

@@ -148,7 +148,7 @@ Public Class ControlPlanCopy
                 Dim RecCnt As Integer
 
                 SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                SimpleQuery.RunQueryMode = RunQueryModeEnum.rqmReadOnly
+                SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
                 'sQuery을 정의한다
 
@@ -183,7 +183,7 @@ Public Class ControlPlanCopy
 
 
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
-            Behavior.ConfirmOperations = ConfirmOperationEnum.cfmReadonly
+            Behavior.ConfirmOperations = ConfirmOperationEnum.coConfirmNone
             Behavior.InvokeScripts = True
 
         End If
@@ -204,7 +204,7 @@ Public Class ControlPlanCopy
                 & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Trim(CodeStr(0)).Replace("'", "''") & "'"
 
                 SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                SimpleQuery.RunQueryMode = RunQueryModeEnum.rqmReadOnly
+                SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
                 SimpleQuery.SelectStatement = txtstring
                 SimpleQuery.Run()
@@ -460,7 +460,7 @@ Public Class ControlPlanCopy
                             & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Trim(CodeStr(1)).Replace("'", "''") & "'"
 
                     SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                    SimpleQuery.RunQueryMode = RunQueryModeEnum.rqmReadOnly
+                    SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     SimpleQuery.SelectStatement = txtstring
                     SimpleQuery.Run()
 
@@ -477,7 +477,7 @@ Public Class ControlPlanCopy
                         txtstring = txtstring & " AND b.OBJECT_ID = a.OBJECT_ID1"
 
                         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                        SimpleQuery.RunQueryMode = RunQueryModeEnum.rqmReadOnly
+                        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
                         SimpleQuery.SelectStatement = txtstring
                         SimpleQuery.Run()

@@ -267,7 +267,7 @@ Public Class FMEAReport
         makeFailureCauseList()
 
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        Behavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.siConfirmDontAsk
+        Behavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.coConfirmNone
         Behavior.InvokeScripts = True
 
     End Sub
@@ -602,7 +602,7 @@ Public Class FMEAReport
     'Update for FMEA
     Private Sub makeFailureModeList()
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        SimpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.siPendingChanges
+        SimpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         Dim tableName As String = fmeaFMLibClass.TableName
         Dim classId As Short = fmeaFMLibClass.ClassId
         sqlStr = "SELECT m.TDM_DESCRIPTION, f.OBJECT_ID" + _
@@ -629,7 +629,7 @@ Public Class FMEAReport
 
     Private Sub makeFailureEffectList()
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        SimpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.siPendingChanges
+        SimpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         Dim tableName As String = fmeaFELibClass.TableName
         Dim classId As Short = fmeaFELibClass.ClassId
         sqlStr = "SELECT m.TDM_DESCRIPTION, f.OBJECT_ID" + _
@@ -656,7 +656,7 @@ Public Class FMEAReport
 
     Private Sub makeFailureCauseList()
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        SimpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.siPendingChanges
+        SimpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         Dim tableName As String = fmeaFCLibClass.TableName
         Dim classId As Short = fmeaFCLibClass.ClassId
         sqlStr = "SELECT m.TDM_DESCRIPTION, f.OBJECT_ID" + _
@@ -972,7 +972,7 @@ Public Class FMEAReport
         End If
 
         sampleBehavior = myObjStore.DefaultBehavior.Clone
-        sampleBehavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.siConfirmDontAsk
+        sampleBehavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.coConfirmNone
         sampleBehavior.InvokeScripts = False
 
         NewObj = myObjStore.NewObject(objClassId)
@@ -1127,8 +1127,8 @@ Public Class FMEAReport
                 itemObj = SmSession.ObjectStore.RetrieveObject(CShort(InvestChecked(nbselect)), CInt(selectedObjectId(nbselect)))
                 sampleBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
                 sampleBehavior.InvokeScripts = False
-                sampleBehavior.ConfirmAttachedFileDeletion = ConfirmOperationEnum.siConfirmDontAsk
-                sampleBehavior.ConfirmOperations = ConfirmOperationEnum.siConfirmDontAsk
+                sampleBehavior.ConfirmAttachedFileDeletion = ConfirmOperationEnum.coConfirmNone
+                sampleBehavior.ConfirmOperations = ConfirmOperationEnum.coConfirmNone
                 itemObj.DeleteEx(sampleBehavior)
                 k = k + 1
             Next

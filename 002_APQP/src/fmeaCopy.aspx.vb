@@ -173,7 +173,7 @@ Public Class FMEACopy
         TargetProject = SmSession.ObjectStore.RetrieveObject(lClassID, lObjectID)
         If Not IsPostBack Then
             cSource = SmSession.ObjectStore.NewSimpleQuery
-            cSource.RunQueryMode = RunQueryModeEnum.ADMIN
+            cSource.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
             sGroupSelect = "select " & GetRealName(SmSession, "PRJ_CODE") & ", " & ProjectsName & " from " & ProjectsTableName
 
@@ -197,7 +197,7 @@ Public Class FMEACopy
         lblDestProjectName.Text = TargetProject.Data.Value(ProjectsName)
 
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone()
-        Behavior.ConfirmOperations = ConfirmOperationEnum.NO
+        Behavior.ConfirmOperations = ConfirmOperationEnum.coConfirmNone
         Behavior.InvokeScripts = True
     End Sub
 
@@ -212,7 +212,7 @@ Public Class FMEACopy
                 strSelect += " where " & GetRealName(SmSession, "PRJ_CODE") + " = '" & Replace(Trim(aGroupVals(0)), "'", "''") & "'"
                 Dim SimpleQuery As ISmSimpleQuery
                 SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                SimpleQuery.RunQueryMode = RunQueryModeEnum.ADMIN
+                SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                 SimpleQuery.SelectStatement = strSelect
                 SimpleQuery.Run()
                 cboSourceProject.Items.Clear()
@@ -494,7 +494,7 @@ Err_Err:
                     sqlCmd += " where " + GetRealName(SmSession, "PRJ_CODE") + " = '" + Replace(Trim(aSourceVals(1)), "'", "''") + "'"
 
                     SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery
-                    SimpleQuery.RunQueryMode = RunQueryModeEnum.ADMIN
+                    SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     SimpleQuery.SelectStatement = sqlCmd
                     SimpleQuery.Run()
 
@@ -513,7 +513,7 @@ Err_Err:
 
                         Dim FMEAobj As ISmObject
                         SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery
-                        SimpleQuery.RunQueryMode = RunQueryModeEnum.ADMIN
+                        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                         SimpleQuery.SelectStatement = sqlCmd
                         SimpleQuery.Run()
                         lMaxRows = SimpleQuery.QueryResult.RecordCount
@@ -535,7 +535,7 @@ Err_Err:
                         sqlCmd += " AND b.OBJECT_ID = a.OBJECT_ID1"
 
                         SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery
-                        SimpleQuery.RunQueryMode = RunQueryModeEnum.ADMIN
+                        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                         SimpleQuery.SelectStatement = sqlCmd
                         SimpleQuery.Run()
                         lMaxRows = SimpleQuery.QueryResult.RecordCount

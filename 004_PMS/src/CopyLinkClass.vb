@@ -33,7 +33,7 @@ Public Class CopyLinkClass
             ' Works on a clone so the session's default behavior stays unchanged; links are made
             ' with all operations confirmed, no authorization check and no scripts.
             NewBehavior = Behavior.Clone()
-            NewBehavior.ConfirmOperations = ConfirmOperationEnum.CONFIRM_ALL
+            NewBehavior.ConfirmOperations = ConfirmOperationEnum.SmConfirmOperationYesToAll
             NewBehavior.CheckAuthorization = False
             NewBehavior.InvokeScripts = False
 

@@ -31,7 +31,7 @@ Public Module MyPMSModule
         ToDateValue = ChangedObject.Data.ValueAsDate("CN_PLAN_END")
 
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.smQueryResult
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sSelect = "select P.CLASS_ID, P.OBJECT_ID, P.CN_PLAN_START, P.CN_PLAN_END, PT.CN_RELATION "
         sSelect = sSelect & " from PMS_PRECTASK PT, TN_PMS P "
         ' Selects the successors of the changed task, meaning rows whose related task is the
@@ -154,7 +154,7 @@ Public Module MyPMSModule
         Dim CurrEnd, CurrStart As Date
 
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.smQueryResult
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sSelect = "select P.CN_WBS_CODE, P.CN_PLAN_START, P.CN_PLAN_END, PT.CN_RELATION "
         ' Unlike the propagation query, this selects the predecessors of SmObject, the tasks it
         ' depends on.

@@ -107,7 +107,7 @@ Public Class ProjectList
         Dim pmsTab As Object = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_CLASS")).TableName
         Dim prjPmsRelTbl As Object = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).TableName
         Dim prjUsrRelTbl As Object = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
-        Dim lookupUsrRel As ISmLookUpObjects = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
+        Dim lookupUsrRel As ISmLookUpObjects = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.UsersProject)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
         Dim dependson As Integer = 0
         Dim smlookup As ISmLookUpObjects
         If smClsPJ.AttributeExists("CN_STATUS") Then smlookup = SmSession.ObjectStore.GetLookUpList(CType(smClsPJ.Attributes.Item("CN_STATUS").ReferencedClassId, Short))
@@ -171,7 +171,7 @@ Public Class ProjectList
                 If pmuser = "*" Then
                     pmuser = ""
                 End If
-                strsqlstring += " AND PMUser.CN_LINK_TYPE = " & lookupUsrRel.ItemByUniqueName(GetUserRole(UserRole.PM)).Id
+                strsqlstring += " AND PMUser.CN_LINK_TYPE = " & lookupUsrRel.ItemByUniqueName(GetUserRole(UserRole.ProjectManager)).Id
                 strsqlstring += " AND ((p.OBJECT_ID = PMUser.OBJECT_ID1 AND PMUser.OBJECT_ID2 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID2 = " & UsersClassId & ")"
                 strsqlstring += " OR (p.OBJECT_ID = PMUser.OBJECT_ID2 AND PMUser.OBJECT_ID1 = PMUSERS.OBJECT_ID AND PMUser.CLASS_ID1 = " & UsersClassId & "))"
                 strsqlstring += " AND PMUSERS.LOGIN LIKE '%" & pmuser & "%'"
@@ -181,7 +181,7 @@ Public Class ProjectList
                 If pluser = "*" Then
                     pluser = ""
                 End If
-                strsqlstring += " AND PLUser.CN_LINK_TYPE = " & lookupUsrRel.ItemByUniqueName(GetUserRole(UserRole.PL)).Id
+                strsqlstring += " AND PLUser.CN_LINK_TYPE = " & lookupUsrRel.ItemByUniqueName(GetUserRole(UserRole.ProjectLeader)).Id
                 strsqlstring += " AND ((p.OBJECT_ID = PLUser.OBJECT_ID1 AND PLUser.OBJECT_ID2 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID2 = " & UsersClassId & ")"
                 strsqlstring += " OR (p.OBJECT_ID = PLUser.OBJECT_ID2 AND PLUser.OBJECT_ID1 = PLUSERS.OBJECT_ID AND PLUser.CLASS_ID1 = " & UsersClassId & "))"
                 strsqlstring += " AND PLUSERS.LOGIN LIKE '%" & pluser & "%'"

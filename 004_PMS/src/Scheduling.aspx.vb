@@ -511,7 +511,7 @@ Public Class Scheduling
     Private Sub UnlinkParticipants(ByVal TargetObject As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject)
         Dim sCmd As String = ""
         Dim ii As Integer
-        Dim targetClassId As Short = SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.PrjUserRel)).ClassId
+        Dim targetClassId As Short = SmSession.MetaInfo.SmClassByName(PMSModule.GetClassName(SmSession, Classes.UsersProject)).ClassId
         Dim iCount As Integer
         Dim objects As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObjects
         Dim query1 As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery

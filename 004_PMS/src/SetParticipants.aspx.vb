@@ -414,7 +414,7 @@ Public Class SetParticipants
         ' Get "Users" ClassId
         UserClassId = SmSession.MetaInfo.SmClassByName("Users").ClassId
 
-        LinkTypeList = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
+        LinkTypeList = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
 
         SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
         SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmQueryModeOptimized
@@ -451,7 +451,7 @@ Public Class SetParticipants
                 Next
 
                 If Not IsUserExistInPart Then
-                    If SmSimpleQuery.QueryResult.Value("CN_LINK_TYPE", i) = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.PM)).Id Then
+                    If SmSimpleQuery.QueryResult.Value("CN_LINK_TYPE", i) = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.ProjectManager)).Id Then
                         rowUser = dtPM.NewRow
                         rowUser(0) = SmSimpleQuery.QueryResult.ValueAsString("OBJECT_ID", i)
                         rowUser(1) = SmSimpleQuery.QueryResult.ValueAsString("LOGIN", i)
@@ -467,7 +467,7 @@ Public Class SetParticipants
                         dtPM.Rows.Add(rowUser)
                         PMList += "," & rowUser(0)
                         ViewState("dtPart") = dtPart
-                    ElseIf SmSimpleQuery.QueryResult.Value("CN_LINK_TYPE", i) = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.PL)).Id Then
+                    ElseIf SmSimpleQuery.QueryResult.Value("CN_LINK_TYPE", i) = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.ProjectLeader)).Id Then
                         rowUser = dtPL.NewRow
                         rowUser(0) = SmSimpleQuery.QueryResult.ValueAsString("OBJECT_ID", i)
                         rowUser(1) = SmSimpleQuery.QueryResult.ValueAsString("LOGIN", i)
@@ -650,7 +650,7 @@ Public Class SetParticipants
             Dim UsrProjRelAdded As Integer = 0
             Dim UsrProjRelDeleted As Integer = 0
             For i = 1 To PMsDel.Count
-                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         CType(Prj.ClassId, Integer), _
                         Prj.ObjectId, _
                         CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
@@ -666,7 +666,7 @@ Public Class SetParticipants
             Next
 
             For i = 1 To PLsDel.Count
-                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         CType(Prj.ClassId, Integer), _
                         Prj.ObjectId, _
                         CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
@@ -682,7 +682,7 @@ Public Class SetParticipants
             Next
 
             For i = 1 To PartsDel.Count
-                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         CType(Prj.ClassId, Integer), _
                         Prj.ObjectId, _
                         CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
@@ -698,23 +698,23 @@ Public Class SetParticipants
             Next
 
 
-            LinkTypeList = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
+            LinkTypeList = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
 
             For i = 1 To PMsNew.Count
-                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         CType(Prj.ClassId, Integer), _
                         Prj.ObjectId, _
                         CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
                         CType(PMsNew(i), Integer))
 
                 If (projuserrel Is Nothing) Then
-                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         SmSession.ObjectStore.RetrieveObject(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
                         CType(PMsNew(i), Integer)), _
                         Nothing, _
                         dftBhv)
                 ElseIf projuserrel.Count = 0 Then
-                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         SmSession.ObjectStore.RetrieveObject(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
                         CType(PMsNew(i), Integer)), _
                         Nothing, _
@@ -724,28 +724,28 @@ Public Class SetParticipants
                     prjuserrel.Retrieve()
                 End If
 
-                If prjuserrel.Data.Value("CN_LINK_TYPE") <> LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.PM)).Id Then
-                    prjuserrel.Data.Value("CN_LINK_TYPE") = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.PM)).Id
+                If prjuserrel.Data.Value("CN_LINK_TYPE") <> LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.ProjectManager)).Id Then
+                    prjuserrel.Data.Value("CN_LINK_TYPE") = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.ProjectManager)).Id
                     prjuserrel.UpdateEx(dftBhv)
                     UsrProjRelAdded = UsrProjRelAdded + 1
                 End If
             Next
 
             For i = 1 To PLsNew.Count
-                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         CType(Prj.ClassId, Integer), _
                         Prj.ObjectId, _
                         CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
                         CType(PLsNew(i), Integer))
 
                 If (projuserrel Is Nothing) Then
-                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         SmSession.ObjectStore.RetrieveObject(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
                         CType(PLsNew(i), Integer)), _
                         Nothing, _
                         dftBhv)
                 ElseIf projuserrel.Count = 0 Then
-                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         SmSession.ObjectStore.RetrieveObject(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
                         CType(PLsNew(i), Integer)), _
                         Nothing, _
@@ -755,28 +755,28 @@ Public Class SetParticipants
                     prjuserrel.Retrieve()
                 End If
 
-                If prjuserrel.Data.Value("CN_LINK_TYPE") <> LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.PL)).Id Then
-                    prjuserrel.Data.Value("CN_LINK_TYPE") = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.PL)).Id
+                If prjuserrel.Data.Value("CN_LINK_TYPE") <> LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.ProjectLeader)).Id Then
+                    prjuserrel.Data.Value("CN_LINK_TYPE") = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.ProjectLeader)).Id
                     prjuserrel.UpdateEx(dftBhv)
                     UsrProjRelAdded = UsrProjRelAdded + 1
                 End If
             Next
 
             For i = 1 To PartsNew.Count
-                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                projuserrel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                                         CType(Prj.ClassId, Integer), _
                                         Prj.ObjectId, _
                                         CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
                                         CType(PartsNew(i), Integer))
 
                 If (projuserrel Is Nothing) Then
-                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         SmSession.ObjectStore.RetrieveObject(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
                         CType(PartsNew(i), Integer)), _
                         Nothing, _
                         dftBhv)
                 ElseIf projuserrel.Count = 0 Then
-                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                    prjuserrel = Prj.LinkOneLevelEx(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         SmSession.ObjectStore.RetrieveObject(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
                         CType(PartsNew(i), Integer)), _
                         Nothing, _
@@ -786,8 +786,8 @@ Public Class SetParticipants
                     prjuserrel.Retrieve()
                 End If
 
-                If prjuserrel.Data.Value("CN_LINK_TYPE") <> LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.Engineer)).Id Then
-                    prjuserrel.Data.Value("CN_LINK_TYPE") = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.Engineer)).Id
+                If prjuserrel.Data.Value("CN_LINK_TYPE") <> LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.PMSEngineer)).Id Then
+                    prjuserrel.Data.Value("CN_LINK_TYPE") = LinkTypeList.ItemByUniqueName(GetUserRole(UserRole.PMSEngineer)).Id
                     prjuserrel.UpdateEx(dftBhv)
                     UsrProjRelAdded = UsrProjRelAdded + 1
                 End If
@@ -898,7 +898,7 @@ Public Class SetParticipants
         Behavior.ConfirmOperations = ConfirmOperationEnum.SmConfirmNone
         Behavior.InvokeScripts = False
 
-        PrjUserRel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+        PrjUserRel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                 ProjectObject.ClassId, _
                 ProjectObject.ObjectId, _
                 CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
@@ -909,8 +909,8 @@ Public Class SetParticipants
             End If
         End If
 
-        LinkTypeList = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
-        PrjUserRel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+        LinkTypeList = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
+        PrjUserRel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                     ProjectObject.ClassId, _
                     ProjectObject.ObjectId, _
                     CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.Users)).ClassId, Integer), _
@@ -918,7 +918,7 @@ Public Class SetParticipants
         If PrjUserRel Is Nothing Then
             PrjUserRelNew = ProjectObject.LinkOneLevelEx( _
                         CType(SmSession.MetaInfo.SmClassByName( _
-                            GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                            GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         SmSession.ObjectStore.RetrieveObject( _
                             CType(SmSession.MetaInfo.SmClassByName( _
                                 GetClassName(SmSession, Classes.Users)).ClassId, _
@@ -928,7 +928,7 @@ Public Class SetParticipants
         ElseIf PrjUserRel.Count = 0 Then
             PrjUserRelNew = ProjectObject.LinkOneLevelEx( _
                         CType(SmSession.MetaInfo.SmClassByName( _
-                            GetClassName(SmSession, Classes.PrjUserRel)).ClassId, Integer), _
+                            GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _
                         SmSession.ObjectStore.RetrieveObject( _
                             CType(SmSession.MetaInfo.SmClassByName( _
                                 GetClassName(SmSession, Classes.Users)).ClassId, _

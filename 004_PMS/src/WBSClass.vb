@@ -70,9 +70,9 @@ Public Class WBSClass
 
             Dim query As ISmSimpleQuery
             query = SmSession.ObjectStore.NewSimpleQuery
-            query.RunQueryMode = RunQueryModeEnum.qmRunMaximum
+            query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
-            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbMSSQL Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 wherestr = " select count(DESCRIPTION) as COUNT from off_day where "
                 If startdate > end_date Then
                     wherestr &= "off_day < = convert(datetime, '" & CStr(startdate.Year) & "-" & CStr(startdate.Month) & "-" & CStr(startdate.Day)
@@ -87,7 +87,7 @@ Public Class WBSClass
                 End If
 
 
-            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbOracle Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                 wherestr = " select count(DESCRIPTION) as COUNT from off_day where "
                 If startdate > end_date Then
                     wherestr &= "off_day < = to_date('" & CStr(startdate.Year) & "-" & CStr(startdate.Month) & "-" & CStr(startdate.Day)
@@ -161,21 +161,21 @@ Public Class WBSClass
         ' One behavior is shared by all inserts, updates and links here. It answers yes to
         ' confirmations and skips authorization checks and scripts.
         mybehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        mybehavior.ConfirmOperations = ConfirmOperationEnum.coYesToAll
+        mybehavior.ConfirmOperations = ConfirmOperationEnum.SmConfirmOperationYesToAll
         mybehavior.CheckLinksOnDelete = CheckLinksOnDeleteEnum.coDelFromAllMasters
         mybehavior.CheckAuthorization = False
         mybehavior.InvokeScripts = False
 
         Dim sq1 As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        sq1.RunQueryMode = RunQueryModeEnum.qmRunMaximum
+        sq1.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         Dim sq2 As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        sq2.RunQueryMode = RunQueryModeEnum.qmRunMaximum
-        sq2.SelectMode = SelectModeEnum.smRecordList
+        sq2.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
+        sq2.SelectMode = SelectModeEnum.SmSlctOnlyAtts
 
         Dim PRECTask As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        PRECTask.RunQueryMode = RunQueryModeEnum.qmRunMaximum
-        PRECTask.SelectMode = SelectModeEnum.smRecordList
+        PRECTask.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
+        PRECTask.SelectMode = SelectModeEnum.SmSlctOnlyAtts
 
         'DEAL WITH USERS
         Dim ClassId As Object = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "USR_PRJ_REL")).ClassId
@@ -201,7 +201,7 @@ Public Class WBSClass
                 If Not targ Is Nothing Then
                     ' Every copied user link gets the Engineer role, whatever role it had on the
                     ' source project.
-                    Dim lu As ISmLookUpObject = SmSession.ObjectStore.GetSmLookUpByUniqueName(targ.Attributes("CN_LINK_TYPE").ReferencedClassId, GetUserRole(UserRole.Engineer))
+                    Dim lu As ISmLookUpObject = SmSession.ObjectStore.GetSmLookUpByUniqueName(targ.Attributes("CN_LINK_TYPE").ReferencedClassId, GetUserRole(UserRole.PMSEngineer))
                     targ.Data.Value("CN_LINK_TYPE") = lu.ID
                     targ.UpdateEx(mybehavior)
                 End If
@@ -238,11 +238,11 @@ Public Class WBSClass
                 Throw New Exception("Failed to create schedule info!")
             End If
 
-            If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbMSSQL Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 strSql = "exec get_expand_pms " & Curr_TgtScheduleObject.ObjectId & ","
                 strSql &= SmSession.UserMetaInfo.UserId & ","
                 strSql &= "'" & SmSession.SessionName & "'"
-            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbOracle Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                 strSql = "call get_expand_pms (" & Curr_TgtScheduleObject.ObjectId & ","
                 strSql &= SmSession.UserMetaInfo.UserId & ","
                 strSql &= "'" & SmSession.SessionName & "')"
@@ -342,11 +342,11 @@ Public Class WBSClass
             sq1.Run()
             If sq1.QueryResult.RecordCount > 0 Then
 
-                If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbMSSQL Then
+                If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                     strSql = "exec get_expand_pms " & vWorkObj.ObjectId & ","
                     strSql &= SmSession.UserMetaInfo.UserId & ","
                     strSql &= "'" & SmSession.SessionName & "'"
-                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbOracle Then
+                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                     strSql = "call get_expand_pms (" & vWorkObj.ObjectId & ","
                     strSql &= SmSession.UserMetaInfo.UserId & ","
                     strSql &= "'" & SmSession.SessionName & "')"
@@ -417,7 +417,7 @@ Public Class WBSClass
         Dim SerialNumber As ISmSequence
 
         mybehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        mybehavior.ConfirmOperations = ConfirmOperationEnum.coYesToAll
+        mybehavior.ConfirmOperations = ConfirmOperationEnum.SmConfirmOperationYesToAll
         mybehavior.CheckLinksOnDelete = CheckLinksOnDeleteEnum.coDelFromAllMasters
         mybehavior.CheckAuthorization = False
         mybehavior.InvokeScripts = False
@@ -509,7 +509,7 @@ Public Class WBSClass
 
                 'delivery
                 Dim sq As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                sq.RunQueryMode = RunQueryModeEnum.qmRunMaximum
+                sq.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                 ' Task assignments are copied row for row, with the same user, rate and delegate,
                 ' under the new task id.
                 sq.SelectStatement = "SELECT CN_RELUSER_ID FROM PMS_TASKUSER A WHERE A.CN_TASK_ID = " & Curr_TgtScheduleObject.ObjectId

@@ -51,14 +51,19 @@ Namespace SmarTeam.Std.Foundation
 
         Default Public ReadOnly Property Item(ByVal SetName As String, ByVal Key As String) As String
             Get
-                Dim Parts() As String = SetName.Split("."c)
-                Dim Doc As New XmlDocument
-                Doc.Load(Path.Combine(Folder(), "smarteam.std." & Parts(Parts.Length - 2) & ".config.xml"))
-                Dim Node As XmlNode = Doc.DocumentElement.SelectSingleNode(Key)
+                Dim Node As XmlElement = Element(SetName, Key)
                 If Node Is Nothing Then Return ""
                 Return Node.InnerText
             End Get
         End Property
+
+        ' The key's element in the set's file, Nothing where there is none.
+        Friend Shared Function Element(ByVal SetName As String, ByVal Key As String) As XmlElement
+            Dim Parts() As String = SetName.Split("."c)
+            Dim Doc As New XmlDocument
+            Doc.Load(Path.Combine(Folder(), "smarteam.std." & Parts(Parts.Length - 2) & ".config.xml"))
+            Return CType(Doc.DocumentElement.SelectSingleNode(Key), XmlElement)
+        End Function
 
         Friend Shared Function Folder() As String
             Return Path.Combine(AppDomain.CurrentDomain.BaseDirectory, PdmDb.ConfigurationDir.Replace("\", Path.DirectorySeparatorChar))

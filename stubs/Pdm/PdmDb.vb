@@ -50,9 +50,15 @@ Friend Module PdmDb
         Return Cmd
     End Function
 
-    ' The SQL Server forms that the parts' SQL sends and PostgreSQL can't read, rewritten.
+    ' The SQL Server forms that the parts' SQL sends and PostgreSQL can't read, rewritten:
+    ' convert(datetime, 'y-m-d'[, style]) to a timestamp, "exec p a, b" to "select p(a, b)",
+    ' "select top n ..." to "select ... limit n", and SYSTEM_USER to the login (current_user).
     Friend Function Rewrite(ByVal Sql As String) As String
-        Return Sql
+        Sql = Regex.Replace(Sql, "convert\s*\(\s*datetime\s*,\s*('[^']*')\s*(,\s*\d+\s*)?\)", "cast($1 as timestamp)", RegexOptions.IgnoreCase)
+        Sql = Regex.Replace(Sql, "^\s*exec\s+([\w.]+)\s*(.*?)\s*;?\s*$", "select $1($2)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Dim Top As Match = Regex.Match(Sql, "^(\s*select\s+)top\s+(\d+)\s+", RegexOptions.IgnoreCase)
+        If Top.Success Then Sql = Top.Groups(1).Value & Sql.Substring(Top.Length) & " limit " & Top.Groups(2).Value
+        Return Regex.Replace(Sql, "\bSYSTEM_USER\b", "current_user", RegexOptions.IgnoreCase)
     End Function
 
 End Module

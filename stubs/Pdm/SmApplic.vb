@@ -5,11 +5,9 @@ Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
+    ' One member a meaning: the parts spell them in many ways, and their callers are pointed here.
     Public Enum RunQueryModeEnum
-        RUN_ASYNC
-        rqmReadOnly
-        siPendingChanges
-        ADMIN
+        SmConnectionAndStruct
     End Enum
 
     ' How RetrieveDisplayValue shows a value: LText is its display text.
@@ -18,14 +16,29 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     End Module
 
     Public Enum ConfirmOperationEnum
-        CONFIRMYES
-        cfmReadonly
-        siConfirmDontAsk
-        NO
+        coConfirmNone
+        SmConfirmOperationYesToAll
+        SM_CFG_DEFAULT
+    End Enum
+
+    Public Enum SelectModeEnum
+        SmSlctOnlyAtts
+    End Enum
+
+    Public Enum DatabaseOperationResultEnum
+        SmOperationSuccess = 0
+    End Enum
+
+    Public Enum CheckLinksOnDeleteEnum
+        coDelFromAllMasters
+    End Enum
+
+    Public Enum RevisionFilterEnum
+        SmRevisionFilterAccessibleForUser = 2
     End Enum
 
     ' The engine keeps the sessions that are logged in.
-    Public Class SmEngine
+    Partial Public Class SmEngine
         Friend Shared ReadOnly Sessions As New Dictionary(Of String, ISmSession)
 
         Public Function CreateSession(ByVal Name As String) As ISmSession
@@ -40,7 +53,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
     End Class
 
-    Public Class ISmSession
+    Partial Public Class ISmSession
         Public ReadOnly Engine As SmEngine
         Public ReadOnly SessionName As String
         Public ReadOnly USID As String
@@ -78,7 +91,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
     End Class
 
-    Public Class ISmUserMetaInfo
+    Partial Public Class ISmUserMetaInfo
         Public UserLogin As String
         Public User As ISmObject
     End Class
@@ -98,7 +111,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     End Class
 
     ' Metadata: classes and attributes from sm_class and sm_attribute.
-    Public Class ISmMetaInfo
+    Partial Public Class ISmMetaInfo
         Private ReadOnly Classes As New Dictionary(Of Short, ISmClass)
 
         Friend Sub New()
@@ -138,7 +151,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
     End Class
 
-    Public Class ISmClass
+    Partial Public Class ISmClass
         Private ReadOnly Meta As ISmMetaInfo
         Public ReadOnly ClassId As Short
         Public ReadOnly Name As String
@@ -208,7 +221,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Inherits List(Of ISmAttribute)
     End Class
 
-    Public Class ISmAttribute
+    Partial Public Class ISmAttribute
         Public ReadOnly SmClass As ISmClass
         Public ReadOnly Name As String
         Public ReadOnly AttributeType As String
@@ -228,7 +241,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
     End Class
 
-    Public Class ISmBehavior
+    Partial Public Class ISmBehavior
         Public ConfirmOperations As Object
         Public ConfirmAttachedFileDeletion As Object
         Public InvokeScripts As Boolean = True
@@ -239,7 +252,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     End Class
 
     ' The object store: objects by class and id, lookups, sequences and queries.
-    Public Class ISmObjectStore
+    Partial Public Class ISmObjectStore
         Friend ReadOnly Session As ISmSession
         Public ReadOnly DefaultBehavior As New ISmBehavior
         Public ReadOnly Sequences As ISmSequences
@@ -253,11 +266,17 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return New ISmObject(Me, ClassId, 0)
         End Function
 
-        ' The object with its attributes; a class id of 0 is looked up from the object id.
+        ' The object with its attributes; a class id of 0 is looked up from the object id. Asked for
+        ' by a super class, the object is of its own class, the CLASS_ID of its row.
         Public Function RetrieveObject(ByVal ClassId As Short, ByVal ObjectId As Integer) As ISmObject
             If ClassId = 0 Then ClassId = FindClassId(ObjectId)
             Dim Obj As New ISmObject(Me, ClassId, ObjectId)
             Obj.Retrieve()
+            Dim Own As Object = Obj.Data.Value("CLASS_ID")
+            If Not TypeOf Own Is DBNull AndAlso CShort(Own) <> ClassId Then
+                Obj.ClassId = CShort(Own)
+                Obj.Retrieve()
+            End If
             Return Obj
         End Function
 
@@ -292,12 +311,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public DisplayName As String
     End Class
 
-    Public Class ISmLookUpObjects
+    Partial Public Class ISmLookUpObjects
         Inherits List(Of ISmLookUpObject)
     End Class
 
     ' A business object: a row in the table of its class and of each super class.
-    Public Class ISmObject
+    Partial Public Class ISmObject
         Public ReadOnly ObjectStore As ISmObjectStore
         Public ClassId As Short
         Public ObjectId As Integer
@@ -352,8 +371,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Next
         End Sub
 
+        ' A lookup or reference attribute with no value holds the "no value" number -2147483647, as the
+        ' parts' data models keep it; the state is the life cycle's, not a default value.
         Public Sub SetDefaultValues()
             AddAllAttributes()
+            For Each A As ISmAttribute In SmClass.Attributes
+                If (A.AttributeType = "lookup" Or A.AttributeType = "reference") AndAlso A.Name <> "STATE" AndAlso TypeOf Data.Value(A.Name) Is DBNull Then Data.Value(A.Name) = -2147483647
+            Next
         End Sub
 
         ' Writes a new object: a new id and a row in each of its tables.
@@ -402,10 +426,20 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Data.Names.Where(Function(N) Existing.Contains(N)).ToList()
         End Function
 
-        ' A value as the database stores it: an OLE date of 0 is the empty date.
+        ' A value as the database stores it: an OLE date of 0 is the empty date; a text given to a
+        ' number or date attribute is converted to the attribute's type (an empty text is no value).
         Private Function Stored(ByVal Col As String) As Object
             Dim V As Object = Data.Value(Col)
             If V Is Nothing Then Return DBNull.Value
+            Dim A As ISmAttribute = SmClass.Attribute(Col)
+            If A Is Nothing OrElse Not TypeOf V Is String OrElse A.AttributeType = "string" Then Return V
+            If CStr(V).Trim() = "" Then Return DBNull.Value
+            Select Case A.AttributeType
+                Case "integer", "lookup", "reference" : Return CInt(V)
+                Case "float" : Return CDbl(V)
+                Case "date" : Return CDate(V)
+                Case "boolean" : Return CBool(V)
+            End Select
             Return V
         End Function
 
@@ -479,12 +513,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
     End Class
 
-    Public Class ISmObjects
+    Partial Public Class ISmObjects
         Inherits List(Of ISmObject)
     End Class
 
     ' Query definitions: only the roles (class id and "S", "L" or "F") are read.
-    Public Class ISmQueryDefinition
+    Partial Public Class ISmQueryDefinition
         Public ReadOnly Roles As New ISmQueryRoles
     End Class
 
@@ -503,7 +537,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     End Class
 
     ' A plain SQL query; its result is a record list with column names matched without regard to case.
-    Public Class ISmSimpleQuery
+    Partial Public Class ISmSimpleQuery
         Public RunQueryMode As RunQueryModeEnum
         Public SelectStatement As String
         Public QueryResult As SmRecordList
@@ -513,7 +547,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
     End Class
 
-    Public Class ISmSequences
+    Partial Public Class ISmSequences
         Public Function ItemByName(ByVal Name As String) As ISmSequence
             Return New ISmSequence(Name)
         End Function
@@ -525,7 +559,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
     End Class
 
-    Public Class ISmSequence
+    Partial Public Class ISmSequence
         Public ReadOnly Name As String
 
         Friend Sub New(ByVal Name As String)

@@ -2,7 +2,7 @@
 ' regard to case, and lists of them as queries return them.
 Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
-    Public Class ISmRecord
+    Partial Public Class ISmRecord
         Friend ReadOnly Names As New List(Of String)
         Friend ReadOnly Values As New List(Of Object)
 
@@ -136,7 +136,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
     End Class
 
     ' Rows of a query: Value(column, row) with the column name matched without regard to case.
-    Public Class ISmRecordList
+    Partial Public Class ISmRecordList
         Private ReadOnly Rows As DataTable
 
         Friend Sub New(ByVal Rows As DataTable)
