@@ -208,7 +208,7 @@ Public Module MyPMSModule
     ''' Shows the exception message as a browser alert, then closes the window or goes back, and
     ''' writes the message to the Windows Application event log.
     ''' </summary>
-    Public Sub SmShowAlert(ByVal cPage As Page, ByVal ex As Exception, ByVal bIsNewWindow As Boolean)
+    Public Sub SmShowAlert(ByVal cPage As Page, ByVal ex As Exception, Optional ByVal bIsNewWindow As Boolean = False)
         Dim Rstr As String
         Dim EL As EventLog
         ' Line breaks become \n escapes and single quotes are removed, so the message fits inside

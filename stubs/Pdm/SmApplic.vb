@@ -217,7 +217,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
     End Class
 
-    Public Class ISmClassAttributes
+    Partial Public Class ISmClassAttributes
         Inherits List(Of ISmAttribute)
     End Class
 
@@ -281,7 +281,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
 
         Private Function FindClassId(ByVal ObjectId As Integer) As Short
-            For Each T As String In PdmDb.Table("select distinct table_name from sm_class where class_type = 1 and table_name is not null").Rows.Cast(Of DataRow).Select(Function(R) CStr(R(0)))
+            For Each T As String In PdmDb.Table("select distinct table_name from sm_class where class_type in (1, 2) and table_name is not null").Rows.Cast(Of DataRow).Select(Function(R) CStr(R(0)))
                 Dim Found As Object = PdmDb.Scalar("select class_id from " & T & " where object_id = @p0", ObjectId)
                 If Found IsNot Nothing Then Return CShort(Found)
             Next
@@ -306,7 +306,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
     End Class
 
-    Public Class ISmLookUpObject
+    Partial Public Class ISmLookUpObject
         Public Id As Integer
         Public DisplayName As String
     End Class
@@ -344,18 +344,30 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Property
 
         Public Sub Retrieve()
+            If Ends IsNot Nothing Then
+                Load(PdmDb.Table("select * from " & SmClass.TableName & LinkWhere, Ends.Cast(Of Object).ToArray()))
+                Return
+            End If
             For Each T As String In SmClass.Tables()
-                Dim Rows As DataTable = PdmDb.Table("select * from " & T & " where object_id = @p0", ObjectId)
-                If Rows.Rows.Count > 0 Then
-                    For Each Col As DataColumn In Rows.Columns
-                        Data.Value(Col.ColumnName.ToUpper()) = Rows.Rows(0)(Col)
-                    Next
-                End If
+                Load(PdmDb.Table("select * from " & T & " where object_id = @p0", ObjectId))
             Next
         End Sub
 
+        Private Sub Load(ByVal Rows As DataTable)
+            If Rows.Rows.Count = 0 Then Return
+            For Each Col As DataColumn In Rows.Columns
+                Data.Value(Col.ColumnName.ToUpper()) = Rows.Rows(0)(Col)
+            Next
+        End Sub
+
+        ' Data then holds the class's attributes alone, in the order of SmClass.Attributes.
         Public Sub RetrieveAttributes()
             Retrieve()
+            Dim Record As New SmRecord
+            For Each A As ISmAttribute In SmClass.Attributes
+                Record.Value(A.Name) = Data.Value(A.Name)
+            Next
+            Data = Record
         End Sub
 
         Public Function Clone() As ISmObject
@@ -395,6 +407,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
 
         Public Function UpdateEx(Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObject
+            If Ends IsNot Nothing Then
+                Dim LinkCols As List(Of String) = Columns(SmClass.TableName).Where(Function(C) Not {"CLASS_ID", "CLASS_ID1", "OBJECT_ID1", "CLASS_ID2", "OBJECT_ID2"}.Contains(C)).ToList()
+                Dim LinkArgs As New List(Of Object)(Ends.Cast(Of Object))
+                LinkArgs.AddRange(LinkCols.Select(Function(C) Stored(C)))
+                If LinkCols.Count > 0 Then PdmDb.Execute("update " & SmClass.TableName & " set " & String.Join(", ", LinkCols.Select(Function(C, i) C & " = @p" & (i + 4))) & LinkWhere, LinkArgs.ToArray())
+                Return Me
+            End If
             For Each T As String In SmClass.Tables()
                 Dim Cols As List(Of String) = Columns(T).Where(Function(C) C <> "OBJECT_ID" And C <> "CLASS_ID").ToList()
                 If Cols.Count = 0 Then Continue For

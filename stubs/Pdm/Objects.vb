@@ -1,0 +1,113 @@
+' Stand-in for more of the PDM system's object store (SmApplic): attributes by name, lookups by id and
+' unique name, revisions, links as objects, defaults and global sequence numbers.
+Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
+
+Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
+
+    Public Class SmClass
+        Inherits ISmClass
+
+        Friend Sub New(ByVal Meta As ISmMetaInfo, ByVal Row As DataRow)
+            MyBase.New(Meta, Row)
+        End Sub
+    End Class
+
+    Public Class ISmClasses
+        Inherits List(Of ISmClass)
+    End Class
+
+    Partial Public Class ISmClassAttributes
+        ' The attribute of that name, Nothing where the class has none.
+        Default Public Overloads ReadOnly Property Item(ByVal Name As String) As ISmAttribute
+            Get
+                Return Find(Function(A) String.Compare(A.Name, Name, True) = 0)
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class ISmObjectStore
+        ' A lookup value by its id: Name is its TDM_NAME.
+        Public Function GetSmLookUp(ByVal ClassId As Short, ByVal Id As Integer) As ISmLookUpObject
+            Return GetLookUpList(ClassId).Find(Function(L) L.Id = Id)
+        End Function
+
+        ' A lookup value by its unique name (TDM_NAME).
+        Public Function GetSmLookUpByUniqueName(ByVal ClassId As Short, ByVal Name As String) As ISmLookUpObject
+            Return GetLookUpList(ClassId).ItemByUniqueName(Name)
+        End Function
+
+        ' The link classes that can join the two objects' classes.
+        Public Function GetPossibleLinkClassesBetweenObjects(ByVal Parent As ISmObject, ByVal Child As ISmObject) As ISmClasses
+            Dim Result As New ISmClasses
+            Result.AddRange(Session.MetaInfo.LinkClasses().Where(Function(L) Parent.SmClass.IsA(L.ClassId1) And Child.SmClass.IsA(L.ClassId2)))
+            Return Result
+        End Function
+    End Class
+
+    Partial Public Class ISmLookUpObjects
+        Public Function ItemByUniqueName(ByVal Name As String) As ISmLookUpObject
+            Return Find(Function(L) String.Compare(L.DisplayName, Name, True) = 0)
+        End Function
+    End Class
+
+    Partial Public Class ISmLookUpObject
+        Public ReadOnly Property Name As String
+            Get
+                Return DisplayName
+            End Get
+        End Property
+    End Class
+
+    Partial Public Class ISmObject
+        ' A link object: the link class's row between these ends (class and id of side 1, then side 2).
+        Friend Ends() As Integer
+
+        ' The attributes of the object's class, by name or index.
+        Public ReadOnly Property Attributes As ISmClassAttributes
+            Get
+                Return SmClass.Attributes
+            End Get
+        End Property
+
+        Public Sub FillDefaults()
+            SetDefaultValues()
+        End Sub
+
+        ' The last revision of this object: the objects of its class family with the same value of
+        ' the primary identifier, the highest REVISION (or id) last.
+        Public Function RetrieveLastRevisionObject(Optional ByVal Filter As RevisionFilterEnum = RevisionFilterEnum.SmRevisionFilterAccessibleForUser) As ISmObject
+            Dim Key As ISmAttribute = SmClass.Attributes.Find(Function(A) A.InPrimaryIdentifier(A.Name))
+            If Key Is Nothing Then Return Me
+            Dim Table As String = Key.SmClass.TableName
+            Dim Order As String = If(Data.Headers.HeaderExists("REVISION"), "revision desc, object_id desc", "object_id desc")
+            Dim Last As Object = PdmDb.Scalar("select object_id from " & Table & " where " & Key.Name & " = (select " & Key.Name & " from " & Table & " where object_id = @p0) order by " & Order & " limit 1", ObjectId)
+            Return ObjectStore.RetrieveObject(ClassId, CInt(Last))
+        End Function
+
+        ' Links Child under this object by the link class and returns the link, whose Data are the
+        ' link's attributes.
+        Public Function LinkOneLevelEx(ByVal LinkClassId As Short, ByVal Child As ISmObject, Optional ByVal LinkData As SmRecord = Nothing, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObject
+            Link(LinkClassId, Me, Child, LinkData)
+            Dim LinkObj As New ISmObject(ObjectStore, LinkClassId, 0)
+            LinkObj.Ends = New Integer() {ClassId, ObjectId, Child.ClassId, Child.ObjectId}
+            LinkObj.Retrieve()
+            Return LinkObj
+        End Function
+
+        ' Links this object under Parent; a link class of 0 is the hierarchical one between them.
+        Public Function LinkToParentEx(ByVal LinkClassId As Short, ByVal Parent As ISmObject, Optional ByVal LinkData As SmRecord = Nothing, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObject
+            If LinkClassId = 0 Then LinkClassId = ObjectStore.Session.MetaInfo.HierarchicalLinkClassByClasses(Parent.ClassId, ClassId)
+            Return LinkToParent(LinkClassId, Parent, LinkData)
+        End Function
+
+        Private Const LinkWhere As String = " where class_id1 = @p0 and object_id1 = @p1 and class_id2 = @p2 and object_id2 = @p3"
+    End Class
+
+    Partial Public Class ISmSequence
+        ' The next value of the sequence, stored.
+        Public Function IncrementGlobal() As String
+            Return IncrementValue(GetCurrentValue(), True)
+        End Function
+    End Class
+
+End Namespace
