@@ -1,6 +1,7 @@
-' Stand-in for the PDM system's operations and life cycle (SmApplic, SmUtil): the user signed in may do
-' every operation; check-in puts the object's file into the vault and the object in state Checked In,
-' approval puts it in state Released (the STATE lookup of stubs/Pdm/db/01_pdm.sql).
+' Stand-in for the PDM system's operations and life cycle (SmApplic) and its session utilities
+' (SmUtil): the user signed in may do every operation; check-in puts the object's file into the vault
+' and the object in state Checked In, approval puts it in state Released (the STATE lookup of
+' stubs/Pdm/db/01_pdm.sql).
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
@@ -74,7 +75,21 @@ End Namespace
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmUtil
 
-    Partial Public Class ISmSessionUtil
+    Public Class SmSessionUtil
+        Inherits ISmSessionUtil
+
+        Friend Sub New(ByVal Session As ISmSession)
+            MyBase.New(Session)
+        End Sub
+    End Class
+
+    Public Class ISmSessionUtil
+        Protected ReadOnly Session As ISmSession
+
+        Friend Sub New(ByVal Session As ISmSession)
+            Me.Session = Session
+        End Sub
+
         ' Check-in from New or Checked Out; approval from Checked In.
         Public Function OperationAllowedOnObject(ByVal Obj As ISmObject, ByVal Operation As ISmOperation, Optional ByVal ShowMessage As Boolean = False) As Boolean
             Dim State As String = Obj.RetrieveDisplayValue("STATE")
