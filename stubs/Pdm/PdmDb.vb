@@ -52,8 +52,12 @@ Friend Module PdmDb
 
     ' The SQL Server forms that the parts' SQL sends and PostgreSQL can't read, rewritten:
     ' convert(datetime, 'y-m-d'[, style]) to a timestamp, "exec p a, b" to "select p(a, b)",
-    ' "select top n ..." to "select ... limit n", and SYSTEM_USER to the login (current_user).
+    ' "select top n ..." to "select ... limit n", SYSTEM_USER to the login (current_user), "> =" and
+    ' "< =" to ">=" and "<=", and an UPDATE's SET targets named with their table to bare columns.
     Friend Function Rewrite(ByVal Sql As String) As String
+        Sql = Regex.Replace(Sql, "([<>])\s+=", "$1=")
+        Dim Target As Match = Regex.Match(Sql, "^\s*update\s+(\w+)", RegexOptions.IgnoreCase)
+        If Target.Success Then Sql = Regex.Replace(Sql, "(\bset\s+|,\s*)" & Target.Groups(1).Value & "\.(\w+\s*=)", "$1$2", RegexOptions.IgnoreCase)
         Sql = Regex.Replace(Sql, "convert\s*\(\s*datetime\s*,\s*('[^']*')\s*(,\s*\d+\s*)?\)", "cast($1 as timestamp)", RegexOptions.IgnoreCase)
         Sql = Regex.Replace(Sql, "^\s*exec\s+([\w.]+)\s*(.*?)\s*;?\s*$", "select $1($2)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Dim Top As Match = Regex.Match(Sql, "^(\s*select\s+)top\s+(\d+)\s+", RegexOptions.IgnoreCase)
