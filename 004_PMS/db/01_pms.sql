@@ -295,6 +295,17 @@ create table if not exists tn_document (
   file_type int,
   cad_ref_file_name varchar(255)
 );
+-- A document without a file has FILE_NAME '' (the copy compares it with ""), also when it is written
+-- without one.
+create or replace function tn_document_file_name() returns trigger language plpgsql as $$
+begin
+  new.file_name := coalesce(new.file_name, '');
+  return new;
+end
+$$;
+drop trigger if exists tn_document_file_name on tn_document;
+create trigger tn_document_file_name before insert or update on tn_document
+  for each row execute function tn_document_file_name();
 
 -- Lookups
 create table if not exists tn_project_link_type (

@@ -64,7 +64,7 @@ Public Class CopyLinkClass
                             For i = 0 To q2.QueryResult.RecordCount - 1
                                 ' The copied document is looked up by the original id text; if
                                 ' none is found, the row is skipped.
-                                obj = Doc.ObjectCollection.Item((q2.QueryResult.ValueAsString("OBJECT_ID1", i)))
+                                obj = If(Doc.ObjectCollection.Contains(q2.QueryResult.ValueAsString("OBJECT_ID1", i)), Doc.ObjectCollection.Item(q2.QueryResult.ValueAsString("OBJECT_ID1", i)), Nothing)
                                 If Not obj Is Nothing Then
                                     ob1 = SmSession.ObjectStore.RetrieveObject(obj.ClassID, obj.ObjectID)
                                     ob2 = SmSession.ObjectStore.RetrieveObject(WBSLINK.ClassID, WBSLINK.ObjectID)
@@ -86,7 +86,7 @@ Public Class CopyLinkClass
                             q2.Run()
 
                             For i = 0 To q2.QueryResult.RecordCount - 1
-                                obj = Doc.ObjectCollection.Item((q2.QueryResult.ValueAsString("OBJECT_ID2", i)))
+                                obj = If(Doc.ObjectCollection.Contains(q2.QueryResult.ValueAsString("OBJECT_ID2", i)), Doc.ObjectCollection.Item(q2.QueryResult.ValueAsString("OBJECT_ID2", i)), Nothing)
                                 If Not obj Is Nothing Then
                                     ob1 = SmSession.ObjectStore.RetrieveObject(obj.ClassID, obj.ObjectID)
                                     ob2 = SmSession.ObjectStore.RetrieveObject(WBSLINK.ClassID, WBSLINK.ObjectID)

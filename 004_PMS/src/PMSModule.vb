@@ -328,7 +328,7 @@ Public Module PMSModule
         If sq.QueryResult.RecordCount > 0 Then
             ' Without both actual dates the labor cost is not recomputed. The stored CN_LABOR_COST
             ' is still used for CN_COST below.
-            If SmObject.Data.ValueAsString("CN_RESULT_END") Is Nothing Or SmObject.Data.Value("CN_RESULT_START") Is Nothing Then
+            If SmObject.Data.ValueAsString("CN_RESULT_END") Is Nothing Or SmObject.Data.ValueAsString("CN_RESULT_START") Is Nothing Then
             Else
                 ' Duration is taken between the actual start and end; GetDuration gives 0 when its
                 ' query returns no row.

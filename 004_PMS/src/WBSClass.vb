@@ -128,19 +128,20 @@ Public Class WBSClass
 
     ''' <summary>
     ''' Reads the Difference field, so GetDifference must have run first. A positive value moves the
-    ''' start forward, and a negative one moves it back by the same number of working days.
+    ''' start forward, and a negative one moves it back by the same number of working days. The date
+    ''' routines count the day they start from as the first working day, hence Difference + 1.
     ''' </summary>
     Function ShiftSchedule(ByRef SrcObject As ISmObject, ByRef TgtObject As ISmObject) As Boolean
 
         If Difference > 0 Then
-            TgtObject.Data.ValueAsDate("CN_PLAN_START") = GetEndDateAsDouble(SmSession, 0, DateTime.FromOADate(SrcObject.Data.ValueAsDate("CN_PLAN_START")), Difference)
+            TgtObject.Data.ValueAsDate("CN_PLAN_START") = GetEndDateAsDouble(SmSession, 0, DateTime.FromOADate(SrcObject.Data.ValueAsDate("CN_PLAN_START")), Difference + 1)
             ' The end is computed from the target start just written, so these two lines must stay
             ' in this order. The duration is kept as the source CN_TERM counted from the new
             ' start.
             TgtObject.Data.ValueAsDate("CN_PLAN_END") = GetEndDateAsDouble(SmSession, 0, DateTime.FromOADate(TgtObject.Data.ValueAsDate("CN_PLAN_START")), SrcObject.Data.ValueAsDouble("CN_TERM"))
 
         Else
-            TgtObject.Data.ValueAsDate("CN_PLAN_START") = GetStartDateAsDouble(SmSession, 0, DateTime.FromOADate(SrcObject.Data.ValueAsDate("CN_PLAN_START")), -1 * Difference)
+            TgtObject.Data.ValueAsDate("CN_PLAN_START") = GetStartDateAsDouble(SmSession, 0, DateTime.FromOADate(SrcObject.Data.ValueAsDate("CN_PLAN_START")), -1 * Difference + 1)
             TgtObject.Data.ValueAsDate("CN_PLAN_END") = GetEndDateAsDouble(SmSession, 0, DateTime.FromOADate(TgtObject.Data.ValueAsDate("CN_PLAN_START")), SrcObject.Data.ValueAsDouble("CN_TERM"))
         End If
     End Function

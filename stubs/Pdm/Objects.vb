@@ -36,10 +36,11 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return GetLookUpList(ClassId).ItemByUniqueName(Name)
         End Function
 
-        ' The link classes that can join the two objects' classes.
+        ' The link classes that can join the two objects' classes; a link class that is not
+        ' hierarchical joins them in either order.
         Public Function GetPossibleLinkClassesBetweenObjects(ByVal Parent As ISmObject, ByVal Child As ISmObject) As ISmClasses
             Dim Result As New ISmClasses
-            Result.AddRange(Session.MetaInfo.LinkClasses().Where(Function(L) Parent.SmClass.IsA(L.ClassId1) And Child.SmClass.IsA(L.ClassId2)))
+            Result.AddRange(Session.MetaInfo.LinkClasses().Where(Function(L) (Parent.SmClass.IsA(L.ClassId1) And Child.SmClass.IsA(L.ClassId2)) Or (Not L.IsHierarchical And Child.SmClass.IsA(L.ClassId1) And Parent.SmClass.IsA(L.ClassId2))))
             Return Result
         End Function
     End Class
@@ -85,8 +86,11 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
 
         ' Links Child under this object by the link class and returns the link, whose Data are the
-        ' link's attributes.
+        ' link's attributes. A link class that is not hierarchical keeps its classes on their sides:
+        ' linked from the object of its side 2, the ends swap.
         Public Function LinkOneLevelEx(ByVal LinkClassId As Short, ByVal Child As ISmObject, Optional ByVal LinkData As SmRecord = Nothing, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObject
+            Dim L As ISmClass = ObjectStore.Session.MetaInfo.SmClass(LinkClassId)
+            If Not L.IsHierarchical AndAlso Not SmClass.IsA(L.ClassId1) AndAlso Child.SmClass.IsA(L.ClassId1) Then Return Child.LinkOneLevelEx(LinkClassId, Me, LinkData, Behavior)
             Link(LinkClassId, Me, Child, LinkData)
             Dim LinkObj As New ISmObject(ObjectStore, LinkClassId, 0)
             LinkObj.Ends = New Integer() {ClassId, ObjectId, Child.ClassId, Child.ObjectId}

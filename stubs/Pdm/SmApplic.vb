@@ -116,7 +116,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         Friend Sub New()
             For Each Row As DataRow In PdmDb.Table("select * from sm_class").Rows
-                Dim C As New ISmClass(Me, Row)
+                Dim C As ISmClass = New SmClass(Me, Row)
                 Classes(C.ClassId) = C
             Next
             For Each Row As DataRow In PdmDb.Table("select * from sm_attribute order by attr_order").Rows
@@ -445,8 +445,8 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Data.Names.Where(Function(N) Existing.Contains(N)).ToList()
         End Function
 
-        ' A value as the database stores it: an OLE date of 0 is the empty date; a text given to a
-        ' number or date attribute is converted to the attribute's type (an empty text is no value).
+        ' A value as the database stores it: a text given to a number or date attribute is converted
+        ' to the attribute's type (an empty text is no value).
         Private Function Stored(ByVal Col As String) As Object
             Dim V As Object = Data.Value(Col)
             If V Is Nothing Then Return DBNull.Value
@@ -485,13 +485,20 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) SmClass.IsA(L.ClassId1)), QueryDefinition)
         End Function
 
-        Private Function Linked(ByVal Links As IEnumerable(Of ISmClass), ByVal QueryDefinition As ISmQueryDefinition) As ISmObjects
+        ' The objects on this project's desktop: those AddToDesktopEx linked to it (it on side 2) by a
+        ' link class that is not hierarchical; the query definition's roles narrow it likewise.
+        Public Function RetrieveRelatedDesktopObjects(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmObjects
+            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) Not L.IsHierarchical And SmClass.IsA(L.ClassId2)), QueryDefinition, True)
+        End Function
+
+        Private Function Linked(ByVal Links As IEnumerable(Of ISmClass), ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal OnSide2 As Boolean = False) As ISmObjects
             Dim Result As New ISmObjects
+            Dim Other As String = If(OnSide2, "1", "2"), Own As String = If(OnSide2, "2", "1")
             For Each L As ISmClass In Links
-                If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(L.ClassId, "L") Then Continue For
-                For Each Row As DataRow In PdmDb.Table("select class_id2, object_id2 from " & L.TableName & " where object_id1 = @p0 and class_id1 = @p1 order by object_id2", ObjectId, ClassId).Rows
+                If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(L, "L") Then Continue For
+                For Each Row As DataRow In PdmDb.Table("select class_id" & Other & ", object_id" & Other & " from " & L.TableName & " where object_id" & Own & " = @p0 and class_id" & Own & " = @p1 order by object_id" & Other, ObjectId, ClassId).Rows
                     Dim Cid As Short = CShort(Row(0))
-                    If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(Cid, "S") Then Continue For
+                    If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(ObjectStore.Session.MetaInfo.SmClass(Cid), "S") Then Continue For
                     Result.Add(ObjectStore.RetrieveObject(Cid, CInt(Row(1))))
                 Next
             Next
@@ -511,8 +518,9 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
 
         ' Puts this object on a project's desktop: a link row with the object on side 1 and the project
-        ' on side 2.
+        ' on side 2; a link class of 0 is the first link class that joins their classes.
         Public Function AddToDesktopEx(ByVal Project As ISmObject, ByVal LinkClassId As Short, Optional ByVal Behavior As ISmBehavior = Nothing, Optional ByRef ProjectObj As Object = Nothing, Optional ByRef LinkedObj As Object = Nothing) As Boolean
+            If LinkClassId = 0 Then LinkClassId = ObjectStore.GetPossibleLinkClassesBetweenObjects(Me, Project)(0).ClassId
             Link(LinkClassId, Me, Project, Nothing)
             ProjectObj = Project
             LinkedObj = Me
@@ -548,18 +556,19 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Items.Add(New KeyValuePair(Of Integer, String)(ClassId, Role))
         End Sub
 
-        ' True when no role of that kind is named, or ClassId is one of them.
-        Friend Function Allows(ByVal ClassId As Integer, ByVal Role As String) As Boolean
+        ' True when no role of that kind is named, or one names the class, a super class of it or 0 (any).
+        Friend Function Allows(ByVal C As ISmClass, ByVal Role As String) As Boolean
             Dim Named = Items.Where(Function(R) R.Value = Role)
-            Return Not Named.Any() OrElse Named.Any(Function(R) R.Key = ClassId)
+            Return Not Named.Any() OrElse Named.Any(Function(R) R.Key = 0 OrElse C.IsA(CShort(R.Key)))
         End Function
     End Class
 
-    ' A plain SQL query; its result is a record list with column names matched without regard to case.
+    ' A plain SQL query; its result is a record list with column names matched without regard to case
+    ' (empty until the query runs).
     Partial Public Class ISmSimpleQuery
         Public RunQueryMode As RunQueryModeEnum
         Public SelectStatement As String
-        Public QueryResult As SmRecordList
+        Public QueryResult As New SmRecordList(New DataTable)
 
         Public Sub Run()
             QueryResult = New SmRecordList(PdmDb.Table(PdmDb.Rewrite(SelectStatement)))

@@ -1,6 +1,7 @@
--- Stand-in for the PDM system's own tables (stubs/Pdm): metadata, users, states, sequences and the
--- SQL Server forms that PostgreSQL can hold itself. Each part's db/*.sql runs after this file and adds
--- its classes to sm_class/sm_attribute, creates their tables and seeds its rows. Safe to run again.
+-- Stand-in for the PDM system's own tables (stubs/Pdm): metadata, users, states, file types, sequences
+-- and the SQL Server forms that PostgreSQL can hold itself. Each part's db/*.sql runs after this file
+-- and adds its classes to sm_class/sm_attribute, creates their tables and seeds its rows. Safe to run
+-- again.
 
 -- Classes: object classes (class_type 1), lookup classes (2) and link classes (3).
 -- An object of a class has one row in the table of its class and in the table of each super class
@@ -47,7 +48,8 @@ create sequence if not exists sm_object_id start 1000;
 -- The PDM's own classes.
 insert into sm_class (class_id, class_name, table_name, class_type) values
   (1, 'Users', 'USERS', 1),
-  (2, 'State', 'STATE', 2)
+  (2, 'State', 'STATE', 2),
+  (3, 'File Type', 'FILE_TYPES', 1)
 on conflict do nothing;
 
 create table if not exists users (
@@ -71,7 +73,20 @@ insert into state (object_id, tdm_name, tdm_description, value_order) values
   (3, 'Released', 'Released', 3), (4, 'Obsolete', 'Obsolete', 4)
 on conflict do nothing;
 insert into sm_attribute (class_id, attr_name, attr_type, attr_order, in_primary_identifier) values
-  (1, 'USER_NAME', 'string', 1, true), (1, 'TDM_DESCRIPTION', 'string', 2, false)
+  (1, 'USER_NAME', 'string', 1, true), (1, 'TDM_DESCRIPTION', 'string', 2, false),
+  (3, 'EXTENSION', 'string', 1, true), (3, 'DESCRIPTION', 'string', 2, false)
+on conflict do nothing;
+
+-- File types: a document's FILE_TYPE holds the OBJECT_ID of its file's type (RetrieveFileType).
+create table if not exists file_types (
+  object_id int primary key,
+  class_id smallint not null default 3,
+  extension varchar(16) not null,
+  description varchar(255)
+);
+insert into file_types (object_id, extension, description) values
+  (1, 'pdf', 'Portable Document Format'), (2, 'docx', 'Word Document'), (3, 'xlsx', 'Excel Workbook'),
+  (4, 'ipt', 'Inventor Part'), (5, 'iam', 'Inventor Assembly')
 on conflict do nothing;
 
 -- SQL Server forms the parts' SQL uses and PostgreSQL can hold itself.

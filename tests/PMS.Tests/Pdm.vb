@@ -1,0 +1,67 @@
+Imports System.Configuration
+Imports Npgsql
+
+' Helpers of the PMS tests: a fresh PDM database, loaded once a test run; SQL of the tests' own, its
+' values as parameters; and tables kept as they are while a test changes their rows.
+' The tests share the process's sign-in and database: one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Module Pdm
+
+    Private ReadOnly Loaded As New Lazy(Of Boolean)(AddressOf LoadDatabase)
+
+    ' Loads the stand-in's and the parts' SQL into a fresh database, once a test run.
+    Private Function LoadDatabase() As Boolean
+        Dim Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
+        Dim Info As New ProcessStartInfo("bash", Path.Combine(Root, "stubs", "Pdm", "db", "load.sh") & " --fresh")
+        Info.UseShellExecute = False
+        Info.RedirectStandardOutput = True
+        Dim P As Process = Process.Start(Info)
+        P.StandardOutput.ReadToEnd()
+        P.WaitForExit()
+        If P.ExitCode <> 0 Then Throw New Exception("load.sh failed")
+        Return True
+    End Function
+
+    Public Sub FreshDatabase()
+        Dim Done As Boolean = Loaded.Value
+    End Sub
+
+    ' Runs a statement with @p0, @p1 ... bound to Args; its first value, if any.
+    Public Function Sql(ByVal Statement As String, ByVal ParamArray Args() As Object) As Object
+        Using Conn As New NpgsqlConnection(ConfigurationManager.AppSettings("PdmConnection"))
+            Conn.Open()
+            Using Cmd As New NpgsqlCommand(Statement, Conn)
+                For i As Integer = 0 To Args.Length - 1
+                    Cmd.Parameters.AddWithValue("p" & i, If(Args(i), DBNull.Value))
+                Next
+                Return Cmd.ExecuteScalar()
+            End Using
+        End Using
+    End Function
+
+    ' The rows of the tables named, put back as they were when the test is done with them.
+    Public Function Kept(ByVal ParamArray Tables() As String) As IDisposable
+        Return New KeptTables(Tables)
+    End Function
+
+    Private Class KeptTables
+        Implements IDisposable
+
+        Private ReadOnly Tables() As String
+
+        Public Sub New(ByVal Tables() As String)
+            Me.Tables = Tables
+            For Each T As String In Tables
+                Sql("drop table if exists kept_" & T & "; create table kept_" & T & " as select * from " & T)
+            Next
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            For Each T As String In Tables
+                Sql("delete from " & T & "; insert into " & T & " select * from kept_" & T & "; drop table kept_" & T)
+            Next
+        End Sub
+    End Class
+
+End Module
