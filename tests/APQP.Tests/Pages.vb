@@ -2,31 +2,12 @@ Imports System.Collections.Specialized
 Imports System.Web.SessionState
 Imports System.Web.UI
 
-' Helpers of the APQP tests: a fresh PDM database, and a page object in a request of its own whose
-' code is called directly, behind the licence check that the stand-in always refuses.
+' Helpers of the APQP tests: a page object in a request of its own whose code is called directly,
+' behind the licence check that the stand-in always refuses.
 ' Pages share the process's sign-in and database: one test at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module Pages
-
-    Private ReadOnly Loaded As New Lazy(Of Boolean)(AddressOf LoadDatabase)
-
-    ' Loads the stand-in's and the parts' SQL into a fresh database, once a test run.
-    Private Function LoadDatabase() As Boolean
-        Dim Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
-        Dim Info As New ProcessStartInfo("bash", Path.Combine(Root, "stubs", "Pdm", "db", "load.sh") & " --fresh")
-        Info.UseShellExecute = False
-        Info.RedirectStandardOutput = True
-        Dim P As Process = Process.Start(Info)
-        P.StandardOutput.ReadToEnd()
-        P.WaitForExit()
-        If P.ExitCode <> 0 Then Throw New Exception("load.sh failed")
-        Return True
-    End Function
-
-    Public Sub FreshDatabase()
-        Dim Done As Boolean = Loaded.Value
-    End Sub
 
     ' The test's folder as the root of a web application, so that pages can be made outside a web host.
     Private ReadOnly Hosted As New Lazy(Of Boolean)(Function()

@@ -1,6 +1,4 @@
-Imports System.Configuration
 Imports System.Globalization
-Imports Npgsql
 Imports SmarTeam.Std.Foundation
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 Imports SmarTeam.Std.Interop.SmarTeam.SmUtil
@@ -13,21 +11,7 @@ Public Class CopyTests
     ' The rows of a query whose values are bound to @p0, @p1 ...: each its columns joined by " | ",
     ' NULL as "-".
     Private Shared Function Rows(ByVal Sql As String, ByVal ParamArray Args() As Object) As List(Of String)
-        Using Conn As New NpgsqlConnection(ConfigurationManager.AppSettings("PdmConnection"))
-            Conn.Open()
-            Using Cmd As New NpgsqlCommand(Sql, Conn)
-                For i As Integer = 0 To Args.Length - 1
-                    Cmd.Parameters.AddWithValue("p" & i, Args(i))
-                Next
-                Dim Result As New List(Of String)
-                Using Reader As NpgsqlDataReader = Cmd.ExecuteReader()
-                    While Reader.Read()
-                        Result.Add(String.Join(" | ", Enumerable.Range(0, Reader.FieldCount).Select(Function(c) If(Reader.IsDBNull(c), "-", Convert.ToString(Reader.GetValue(c), CultureInfo.InvariantCulture)))))
-                    End While
-                End Using
-                Return Result
-            End Using
-        End Using
+        Return Table(Sql, Args).Rows.Cast(Of DataRow).Select(Function(R) String.Join(" | ", R.ItemArray.Select(Function(V) If(TypeOf V Is DBNull, "-", Convert.ToString(V, CultureInfo.InvariantCulture))))).ToList()
     End Function
 
     ' The copies a job made, as ObjectCollection keys them: by the id of the object copied.

@@ -1,31 +1,12 @@
 Imports System.Configuration
 Imports Npgsql
 
-' Helpers of the PMS tests: a fresh PDM database, loaded once a test run; SQL of the tests' own, its
-' values as parameters; and tables kept as they are while a test changes their rows.
+' Helpers of the PMS tests: SQL of the tests' own, its values as parameters, and tables kept as they
+' are while a test changes their rows.
 ' The tests share the process's sign-in and database: one test at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module Pdm
-
-    Private ReadOnly Loaded As New Lazy(Of Boolean)(AddressOf LoadDatabase)
-
-    ' Loads the stand-in's and the parts' SQL into a fresh database, once a test run.
-    Private Function LoadDatabase() As Boolean
-        Dim Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
-        Dim Info As New ProcessStartInfo("bash", Path.Combine(Root, "stubs", "Pdm", "db", "load.sh") & " --fresh")
-        Info.UseShellExecute = False
-        Info.RedirectStandardOutput = True
-        Dim P As Process = Process.Start(Info)
-        P.StandardOutput.ReadToEnd()
-        P.WaitForExit()
-        If P.ExitCode <> 0 Then Throw New Exception("load.sh failed")
-        Return True
-    End Function
-
-    Public Sub FreshDatabase()
-        Dim Done As Boolean = Loaded.Value
-    End Sub
 
     ' Runs a statement with @p0, @p1 ... bound to Args; its first value, if any.
     Public Function Sql(ByVal Statement As String, ByVal ParamArray Args() As Object) As Object

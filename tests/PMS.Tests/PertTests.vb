@@ -1,28 +1,9 @@
-Imports System.Configuration
-Imports Npgsql
-
 ' The PERT chart that WebForm_Aspx.aspx shows through Images.aspx?Type=PERT for schedule 101 (the
 ' drawing code of Images is missing; it keeps the network's StartPertNode and EndPertNode). PertClass's
 ' network is activity-on-arrow: a task is an arrow from the event where it starts to the event where it
 ' ends, and it starts where its finish-to-start predecessor ends; the other precedence kinds have no
 ' arrow in it. An end event that no task leaves leads to the end node by an arrow of no duration.
 Public Class PertTests
-
-    Private Shared Function Table(ByVal Sql As String, ByVal ParamArray Args() As Object) As DataTable
-        Using Conn As New NpgsqlConnection(ConfigurationManager.AppSettings("PdmConnection"))
-            Conn.Open()
-            Using Cmd As New NpgsqlCommand(Sql, Conn)
-                For i As Integer = 0 To Args.Length - 1
-                    Cmd.Parameters.AddWithValue("p" & i, Args(i))
-                Next
-                Dim Result As New DataTable
-                Using Reader As NpgsqlDataReader = Cmd.ExecuteReader()
-                    Result.Load(Reader)
-                End Using
-                Return Result
-            End Using
-        End Using
-    End Function
 
     Private Shared Function NewNode(ByVal Name As String) As PertClass.PertNode
         Return New PertClass.PertNode With {.Name = Name, .Children = New ArrayList, .Parents = New ArrayList}
