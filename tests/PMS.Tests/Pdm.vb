@@ -8,6 +8,11 @@ Imports Npgsql
 
 Module Pdm
 
+    ' A PMS object of the sample (class PMS).
+    Public Function Task(ByVal Id As Integer) As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
+        Return SmarTeam.Std.Foundation.SessionUtility.SmSession.ObjectStore.RetrieveObject(410, Id)
+    End Function
+
     ' Runs a statement with @p0, @p1 ... bound to Args; its first value, if any.
     Public Function Sql(ByVal Statement As String, ByVal ParamArray Args() As Object) As Object
         Using Conn As New NpgsqlConnection(ConfigurationManager.AppSettings("PdmConnection"))

@@ -14,10 +14,6 @@ Public Class PrecedenceTests
         FreshDatabase()
     End Sub
 
-    Private Shared Function Task(ByVal Id As Integer) As ISmObject
-        Return SessionUtility.SmSession.ObjectStore.RetrieveObject(410, Id)
-    End Function
-
     ' The task saved with new plan dates, as the scheduling page saves it before it propagates.
     Private Shared Function Moved(ByVal Id As Integer, ByVal Start As Date, ByVal Finish As Date) As ISmObject
         Dim T As ISmObject = Task(Id)

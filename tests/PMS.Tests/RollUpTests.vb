@@ -17,10 +17,6 @@ Public Class RollUpTests
         FreshDatabase()
     End Sub
 
-    Private Shared Function Task(ByVal Id As Integer) As ISmObject
-        Return SessionUtility.SmSession.ObjectStore.RetrieveObject(410, Id)
-    End Function
-
     Private Shared Function Day(ByVal T As ISmObject, ByVal Name As String) As Date
         Return Date.FromOADate(T.Data.ValueAsDate(Name))
     End Function
