@@ -40,10 +40,6 @@ Public Class CopyTests
         Ctl(Page, "cboSourceGroup").Items.Add("GRP-01 , Bumper Programs")
     End Sub
 
-    Private Shared Sub SetField(ByVal Target As Object, ByVal Name As String, ByVal Value As Object)
-        Target.GetType().GetField(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(Target, Value)
-    End Sub
-
     ' The objects that a project relation link table links to a project.
     Private Shared Function Linked(ByVal Table As String, ByVal Project As Integer) As List(Of Integer)
         Dim Query As ISmSimpleQuery = SessionUtility.SmSession.ObjectStore.NewSimpleQuery()

@@ -6,11 +6,6 @@ Imports SmarTeam.Std.Foundation
 ' Sev 7, Occ 4, Det 3, RPN 84, no results) and Process FMEA 212/711 (element 712: results 6/2/3, RPN 36).
 Public Class FmeaTests
 
-    ' Sets a field of the page's own code, as Page_Load would past the licence check.
-    Private Shared Sub SetField(ByVal Target As Object, ByVal Name As String, ByVal Value As Object)
-        Target.GetType().GetField(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(Target, Value)
-    End Sub
-
     ' The class a config key names.
     Private Shared Function ClassOf(ByVal Session As Object, ByVal Key As String) As Object
         Return Session.MetaInfo.SmClassByName(CommonModule1.GetRealName(Session, Key))

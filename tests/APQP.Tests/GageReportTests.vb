@@ -6,7 +6,7 @@ Public Class GageReportTests
         Dim Page As GageReport = NewPage(Of GageReport)("cid=221&oid=801")
         [Call](Page, "Page_Load", Nothing, EventArgs.Empty)
         Dim Session As Object = Field(Page, "SmSession")
-        Page.GetType().GetField("GageHeadObj", BindingFlags.Instance Or BindingFlags.NonPublic).SetValue(Page, Session.ObjectStore.RetrieveObject(221, 801))
+        SetField(Page, "GageHeadObj", Session.ObjectStore.RetrieveObject(221, 801))
         [Call](Page, "AddHeader")
         [Call](Page, "AddElements")
         [Call](Page, "AddSummary")

@@ -65,6 +65,11 @@ Module Pages
         Return Target.GetType().GetProperty(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Target)
     End Function
 
+    ' Sets a field of the page's own code, as its Page_Load would.
+    Public Sub SetField(ByVal Target As Object, ByVal Name As String, ByVal Value As Object)
+        Target.GetType().GetField(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).SetValue(Target, Value)
+    End Sub
+
     Public Function Field(ByVal Target As Object, ByVal Name As String) As Object
         Return Target.GetType().GetField(Name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Target)
     End Function
