@@ -1,8 +1,5 @@
-Imports System.Configuration
-Imports Npgsql
-
-' Helpers of the PMS tests: SQL of the tests' own, its values as parameters, and tables kept as they
-' are while a test changes their rows.
+' Helpers of the PMS tests: the sample's tasks, and tables kept as they are while a test changes
+' their rows.
 ' The tests share the process's sign-in and database: one test at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
@@ -11,19 +8,6 @@ Module Pdm
     ' A PMS object of the sample (class PMS).
     Public Function Task(ByVal Id As Integer) As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
         Return SmarTeam.Std.Foundation.SessionUtility.SmSession.ObjectStore.RetrieveObject(410, Id)
-    End Function
-
-    ' Runs a statement with @p0, @p1 ... bound to Args; its first value, if any.
-    Public Function Sql(ByVal Statement As String, ByVal ParamArray Args() As Object) As Object
-        Using Conn As New NpgsqlConnection(ConfigurationManager.AppSettings("PdmConnection"))
-            Conn.Open()
-            Using Cmd As New NpgsqlCommand(Statement, Conn)
-                For i As Integer = 0 To Args.Length - 1
-                    Cmd.Parameters.AddWithValue("p" & i, If(Args(i), DBNull.Value))
-                Next
-                Return Cmd.ExecuteScalar()
-            End Using
-        End Using
     End Function
 
     ' The rows of the tables named, put back as they were when the test is done with them.
