@@ -108,20 +108,14 @@ insert into sm_attribute (class_id, attr_name, attr_type, ref_class_id, attr_ord
   (210, 'STATE', 'lookup', 2, 3, false),
   (210, 'CN_PART', 'reference', 230, 4, false),
   (210, 'CN_DUE_DATE', 'date', null, 5, false),
-  -- Design FMEA and Process FMEA (headers)
+  -- Design FMEA (header); Process FMEA has the same attributes, below
   (211, 'CN_VEHICLE', 'lookup', 263, 11, false),
   (211, 'CN_MP_DATE', 'date', null, 12, false),
   (211, 'CREATION_DATE', 'date', null, 13, false),
   (211, 'CN_RESPONSIBLETEAM', 'string', null, 14, false),
   (211, 'CN_CORETEAM', 'string', null, 15, false),
   (211, 'CN_MANAGER', 'reference', 1, 16, false),
-  (212, 'CN_VEHICLE', 'lookup', 263, 11, false),
-  (212, 'CN_MP_DATE', 'date', null, 12, false),
-  (212, 'CREATION_DATE', 'date', null, 13, false),
-  (212, 'CN_RESPONSIBLETEAM', 'string', null, 14, false),
-  (212, 'CN_CORETEAM', 'string', null, 15, false),
-  (212, 'CN_MANAGER', 'reference', 1, 16, false),
-  -- Design FMEA Element
+  -- Design FMEA Element; Process FMEA Element has the same attributes, below
   (213, 'CN_FUNCTION', 'string', null, 11, false),
   (213, 'CN_FAILURE_MODE', 'lookup', 252, 12, false),
   (213, 'CN_FAILURE_EFFECT', 'lookup', 253, 13, false),
@@ -146,31 +140,6 @@ insert into sm_attribute (class_id, attr_name, attr_type, ref_class_id, attr_ord
   (213, 'CN_ACTION_DATE', 'date', null, 32, false),
   (213, 'CN_REV_COMMENTS', 'string', null, 33, false),
   (213, 'USER_ID_MOD', 'reference', 1, 34, false),
-  -- Process FMEA Element
-  (214, 'CN_FUNCTION', 'string', null, 11, false),
-  (214, 'CN_FAILURE_MODE', 'lookup', 252, 12, false),
-  (214, 'CN_FAILURE_EFFECT', 'lookup', 253, 13, false),
-  (214, 'CN_SEV', 'lookup', 265, 14, false),
-  (214, 'CN_PROC_NEEDS', 'string', null, 15, false),
-  (214, 'CN_FAILURE_CAUSE', 'lookup', 254, 16, false),
-  (214, 'CN_OCC', 'lookup', 265, 17, false),
-  (214, 'CN_CURRENT_CONTROL', 'string', null, 18, false),
-  (214, 'CN_CURRENT_CONTROL2', 'string', null, 19, false),
-  (214, 'CN_DET', 'lookup', 265, 20, false),
-  (214, 'CN_RPN', 'integer', null, 21, false),
-  (214, 'CN_RECOMMAND_ACTION', 'string', null, 22, false),
-  (214, 'CN_RESPONSIBILITY', 'string', null, 23, false),
-  (214, 'CN_TAKEN_ACTION', 'string', null, 24, false),
-  (214, 'CN_REV_SEV', 'lookup', 265, 25, false),
-  (214, 'CN_REV_OCC', 'lookup', 265, 26, false),
-  (214, 'CN_REV_DET', 'lookup', 265, 27, false),
-  (214, 'CN_REV_RPN', 'integer', null, 28, false),
-  (214, 'CN_CONDITION', 'string', null, 29, false),
-  (214, 'CN_COMMENTS', 'string', null, 30, false),
-  (214, 'CN_ENGINEER', 'string', null, 31, false),
-  (214, 'CN_ACTION_DATE', 'date', null, 32, false),
-  (214, 'CN_REV_COMMENTS', 'string', null, 33, false),
-  (214, 'USER_ID_MOD', 'reference', 1, 34, false),
   -- Gage (headers and elements)
   (220, 'CN_ID', 'string', null, 1, true),
   (220, 'TDM_DESCRIPTION', 'string', null, 2, false),
@@ -228,6 +197,11 @@ insert into sm_attribute (class_id, attr_name, attr_type, ref_class_id, attr_ord
   -- Users (the stand-in's class 1): the operator's name on the Gage R&R report
   (1, 'LAST_NAME', 'string', null, 3, false),
   (1, 'FIRST_NAME', 'string', null, 4, false)
+on conflict do nothing;
+-- The Process FMEA header and element carry the Design FMEA's attributes.
+insert into sm_attribute (class_id, attr_name, attr_type, ref_class_id, attr_order, in_primary_identifier)
+select case class_id when 211 then 212 else 214 end, attr_name, attr_type, ref_class_id, attr_order, in_primary_identifier
+from sm_attribute where class_id in (211, 213)
 on conflict do nothing;
 
 -- Tables ------------------------------------------------------------------------------------------
@@ -298,16 +272,7 @@ create table if not exists apqp_dfmea (
   cn_coreteam varchar(255),
   cn_manager int
 );
-create table if not exists apqp_pfmea (
-  object_id int primary key,
-  class_id smallint not null,
-  cn_vehicle int,
-  cn_mp_date timestamp,
-  creation_date timestamp default current_timestamp,
-  cn_responsibleteam varchar(255),
-  cn_coreteam varchar(255),
-  cn_manager int
-);
+create table if not exists apqp_pfmea (like apqp_dfmea including all);
 create table if not exists apqp_dfmea_element (
   object_id int primary key,
   class_id smallint not null,
@@ -336,34 +301,7 @@ create table if not exists apqp_dfmea_element (
   cn_rev_comments varchar(255),
   user_id_mod int
 );
-create table if not exists apqp_pfmea_element (
-  object_id int primary key,
-  class_id smallint not null,
-  cn_function varchar(255),
-  cn_failure_mode int,
-  cn_failure_effect int,
-  cn_sev int,
-  cn_proc_needs varchar(64),
-  cn_failure_cause int,
-  cn_occ int,
-  cn_current_control varchar(255),
-  cn_current_control2 varchar(255),
-  cn_det int,
-  cn_rpn int,
-  cn_recommand_action varchar(255),
-  cn_responsibility varchar(255),
-  cn_taken_action varchar(255),
-  cn_rev_sev int,
-  cn_rev_occ int,
-  cn_rev_det int,
-  cn_rev_rpn int,
-  cn_condition varchar(255),
-  cn_comments varchar(255),
-  cn_engineer varchar(255),
-  cn_action_date timestamp,
-  cn_rev_comments varchar(255),
-  user_id_mod int
-);
+create table if not exists apqp_pfmea_element (like apqp_dfmea_element including all);
 
 create table if not exists apqp_gage (
   object_id int primary key,
