@@ -17,6 +17,8 @@ Module Database
         P.StandardOutput.ReadToEnd()
         P.WaitForExit()
         If P.ExitCode <> 0 Then Throw New Exception("load.sh failed")
+        ' Connections pooled before the load belong to the dropped database.
+        NpgsqlConnection.ClearAllPools()
         Return True
     End Function
 
