@@ -272,7 +272,7 @@ Public Class DOCClass
 
             ' The directory is deleted only after every copy has been checked in, because check-in
             ' reads the files from here. An exception earlier leaves the directory behind.
-            If dir1.Exists Then dir1.Delete(True)
+            If Directory.Exists(TempDir1) Then dir1.Delete(True)
         End If
     End Function
 
