@@ -16,87 +16,62 @@
 
 set search_path = public, pdm;
 
--- The day on which p_duration working days, counted from p_start's day, are done; p_start's day itself
--- for a duration of 0 or less.
-create or replace function pdm.get_end_date(p_id integer, p_start timestamp, p_duration numeric)
+-- The part of day p_day that is off in p_id's calendar: the day's YES_NO in off_day, held to 0..1.
+create or replace function pdm.day_off(p_id integer, p_day date)
+returns numeric language sql stable as $$
+  select coalesce(least(greatest(max(o.yes_no), 0), 1), 0) from off_day o
+  where o.off_day >= p_day and o.off_day < p_day + 1 and o.project_object_id in (0, coalesce(p_id, 0))
+$$;
+
+-- The day on which p_duration working days, counted from p_from's day a day at a time in the direction
+-- p_step (1 forwards, -1 backwards), are done; p_from's day itself for a duration of 0 or less.
+create or replace function pdm.working_days_walk(p_id integer, p_from timestamp, p_duration numeric, p_step integer)
 returns timestamp language plpgsql stable as $$
 declare
   d date;
   done numeric := 0;
   n integer := 0;
 begin
-  if p_start is null or p_duration is null then
+  if p_from is null or p_duration is null then
     return null;
   end if;
-  d := p_start::date;
+  d := p_from::date;
   if p_duration <= 0 then
     return d;
   end if;
   loop
-    done := done + 1 - coalesce((select least(greatest(max(o.yes_no), 0), 1) from off_day o
-                                 where o.off_day >= d and o.off_day < d + 1
-                                   and o.project_object_id in (0, coalesce(p_id, 0))), 0);
+    done := done + 1 - pdm.day_off(p_id, d);
     exit when done >= p_duration;
-    d := d + 1;
+    d := d + p_step;
     n := n + 1;
     if n > 36600 then
-      raise exception 'get_end_date: % working days from % not reached within 100 years', p_duration, p_start;
+      raise exception '% working days from % not reached within 100 years', p_duration, p_from;
     end if;
   end loop;
   return d;
 end
 $$;
 
--- The day from which p_duration working days end on p_end's day (get_end_date backwards); p_end's day
--- itself for a duration of 0 or less.
+-- The day on which p_duration working days, counted from p_start's day, are done.
+create or replace function pdm.get_end_date(p_id integer, p_start timestamp, p_duration numeric)
+returns timestamp language sql stable as $$
+  select pdm.working_days_walk(p_id, p_start, p_duration, 1)
+$$;
+
+-- The day from which p_duration working days end on p_end's day (get_end_date backwards).
 create or replace function pdm.get_start_date(p_id integer, p_end timestamp, p_duration numeric)
-returns timestamp language plpgsql stable as $$
-declare
-  d date;
-  done numeric := 0;
-  n integer := 0;
-begin
-  if p_end is null or p_duration is null then
-    return null;
-  end if;
-  d := p_end::date;
-  if p_duration <= 0 then
-    return d;
-  end if;
-  loop
-    done := done + 1 - coalesce((select least(greatest(max(o.yes_no), 0), 1) from off_day o
-                                 where o.off_day >= d and o.off_day < d + 1
-                                   and o.project_object_id in (0, coalesce(p_id, 0))), 0);
-    exit when done >= p_duration;
-    d := d - 1;
-    n := n + 1;
-    if n > 36600 then
-      raise exception 'get_start_date: % working days before % not reached within 100 years', p_duration, p_end;
-    end if;
-  end loop;
-  return d;
-end
+returns timestamp language sql stable as $$
+  select pdm.working_days_walk(p_id, p_end, p_duration, -1)
 $$;
 
 -- The working days from p_start's day to p_end's day, both included; 0 when the end lies before the
 -- start, NULL when a date is missing (a summary task without dated children).
 create or replace function pdm.get_duration(p_id integer, p_start timestamp, p_end timestamp)
-returns numeric language plpgsql stable as $$
-begin
-  if p_start is null or p_end is null then
-    return null;
-  end if;
-  if p_end::date < p_start::date then
-    return 0;
-  end if;
-  return (select trim_scale(sum(1 - coalesce(o.off, 0)))
-          from generate_series(p_start::date::timestamp, p_end::date::timestamp, interval '1 day') as g(day)
-          left join (select off_day::date as day, least(greatest(max(yes_no), 0), 1) as off
-                     from off_day
-                     where project_object_id in (0, coalesce(p_id, 0))
-                       and off_day >= p_start::date and off_day < p_end::date + 1
-                     group by 1) as o on o.day = g.day::date);
-end
+returns numeric language sql stable as $$
+  select case when p_end::date < p_start::date then 0
+              else (select trim_scale(sum(1 - pdm.day_off(p_id, g.day::date)))
+                    from generate_series(p_start::date::timestamp, p_end::date::timestamp, interval '1 day') as g(day))
+         end
 $$;
 
 -- The path above p_object in the task tree, for the session's roll-up (Propagation2, PropagationWeb)
