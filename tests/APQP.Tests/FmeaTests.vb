@@ -11,16 +11,23 @@ Public Class FmeaTests
         Return Session.MetaInfo.SmClassByName(CommonModule1.GetRealName(Session, Key))
     End Function
 
-    ' FMEA_Report after its Page_Load: the fields it sets behind the check, from the same keys and query.
-    Private Shared Function Report(ByVal Query As String, Optional ByVal Form As NameValueCollection = Nothing) As FMEAReport
-        Dim Page As FMEAReport = NewPage(Of FMEAReport)(Query, Form)
-        [Call](Page, "Page_Load", Nothing, EventArgs.Empty)
+    ' The FMEA ID field and the part and failure classes, which FMEA_Report and FMEAExport both set
+    ' behind the check; the page's session.
+    Private Shared Function SetLookups(ByVal Page As Web.UI.Page) As Object
         Dim S As Object = Field(Page, "SmSession")
         SetField(Page, "FmeaIDFieldName", CommonModule1.GetRealName(S, "FMEA_ID"))
         SetField(Page, "partClass", ClassOf(S, "PARTS_CLASS"))
         SetField(Page, "fmeaFMLibClass", ClassOf(S, "FAILURE_MODE_LOOKUP"))
         SetField(Page, "fmeaFELibClass", ClassOf(S, "FAILURE_EFFECT_LOOKUP"))
         SetField(Page, "fmeaFCLibClass", ClassOf(S, "FAILURE_CAUSE_LOOKUP"))
+        Return S
+    End Function
+
+    ' FMEA_Report after its Page_Load: the fields it sets behind the check, from the same keys and query.
+    Private Shared Function Report(ByVal Query As String, Optional ByVal Form As NameValueCollection = Nothing) As FMEAReport
+        Dim Page As FMEAReport = NewPage(Of FMEAReport)(Query, Form)
+        [Call](Page, "Page_Load", Nothing, EventArgs.Empty)
+        Dim S As Object = SetLookups(Page)
         SetField(Page, "MasterTable", ClassOf(S, "MASTER_CLASS").TableName)
         SetField(Page, "VehicleClassId", ClassOf(S, "VEHICLE_LOOKUP").ClassId)
         SetField(Page, "FmeaSodClassId", ClassOf(S, "FMEASOD_LOOKUP").ClassId)
@@ -149,12 +156,7 @@ Public Class FmeaTests
     Private Shared Function Export(ByVal Query As String, Optional ByVal Form As NameValueCollection = Nothing) As FMEAExport
         Dim Page As FMEAExport = NewPage(Of FMEAExport)(Query, Form)
         [Call](Page, "Page_Load", Nothing, EventArgs.Empty)
-        Dim S As Object = Field(Page, "SmSession")
-        SetField(Page, "FmeaIDFieldName", CommonModule1.GetRealName(S, "FMEA_ID"))
-        SetField(Page, "partClass", ClassOf(S, "PARTS_CLASS"))
-        SetField(Page, "fmeaFMLibClass", ClassOf(S, "FAILURE_MODE_LOOKUP"))
-        SetField(Page, "fmeaFELibClass", ClassOf(S, "FAILURE_EFFECT_LOOKUP"))
-        SetField(Page, "fmeaFCLibClass", ClassOf(S, "FAILURE_CAUSE_LOOKUP"))
+        Dim S As Object = SetLookups(Page)
         SetField(Page, "VehicleClassId", ClassOf(S, "VEHICLE_LOOKUP").ClassId)
         SetField(Page, "FmeaSodClassId", ClassOf(S, "FMEASOD_LOOKUP").ClassId)
         SetField(Page, "fmeaObj", S.ObjectStore.RetrieveObject(CShort(Page.Request.QueryString("cid")), CInt(Page.Request.QueryString("oid"))))
