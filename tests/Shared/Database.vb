@@ -1,8 +1,7 @@
-Imports System.Configuration
 Imports Npgsql
 
 ' Helpers the test projects share: a fresh PDM database, loaded once a test run, and SQL of the
-' tests' own, its values as parameters.
+' tests' own, its values as parameters, run by the PDM stand-in's database layer.
 Module Database
 
     Private ReadOnly Loaded As New Lazy(Of Boolean)(AddressOf LoadDatabase)
@@ -28,34 +27,12 @@ Module Database
 
     ' The rows of a query whose values are bound to @p0, @p1 ...
     Public Function Table(ByVal Sql As String, ByVal ParamArray Args() As Object) As DataTable
-        Using Conn As NpgsqlConnection = Connect(), Cmd As NpgsqlCommand = Command(Conn, Sql, Args)
-            Dim Result As New DataTable
-            Using Reader As NpgsqlDataReader = Cmd.ExecuteReader()
-                Result.Load(Reader)
-            End Using
-            Return Result
-        End Using
+        Return PdmDb.Table(Sql, Args)
     End Function
 
     ' Runs a statement with @p0, @p1 ... bound to Args; its first value, if any.
     Public Function Sql(ByVal Statement As String, ByVal ParamArray Args() As Object) As Object
-        Using Conn As NpgsqlConnection = Connect(), Cmd As NpgsqlCommand = Command(Conn, Statement, Args)
-            Return Cmd.ExecuteScalar()
-        End Using
-    End Function
-
-    Private Function Connect() As NpgsqlConnection
-        Dim Conn As New NpgsqlConnection(ConfigurationManager.AppSettings("PdmConnection"))
-        Conn.Open()
-        Return Conn
-    End Function
-
-    Private Function Command(ByVal Conn As NpgsqlConnection, ByVal Sql As String, ByVal Args() As Object) As NpgsqlCommand
-        Dim Cmd As New NpgsqlCommand(Sql, Conn)
-        For i As Integer = 0 To Args.Length - 1
-            Cmd.Parameters.AddWithValue("p" & i, If(Args(i), DBNull.Value))
-        Next
-        Return Cmd
+        Return PdmDb.Scalar(Statement, Args)
     End Function
 
 End Module
