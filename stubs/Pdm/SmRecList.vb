@@ -6,7 +6,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
         Friend ReadOnly Names As New List(Of String)
         Friend ReadOnly Values As New List(Of Object)
 
-        Private Function IndexOf(ByVal Name As String) As Integer
+        Friend Function IndexOf(ByVal Name As String) As Integer
             Return Names.FindIndex(Function(N) String.Compare(N, Name, True) = 0)
         End Function
 
@@ -125,7 +125,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
         End Sub
 
         Public Function HeaderExists(ByVal Name As String) As Boolean
-            Return Record.Names.Exists(Function(N) String.Compare(N, Name, True) = 0)
+            Return Record.IndexOf(Name) >= 0
         End Function
 
         Public ReadOnly Property Count As Integer
