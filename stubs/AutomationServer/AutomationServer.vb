@@ -4,7 +4,7 @@
 Module AutomationServer
 
     Sub Main()
-        Dim IniFile As String = Path.Combine(Path.GetDirectoryName(Path.GetFullPath(Environment.GetCommandLineArgs()(0))), "AutomationServer.ini")
+        Dim IniFile As String = Path.Combine(Path.GetDirectoryName(Process.GetCurrentProcess().MainModule.FileName), "AutomationServer.ini")
         Do
             WriteLifeSign(IniFile)
             Threading.Thread.Sleep(10000)

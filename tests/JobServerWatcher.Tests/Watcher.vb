@@ -27,12 +27,13 @@ Module Watcher
         Return Dir
     End Function
 
-    ' The watcher runs under Mono; the job server stand-in is a native program of its own name.
+    ' The watcher runs under Mono; the job server stand-in is a native program of its own name. Both start
+    ' from another folder than their own, as the README's command does.
     Public Function Run(ByVal Dir As String, ByVal Exe As String, Optional ByVal Args As String = "") As Process
         Dim Info As New ProcessStartInfo(Path.Combine(Dir, Exe), Args)
         If Exe = "JobServerWatcher.exe" Then Info = New ProcessStartInfo("mono", Info.FileName & " " & Args)
         Info.UseShellExecute = False
-        Info.WorkingDirectory = Dir
+        Info.WorkingDirectory = Path.GetTempPath()
         Info.EnvironmentVariables("MONO_IOMAP") = "all"
         Return Process.Start(Info)
     End Function
