@@ -187,7 +187,7 @@ function fnSaveHead() {
   <asp:Label id="lblList" runat="server"></asp:Label>
   <tr>
     <td><input type="text" name="txtProcessNo" id="txtProcessNo" size="6"></td>
-    <td><select name="lstProcessFlow" id="lstProcessFlow"><option value="-1"></option></select></td>
+    <td><select name="lstProcessFlow" id="lstProcessFlow"><option value="-1"></option><% if (ProcessFlowName != null) for (int i = 0; i < ProcessFlowName.Length; i++) { %><option value="<%= ProcessFlowObjectId[i] %>"><%= ProcessFlowName[i] %></option><% } %></select></td>
     <td><input type="text" name="txtProcessName" id="txtProcessName"></td>
     <td><input type="text" name="txtFacilities" id="txtFacilities"></td>
     <td><input type="text" name="txtElementNo" id="txtElementNo" size="4"></td>

@@ -201,11 +201,11 @@ function fnSaveHead() {
     <td>&nbsp;</td>
     <td>&nbsp;</td>
     <td><input type="text" name="txtFunction" id="txtFunction"></td>
-    <td><select name="lstFailureMode" id="lstFailureMode"><option value=""></option></select></td>
-    <td><select name="lstFailureEffect" id="lstFailureEffect"><option value=""></option></select></td>
+    <td><select name="lstFailureMode" id="lstFailureMode"><option value=""></option><% if (TextFailureMode != null) for (int i = 0; i < TextFailureMode.Length; i++) { %><option value="<%= ValueFailureMode[i] %>"><%= TextFailureMode[i] %></option><% } %></select></td>
+    <td><select name="lstFailureEffect" id="lstFailureEffect"><option value=""></option><% if (TextFailureEffect != null) for (int i = 0; i < TextFailureEffect.Length; i++) { %><option value="<%= ValueFailureEffect[i] %>"><%= TextFailureEffect[i] %></option><% } %></select></td>
     <td><select name="lstSev" id="lstSev"><option value=""></option><option value="1">1</option><option value="2">2</option><option value="3">3</option><option value="4">4</option><option value="5">5</option><option value="6">6</option><option value="7">7</option><option value="8">8</option><option value="9">9</option><option value="10">10</option></select></td>
     <td><input type="text" name="txtClass" id="txtClass" size="4"></td>
-    <td><select name="lstFailureCause" id="lstFailureCause"><option value=""></option></select></td>
+    <td><select name="lstFailureCause" id="lstFailureCause"><option value=""></option><% if (TextFailureCause != null) for (int i = 0; i < TextFailureCause.Length; i++) { %><option value="<%= ValueFailureCause[i] %>"><%= TextFailureCause[i] %></option><% } %></select></td>
     <td><select name="lstOccur" id="lstOccur"><option value=""></option><option value="1">1</option><option value="2">2</option><option value="3">3</option><option value="4">4</option><option value="5">5</option><option value="6">6</option><option value="7">7</option><option value="8">8</option><option value="9">9</option><option value="10">10</option></select></td>
     <td><input type="text" name="txtCurrentControls" id="txtCurrentControls"></td>
     <td><input type="text" name="txtCurrentControls2" id="txtCurrentControls2"></td>

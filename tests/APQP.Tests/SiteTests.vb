@@ -45,6 +45,12 @@ Public Class SiteTests
         Assert.Contains(" : 1008", [Get](Page))
     End Sub
 
+    ' ControlPlan fills its process flow list before the check: the markup renders it after the blank option.
+    <Fact>
+    Public Sub TheControlPlanOffersTheProcessFlowsOfTheData()
+        Assert.Contains("<option value=""-1""></option><option value=""311"">Operation</option><option value=""312"">Inspection</option>", [Get]("ControlPlan.aspx?cid=201&oid=601"))
+    End Sub
+
     <Fact>
     Public Sub ThePagesThatCheckNoLicenceAnswer()
         Assert.Equal("", [Get]("FMEAChartData.aspx"))
