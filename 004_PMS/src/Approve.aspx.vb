@@ -146,7 +146,7 @@ Public Class Approve
                                 '設定 LC
                                 Dim SmSessionUtil As SmUtil.SmSessionUtil = SmSession.Services("SmUtil.SmSessionUtil")
                                 Dim recCheckIn As SmRecList.SmRecord = CreateObject("SmRecList.SmRecord")
-                                recCheckIn.AddHeader("CHECKININ_MODE", 2, SmRecList.SmDataTypesEnum.smINT16)
+                                recCheckIn.AddHeader("CHECKININ_MODE", 2, SmRecList.SmDataTypesEnum.SM_DT_SMALLINT)
                                 recCheckIn.ValueAsSmallInt("CHECKININ_MODE") = 1
 
                                 Dim x As Integer

@@ -269,7 +269,7 @@ Public Class AssignEngineer
         iPURelClassId = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).ClassId
 
         sqlSearch = SmSession.ObjectStore.NewSimpleQuery
-        sqlSearch.RunQueryMode = RunQueryModeEnum.qmSQL
+        sqlSearch.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         sClassTable = SmSession.MetaInfo.SmClassByName( _
                                 PMSModule.GetRealName(SmSession, _
@@ -277,12 +277,12 @@ Public Class AssignEngineer
 
         '°æ¿ì¿¡µû¶ó objectidÂ lastnameÂ firstnameÂ Å×ÀÌºíÀÇÀ§Ä¡°¡´Ù¸£´Ù.
 
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbMSSQL Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             ' The 'L' prefix is cut off again by Substring(1) when the rows are read, so the query
             ' and the reader must change together. The concatenation operator differs between SQL
             ' Server (+) and Oracle (||).
             strSql = "select b.object_id, 'L' + b.login as login,b.first_name, b.last_name, b.user_title, b.user_division"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             strSql = "select b.object_id, 'L' || b.login as login, b.first_name, b.last_name, b.user_title, b.user_division"
         End If
 
@@ -342,14 +342,14 @@ Public Class AssignEngineer
         Dim sqlSearchOperator As ISmSimpleQuery
 
         sqlSearchOperator = SmSession.ObjectStore.NewSimpleQuery
-        sqlSearchOperator.RunQueryMode = RunQueryModeEnum.qmSQL
+        sqlSearchOperator.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.dbMSSQL Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             strSql = "select a.cn_reluser_id, 'L' + b.login login ,b.first_name, b.last_name, b.user_title, b.user_division, a.cn_prate, a.cn_delegate"
             strSql = strSql & " from pms_taskuser a, users b"
             strSql = strSql & " where cn_task_id = " & SmObject.ObjectId
             strSql = strSql & " and a.cn_reluser_id = b.object_id"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.dbOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             strSql = "select a.cn_reluser_id, 'L' || b.login login , b.first_name, b.last_name, b.user_title, b.user_division, a.cn_prate, a.cn_delegate"
             strSql = strSql & " from pms_taskuser a, users b"
             strSql = strSql & " where cn_task_id = " & SmObject.ObjectId

@@ -136,7 +136,7 @@ Public Class BuildDocDefaultStructure
 
                 nProjectClassID = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PRJ_FOLDER_CLASS")).ClassId
                 SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-                SmSimpleQuery.RunQueryMode = RunQueryModeEnum.RunQueryAllLevels
+                SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                 ' Only project-group folders are listed. "order by 2" sorts them by the name
                 ' column.
                 sSql = "select " & GetRealName(SmSession, "PRJ_CODE") & ", " & GetRealName(SmSession, "PRJ_NAME") & " from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
@@ -188,7 +188,7 @@ Public Class BuildDocDefaultStructure
                     ' Single quotes are doubled so the code can sit inside the SQL string literal.
                     sSql = sSql & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(sTempC(0)), "'", "''") & "'"
                     SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-                    SmSimpleQuery.RunQueryMode = RunQueryModeEnum.RunQueryAllLevels
+                    SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     SmSimpleQuery.SelectStatement = sSql
                     SmSimpleQuery.Run()
 
@@ -278,7 +278,7 @@ Public Class BuildDocDefaultStructure
                     sSql = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                     sSql = sSql & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(sTempC(1)), "'", "''") & "'"
                     SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-                    SmSimpleQuery.RunQueryMode = RunQueryModeEnum.RunQueryAllLevels
+                    SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     SmSimpleQuery.SelectStatement = sSql
                     SmSimpleQuery.Run()
 

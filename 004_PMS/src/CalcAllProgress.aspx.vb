@@ -65,7 +65,7 @@ Public Class CalcAllProgress
             End If
 
             Dim sqlQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-            sqlQuery.RunQueryMode = RunQueryModeEnum.qmDirectFromDatabase
+            sqlQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
             'Retrieve reference to project object.
             Dim lngProjectScheduleObjectId As Long
@@ -114,15 +114,15 @@ Public Class CalcAllProgress
         'Analizes content of table 'pms_expand' and copies its content to 'pmstree' table.
 
         sqlQuery = SmSession.ObjectStore.NewSimpleQuery
-        sqlQuery.RunQueryMode = RunQueryModeEnum.qmDirectFromDatabase
+        sqlQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sqlQuery2 = SmSession.ObjectStore.NewSimpleQuery
-        sqlQuery2.RunQueryMode = RunQueryModeEnum.qmDirectFromDatabase
+        sqlQuery2.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
-        If SmSession.Database.DatabaseType = DatabaseTypes.dbtSqlServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             sSelect = "exec get_expand_pms " & ProjectSchedule.ObjectId & ","
             sSelect = sSelect & CType(SmSession.UserMetaInfo, ISmUserMetaInfo).UserId & ","
             sSelect = sSelect & "'" & Replace(SmSession.SessionName, "'", "''") & "'"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypes.dbtOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             sSelect = "call get_expand_pms (" & ProjectSchedule.ObjectId & ","
             sSelect = sSelect & CType(SmSession.UserMetaInfo, ISmUserMetaInfo).UserId & ","
             sSelect = sSelect & "'" & Replace(SmSession.SessionName, "'", "''") & "')"
@@ -133,9 +133,9 @@ Public Class CalcAllProgress
 
         'Performs query to get values from the content of table 'pms_expand'. 
         sSelect = "select a.son_object_id, c.class_id, a.par_object_id, b.class_id as par_class_id"
-        If SmSession.Database.DatabaseType = DatabaseTypes.dbtSqlServer Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             sSelect = sSelect & " from (select ilevel as lvl, par_object_id, son_object_id from pms_expand"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypes.dbtOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             sSelect = sSelect & " from (select ilevel as lvl, par_object_id, son_object_id from pms_expand"
         End If
         sSelect = sSelect & " where  current_id = " & CType(SmSession.UserMetaInfo, ISmUserMetaInfo).UserId
@@ -186,7 +186,7 @@ Public Class CalcAllProgress
         Dim intScheduleClassId As Integer
         intScheduleClassId = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "Schedule")).ClassId
         Dim sqlQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        sqlQuery.RunQueryMode = RunQueryModeEnum.qmDirectFromDatabase
+        sqlQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sSelect = "select object_id1 from " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).TableName & " where "
         sSelect = sSelect & " (class_id1 = " & intScheduleClassId & " and object_id2 = " & ProjectObject.ObjectId & ")"
         sSelect = sSelect & " or (class_id2 = " & intScheduleClassId & " and object_id1 = " & ProjectObject.ObjectId & ")"

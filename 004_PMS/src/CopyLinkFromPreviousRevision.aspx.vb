@@ -67,7 +67,7 @@ Partial Public Class CopyLinkFromPreviousRevision
             If Not CheckAuthorization(SmSession, ScheduleObject, 2) Then Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
 
             qry = SmSession.ObjectStore.NewSimpleQuery()
-            qry.RunQueryMode = RunQueryModeEnum.smRunSimpleQuery
+            qry.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
             ' The page goes on only if the schedule has at least one child in pms_tree. Otherwise
             ' it alerts and closes the window.
             txt = "select son_object_id from pms_tree where par_object_id =" & CType(ScheduleObject.Data.Value("OBJECT_ID"), String)
@@ -111,10 +111,10 @@ Partial Public Class CopyLinkFromPreviousRevision
         Dim AllRevision As ISmObjects
 
         Dim qry As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        qry.RunQueryMode = RunQueryModeEnum.smRunSimpleQuery
+        qry.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         Dim qryCheck As ISmSimpleQuery
         Dim qryInsert As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        qryInsert.RunQueryMode = RunQueryModeEnum.smRunSimpleQuery
+        qryInsert.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         ' The state is checked by lookup name, so it must read exactly "Checked In" or "Checked
         ' Out".
@@ -138,11 +138,11 @@ Partial Public Class CopyLinkFromPreviousRevision
         End If
         ' get_expand_pms loads the tree under the given object into pms_expand for this user and
         ' session. MSSQL calls it with exec, DB2 with call and parentheses.
-        If SmSession.Database.DatabaseType = DatabaseTypeEnum.smDbTypeMSSQL Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             sql = "exec get_expand_pms " & CType(PreRevision.ObjectId, String) & ","
             sql = sql & CType(SmSession.UserMetaInfo.UserId, String) & ","
             sql = sql & "'" & SqlText(SmSession.SessionName) & "'"
-        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.smDbTypeDB2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeDB2 Then
             sql = "call get_expand_pms (" & CType(PreRevision.ObjectId, String) & ","
             sql = sql & CType(SmSession.UserMetaInfo.UserId, String) & ","
             sql = sql & "'" & SqlText(SmSession.SessionName) & "')"
@@ -170,14 +170,14 @@ Partial Public Class CopyLinkFromPreviousRevision
             ' below would also match tasks of the old revision.
             sql = "delete from pms_expand where session_name = '" & SqlText(SmSession.SessionName) & "'"
             sql = sql & " and current_id = " & CType(SmSession.UserMetaInfo.UserId, String)
-            If SmSession.DatabaseConnection.ExecSQL3(sql) = DatabaseOperationResultEnum.smDb_OperationOK Then
+            If SmSession.DatabaseConnection.ExecSQL3(sql) = DatabaseOperationResultEnum.SmOperationSuccess Then
                 SmSession.DatabaseConnection.TransactionCommit()
             End If
-            If SmSession.Database.DatabaseType = DatabaseTypeEnum.smDbTypeMSSQL Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 sql = "exec get_expand_pms " & CType(ScheduleObject.ObjectId, String) & ","
                 sql = sql & CType(SmSession.UserMetaInfo.UserId, String) & ","
                 sql = sql & "'" & SqlText(SmSession.SessionName) & "'"
-            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.smDbTypeDB2 Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeDB2 Then
                 sql = "call get_expand_pms (" & CType(ScheduleObject.ObjectId, String) & ","
                 sql = sql & CType(SmSession.UserMetaInfo.UserId, String) & ","
                 sql = sql & "'" & SqlText(SmSession.SessionName) & "')"
@@ -185,7 +185,7 @@ Partial Public Class CopyLinkFromPreviousRevision
             DbResult = CType(SmSession.DatabaseConnection.ExecSQL3(sql), DatabaseOperationResultEnum)
             SmSession.DatabaseConnection.TransactionCommit()
             qryCheck = SmSession.ObjectStore.NewSimpleQuery
-            qryCheck.RunQueryMode = RunQueryModeEnum.smRunSimpleQuery
+            qryCheck.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
             ' One check query runs per link, reusing qryCheck, which is cleared after each insert.
             For i = 0 To qry.QueryResult.RecordCount - 1
                 sql = "select object_id from pms_expand a, " & SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_CLASS")).TableName & " b"
@@ -226,7 +226,7 @@ Partial Public Class CopyLinkFromPreviousRevision
         SmSession.DatabaseConnection.TransactionCommit()
         sql = "delete from pms_expand where session_name = '" & SqlText(SmSession.SessionName) & "'"
         sql = sql & " and current_id = " & CType(SmSession.UserMetaInfo.UserId, String)
-        If SmSession.DatabaseConnection.ExecSQL3(sql) = DatabaseOperationResultEnum.smDb_OperationOK Then
+        If SmSession.DatabaseConnection.ExecSQL3(sql) = DatabaseOperationResultEnum.SmOperationSuccess Then
             SmSession.DatabaseConnection.TransactionCommit()
         End If
         qry.QueryResult.Clear()

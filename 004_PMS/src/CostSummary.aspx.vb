@@ -128,11 +128,11 @@ Public Class CostSummary
                 ' The procedure fills pms_expand for this user id and session name, and the select
                 ' below reads only rows with that same pair, so both must use the same keys. For a
                 ' database other than SQL Server or Oracle, strQuery stays empty.
-                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.sdtMSSQLServer Then
+                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                     strQuery = "exec get_expand_pms " & CStr(Me.ProjectSchedule.ObjectId) & ","
                     strQuery = strQuery & CStr(SmSession.UserMetaInfo.UserId) & ","
                     strQuery = strQuery & "'" & SmSession.SessionName & "'"
-                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.sdtOracle Then
+                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
                     strQuery = "call get_expand_pms (" & CStr(Me.ProjectSchedule.ObjectId) & ","
                     strQuery = strQuery & CStr(SmSession.UserMetaInfo.UserId) & ","
                     strQuery = strQuery & "'" & SmSession.SessionName & "')"
@@ -142,7 +142,7 @@ Public Class CostSummary
                 SmSession.DatabaseConnection.TransactionCommit()
 
                 strQuery = ""
-                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.sdtMSSQLServer Then
+                If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                     strQuery = strQuery + " select pms.depth, "
                     strQuery = strQuery + " pms.cn_wbs_code, "
                     strQuery = strQuery + " pms.class_id, "
@@ -178,7 +178,7 @@ Public Class CostSummary
                     ' Rows come out in WBS code order, and that is the order they are numbered and
                     ' shown in.
                     strQuery = strQuery + " order by pms.cn_wbs_code"
-                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.sdtOracle Then
+                ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
                     strQuery = strQuery + " select pms.depth,"
                     strQuery = strQuery + " pms.cn_wbs_code,"
                     strQuery = strQuery + " pms.class_id,"
@@ -213,7 +213,7 @@ Public Class CostSummary
                     strQuery = strQuery + " order by pms.cn_wbs_code"
                 End If
 
-                simpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmFirst10Minute
+                simpleQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
                 simpleQuery.SelectStatement = strQuery
                 simpleQuery.Run()
 

@@ -98,7 +98,7 @@ Public Class DelParticipant
             nRelClassId = CInt(SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_PRJ_REL")).ClassId)
 
             Dim TaskQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-            TaskQuery.RunQueryMode = RunQueryModeEnum.rqmQueryAsApplic
+            TaskQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
             sSql = sSql & "select" & _
                 " a.cn_task_id" & _
                 " as son_task_id" & _
@@ -166,13 +166,13 @@ Public Class DelParticipant
             Dim sSql As String = ""
             Dim SmBehavior As ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone()
             SmBehavior.CheckAuthorization = False
-            SmBehavior.ConfirmOperations = ConfirmOperationEnum.smcoDontConfirm
+            SmBehavior.ConfirmOperations = ConfirmOperationEnum.coConfirmNone
             SmBehavior.InvokeScripts = False
 
             Dim nRelClassId As Integer = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
 
             Dim TaskQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
-            TaskQuery.RunQueryMode = RunQueryModeEnum.rqmQueryAsApplic
+            TaskQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
             sSql = sSql & "select" & _
                 " a.cn_task_id" & _
                 " as OBJECT_ID"
@@ -205,7 +205,7 @@ Public Class DelParticipant
 
 
                 Dim nRes As Integer = SmSession.DatabaseConnection.ExecSQL3(sSql)
-                If nRes = DatabaseOperationResultEnum.dorSuccess Then
+                If nRes = DatabaseOperationResultEnum.SmOperationSuccess Then
                     SmSession.DatabaseConnection.TransactionCommit()
                 End If
             Next

@@ -112,7 +112,7 @@ Public Class DocTree
                 Dim Stateclass As New Collection
 
                 SSq.SelectStatement = SelectStatement
-                SSq.RunQueryMode = RunQueryModeEnum.RunAllMode
+                SSq.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                 SSq.Run()
 
                 For Si As Integer = 0 To SSq.QueryResult.RecordCount - 1
@@ -170,7 +170,7 @@ Public Class DocTree
                     Zo = Zo & " And a.STATE = c.OBJECT_ID(+)"
                 End If
                 SmSimpleQuery.SelectStatement = Zo
-                SmSimpleQuery.RunQueryMode = RunQueryModeEnum.RunAllMode
+                SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                 Try
                     SmSimpleQuery.Run()
                 Catch ex As Exception

@@ -315,7 +315,7 @@ Public Class GanttBar2
         sql = sql & " ORDER BY b.CN_WBS_CODE"
 
         sResultSession.SelectStatement = sql
-        sResultSession.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.Query_RunFieldsDefSimple
+        sResultSession.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         sResultSession.Run()
         Sons = SmSession.ObjectStore.ObjectsFromData(sResultSession.QueryResult, True)
 
@@ -343,7 +343,7 @@ Public Class GanttBar2
 
         sResultSessionSQL = "Select u.login, u.FIRST_NAME, u.LAST_NAME from users u, pms_taskuser tu where TU.CN_RELUSER_ID = U.OBJECT_ID AND TU.CN_TASK_ID=" & ProjectSchedule.ObjectId
         sResultSession.SelectStatement = sResultSessionSQL
-        sResultSession.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.Query_RunFieldsDefSimple
+        sResultSession.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         sResultSession.Run()
 
         ' CN_PROGRESS

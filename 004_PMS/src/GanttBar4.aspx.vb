@@ -209,12 +209,12 @@ Public Class GanttBar4
         Dim ExecuteExpandSql As Integer
         Dim SafeSessionName As String = Replace(SmSession.SessionName, "'", "''")
 
-        If SmSession.Database.DatabaseType = SmDatabaseType.smDatabaseMSSQL Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             ExpandSql = "exec get_expand_pms " + CType(ProjectSchedule.ObjectId, String) + ","
             ExpandSql = ExpandSql + CType(SmSession.UserMetaInfo.UserId, String) & ","
             ExpandSql = ExpandSql & "'" & SafeSessionName & "'"
         Else
-            If SmSession.Database.DatabaseType = SmDatabaseType.smDatabaseOra Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                 ExpandSql = "call get_expand_pms (" + CType(ProjectSchedule.ObjectId, String) + ","
                 ExpandSql = ExpandSql + CType(SmSession.UserMetaInfo.UserId, String) & ","
                 ExpandSql = ExpandSql & "'" & SafeSessionName & "')"
@@ -225,7 +225,7 @@ Public Class GanttBar4
         SmSession.DatabaseConnection.TransactionCommit()
 
         ExpandSql = ""
-        If SmSession.Database.DatabaseType = SmDatabaseType.smDatabaseMSSQL Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             ExpandSql = ExpandSql & " select pms.cn_progress, "
             ExpandSql = ExpandSql & " pms.depth, "
             ExpandSql = ExpandSql & " pms.cn_wbs_code, "
@@ -257,7 +257,7 @@ Public Class GanttBar4
             ExpandSql = ExpandSql + SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).TableName + " task on pms.object_id = task.object_id"
             ExpandSql = ExpandSql & " order by pms.cn_wbs_code"
         Else
-            If SmSession.Database.DatabaseType = SmDatabaseType.smDatabaseOra Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                 ExpandSql = ExpandSql & " select pms.cn_progress, "
                 ExpandSql = ExpandSql & " pms.depth,"
                 ExpandSql = ExpandSql & " pms.cn_wbs_code,"
@@ -291,7 +291,7 @@ Public Class GanttBar4
             End If
         End If
 
-        SmQuery1.RunQueryMode = RunQueryModeEnum.rmLimitRecords
+        SmQuery1.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         SmQuery1.SelectStatement = ExpandSql
         SmQuery1.Run()
         RsChildTask = SmQuery1.QueryResult

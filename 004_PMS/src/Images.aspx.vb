@@ -153,7 +153,7 @@ Partial Public Class Images
         Query = Query & " Where b.object_id = a.son_object_id And par_object_id = " & TaskNode.ObjectId
         Query = Query & " order by b.cn_wbs_code "
         sqlQuery1.SelectStatement = Query
-        sqlQuery1.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmManual
+        sqlQuery1.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         sqlQuery1.Run()
         objs = SmSession.ObjectStore.ObjectsFromData(sqlQuery1.QueryResult, True)
         For i = 0 To objs.Count - 1
@@ -407,7 +407,7 @@ Partial Public Class Images
         Query = Query & " order by b.cn_wbs_code "
         sqlQuery1 = SmSession.ObjectStore.NewSimpleQuery
         sqlQuery1.SelectStatement = Query
-        sqlQuery1.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.rqmManual
+        sqlQuery1.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         sqlQuery1.Run()
         objs = SmSession.ObjectStore.ObjectsFromData(sqlQuery1.QueryResult, True)
         ' TaskIteration is shared with DrawGantt, so row numbering continues from whatever value

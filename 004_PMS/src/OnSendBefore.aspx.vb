@@ -147,7 +147,7 @@ Public Class OnSendBefore
                                 NodeName = NodeName & " ((DOC.OBJECT_ID = PC.OBJECT_ID1 AND PC.OBJECT_ID2 = " & taskobj2.ObjectId & " AND PC.CLASS_ID1 = DOC.CLASS_ID ) OR "
                                 NodeName = NodeName & " (DOC.OBJECT_ID = PC.OBJECT_ID2 AND PC.OBJECT_ID1 = " & taskobj2.ObjectId & " AND PC.CLASS_ID2 = DOC.CLASS_ID ))"
                                 MyNewSimpleQuery.SelectStatement = NodeName
-                                MyNewSimpleQuery.RunQueryMode = RunQueryModeEnum.RunQueryDbExecute
+                                MyNewSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                                 MyNewSimpleQuery.Run()
 
                                 If MyNewSimpleQuery.QueryResult.RecordCount > 0 Then

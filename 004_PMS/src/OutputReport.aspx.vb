@@ -307,7 +307,7 @@ Public Class OutputReport
             p_StrSelect = p_StrSelect & SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).TableName & " itask" & " where pms.object_id = itask.object_id(+)"
             p_StrSelect = p_StrSelect + " order by pms.cn_wbs_code"
         End If
-        SmQuery.RunQueryMode = RunQueryModeEnum.SM_QUERY_V2
+        SmQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         SmQuery.SelectStatement = p_StrSelect
         SmQuery.Run()
@@ -440,7 +440,7 @@ Public Class OutputReport
         Dim strOwner As String = ""
         Dim SmQuery As ISmSimpleQuery
         SmQuery = SmSession.ObjectStore.NewSimpleQuery
-        SmQuery.RunQueryMode = RunQueryModeEnum.SM_QUERY_V2
+        SmQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         If SmSession.Database.DatabaseType = 4 Then
             'SQLServer
             StrSelect = "select b.first_name, b.last_name"
@@ -498,7 +498,7 @@ Public Class OutputReport
         strSelect = strSelect & " OR (d.OBJECT_ID = dp.OBJECT_ID2 AND dp.OBJECT_ID1 = " & TaskObjectID & " AND dp.CLASS_ID1 = " & TaskClassId & "))"
 
         SmQuery.SelectStatement = strSelect
-        SmQuery.RunQueryMode = RunQueryModeEnum.SM_QUERY_V2
+        SmQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         SmQuery.Run()
         For i As Integer = 0 To SmQuery.QueryResult.RecordCount - 1
             Dim dr As DataRow = dtOutput.NewRow

@@ -118,7 +118,7 @@ Public Class WBSOrderChange
 #Region "- Get List -"
     Private Sub GetList()
         SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        SimpleQuery.RunQueryMode = RunQueryModeEnum.smRunQueryNoAuth
+        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         SimpleQuery.SelectStatement = " SELECT A.OBJECT_ID, A.CLASS_ID FROM TN_PMS A, PMS_TREE B " & _
                                       " WHERE B.PAR_OBJECT_ID = " & SmObject.Data.ValueAsString("OBJECT_ID") & _
                                       " AND A.OBJECT_ID = B.SON_OBJECT_ID " & _
@@ -176,7 +176,7 @@ Public Class WBSOrderChange
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnSave.Click
         Try
             Dim objBehavior As ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-            objBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.smConfirmSilent
+            objBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmNone
             objBehavior.InvokeScripts = False
 
             Dim ClassIDsArray() As String = Request.Form("ClassIds").Split(","c)
@@ -246,7 +246,7 @@ Public Class WBSOrderChange
 
     Private Sub RegenerateWbsCode(ByVal SmObj As ISmObject)
         Dim objBehavior As ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        objBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.smConfirmSilent
+        objBehavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmNone
         objBehavior.InvokeScripts = False
 
         Dim Children As ISmObjects
@@ -257,7 +257,7 @@ Public Class WBSOrderChange
         Dim SonWbsCode As String
         Dim ParentWbsCode As String = SmObj.Data.ValueAsString("CN_WBS_CODE")
         ChildQuery = SmSession.ObjectStore.NewSimpleQuery
-        ChildQuery.RunQueryMode = RunQueryModeEnum.smRunQueryNoAuth
+        ChildQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         ChildQuery.SelectStatement = "SELECT A.OBJECT_ID, A.CLASS_ID FROM TN_PMS A, PMS_TREE B " & _
                                      " WHERE B.PAR_OBJECT_ID = " & SmObj.Data.ValueAsString("OBJECT_ID") & _
                                      " AND A.OBJECT_ID = B.SON_OBJECT_ID " & _

@@ -126,7 +126,7 @@ Public Class ProjectBasicInfo
 
                 oSRL = .ObjectStore.NewSimpleQuery
 
-                If .Database.DatabaseType = DatabaseTypeEnum.smSQLServer Then
+                If .Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                     ' The column aliases set here must match the names read by ValueAsString
                     ' below, because GetRealName decides the underlying column names.
                     strSql = "SELECT p." & GetRealName(SmSession, "PRJ_ID") & " prj_id, "
@@ -139,7 +139,7 @@ Public Class ProjectBasicInfo
                     ' row; the dates then come back empty.
                     strSql += "FROM " & oClassId & " p LEFT OUTER JOIN " & oViewClassId & " pu ON p.OBJECT_ID = pu.OBJECT_ID "
                     strSql += "WHERE p.CLASS_ID = " & cid & " AND p.OBJECT_ID = " & oid
-                ElseIf .Database.DatabaseType = DatabaseTypeEnum.smOracle Then
+                ElseIf .Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                     strSql = "SELECT p." & GetRealName(SmSession, "PRJ_ID") & " prj_id, "
                     strSql &= "p." & GetRealName(SmSession, "PRJ_CODE") & " prj_code, "
                     strSql &= "p." & GetRealName(SmSession, "PRJ_NAME") & " prj_name, "
@@ -153,7 +153,7 @@ Public Class ProjectBasicInfo
                 End If
 
                 oSRL.SelectStatement = strSql
-                oSRL.RunQueryMode = RunQueryModeEnum.smSQLExecute
+                oSRL.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
                 oSRL.Run()
 

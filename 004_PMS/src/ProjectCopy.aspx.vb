@@ -86,7 +86,7 @@ Partial Class ProjectCopy
                 classid1 = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PRJ_FOLDER_CLASS")).ClassId
                 Dim query As ISmSimpleQuery
                 query = SmSession.ObjectStore.NewSimpleQuery
-                query.RunQueryMode = RunQueryModeEnum.smQueryDbOnlyMode
+                query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                 ' Runs on the database only; "order by 2" sorts the groups by name.
                 strSql = "select " & GetRealName(SmSession, "PRJ_CODE") & ", " & GetRealName(SmSession, "PRJ_NAME") & " from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                 strSql &= " where class_id = " & classid1
@@ -134,7 +134,7 @@ Partial Class ProjectCopy
                     Dim ProjectObject As ISmObject
 
                     query = SmSession.ObjectStore.NewSimpleQuery
-                    query.RunQueryMode = RunQueryModeEnum.smQueryDbOnlyMode
+                    query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     query.SelectStatement = rstCollection
                     query.Run()
                     cboSourceProject.Items.Clear()
@@ -226,7 +226,7 @@ Partial Class ProjectCopy
                     rstCollection = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
                     rstCollection = rstCollection & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(ProjectID(1)), "'", "''") & "'"
                     q1 = SmSession.ObjectStore.NewSimpleQuery
-                    q1.RunQueryMode = RunQueryModeEnum.smQueryDbOnlyMode
+                    q1.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     q1.SelectStatement = rstCollection
                     q1.Run()
                     If q1.QueryResult.RecordCount > 0 Then

@@ -207,7 +207,7 @@ Public Class ProjectList
         End If
 
         objQueryprj.SelectStatement = (strsqlstring)
-        objQueryprj.RunQueryMode = RunQueryModeEnum.rqmOnLine
+        objQueryprj.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         objQueryprj.Run()
         RecordNumber = objQueryprj.QueryResult.RecordCount
 
@@ -237,7 +237,7 @@ Public Class ProjectList
                         strsqlstring += " and (S." & PMSModule.GetRealName(SmSession, "DivisionName") & " = " & dependson.ToString & " OR S." & PMSModule.GetRealName(SmSession, "DivisionName") & " < 0 ) AND S.OBJECT_ID = b.OBJECT_ID"
                     End If
                     objQuery.SelectStatement = (strsqlstring)
-                    objQuery.RunQueryMode = RunQueryModeEnum.rqmOnLine
+                    objQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     Try
                         objQuery.Run()
                     Catch ex As System.Exception

@@ -104,7 +104,7 @@ Public Class ProjectStat
 
                     strSQL = "SELECT p.DESCRIPTION FROM TN_OEM_NAME p"
                     sqlQuery.SelectStatement = strSQL
-                    sqlQuery.RunQueryMode = RunQueryModeEnum.smQmSQL
+                    sqlQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     sqlQuery.Run()
 
                     ' "All" comes first. Find adds the OEM condition only when a different value
@@ -283,7 +283,7 @@ Public Class ProjectStat
         strSQL += "P." & PMSModule.GetRealName(SmSession, "PRJ_NAME")
 
         sqlQuerySearchProject.SelectStatement = strSQL
-        sqlQuerySearchProject.RunQueryMode = RunQueryModeEnum.smQmSQL
+        sqlQuerySearchProject.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         sqlQuerySearchProject.Run()
 
         Dim RecCount As Integer = sqlQuerySearchProject.QueryResult.RecordCount

@@ -69,7 +69,7 @@ Public Class RegenerateWBS
 
             Dim simpleQuery As SmApplic.ISmSimpleQuery
             simpleQuery = SmSession.ObjectStore.NewSimpleQuery
-            simpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.INDEPENDENT_OF_SESSION
+            simpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
 
             SmSql = "select son_object_id " &
                     "from pms_tree " &
@@ -107,17 +107,17 @@ Public Class RegenerateWBS
 
         Dim simpleQuery As SmApplic.ISmSimpleQuery
         simpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        simpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.INDEPENDENT_OF_SESSION
+        simpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
 
         Dim UpdateObjects As SmApplic.ISmObjects
 
         ' Only SQL Server and Oracle call syntaxes are built here.
-        If SmSession.Database.DatabaseType = SmApplic.SmDatabaseTypeEnum.SMDB_MSSQL Then
+        If SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             msg = "exec get_expand_pms " & curObj.Data.Value("OBJECT_ID") & ","
             msg = msg & SmSession.UserMetaInfo.UserId & ","
             ' Quotes in the session name are doubled so it stays one SQL string literal.
             msg = msg & "'" & Replace(SmSession.SessionName, "'", "''") & "'"
-        ElseIf SmSession.Database.DatabaseType = SmApplic.SmDatabaseTypeEnum.SMDB_ORACLE Then
+        ElseIf SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
             msg = "call get_expand_pms (" & curObj.Data.Value("OBJECT_ID") & ","
             msg = msg & SmSession.UserMetaInfo.UserId & ","
             msg = msg & "'" & Replace(SmSession.SessionName, "'", "''") & "')"
@@ -140,7 +140,7 @@ Public Class RegenerateWBS
             Exit Function
         End If
 
-        If SmSession.Database.DatabaseType = SmApplic.SmDatabaseTypeEnum.SMDB_MSSQL Then
+        If SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             msg = ""
             msg = "select ilevel lvl, son_class_id, son_object_id, cn_wbs_code"
             msg = msg & " from pms_expand a, tn_pms b"
@@ -155,7 +155,7 @@ Public Class RegenerateWBS
             ' renumbered. RegenerateChildWBS reads the parent code from tn_pms, so a different
             ' order would build children on stale parent codes.
             msg = msg & " order by lvl, cn_wbs_code"
-        ElseIf SmSession.Database.DatabaseType = SmApplic.SmDatabaseTypeEnum.SMDB_ORACLE Then
+        ElseIf SmSession.Database.DatabaseType = SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
             msg = ""
             msg = "select ilevel lvl, son_class_id, son_object_id, cn_wbs_code"
             msg = msg & " from pms_expand a, tn_pms b"
@@ -200,7 +200,7 @@ Public Class RegenerateWBS
         Dim msg As String = ""
         Dim simpleQuery As SmApplic.ISmSimpleQuery
         simpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        simpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.INDEPENDENT_OF_SESSION
+        simpleQuery.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
 
         Dim SonObject As SmApplic.ISmObject
         Dim updBehavior As SmApplic.ISmBehavior
@@ -208,7 +208,7 @@ Public Class RegenerateWBS
         ' default behavior. Permission was checked once on the schedule in Page_Load.
         updBehavior = SmSession.ObjectStore.DefaultBehavior.Clone()
         updBehavior.CheckAuthorization = False
-        updBehavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.CONFIRM_NONE
+        updBehavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.coConfirmNone
         updBehavior.InvokeScripts = False
         Dim index As String
         msg = ""

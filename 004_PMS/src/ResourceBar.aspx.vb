@@ -131,7 +131,7 @@ Public Class ResourceBar
             MySQL = MySQL & " order by b.cn_wbs_code "
 
             MySimpleQuery.SelectStatement = MySQL
-            MySimpleQuery.RunQueryMode = RunQueryModeEnum.rqmAutomatic
+            MySimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
             MySimpleQuery.Run()
 
 
@@ -252,7 +252,7 @@ Public Class ResourceBar
 
             NextBar = Nothing
             MyUserCN = SmSession.ObjectStore.NewSimpleQuery
-            MyUserCN.RunQueryMode = RunQueryModeEnum.rqmAutomatic
+            MyUserCN.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
 
             ' Class id of Users, used for the user side of the relation in the query below.

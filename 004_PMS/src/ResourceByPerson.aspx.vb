@@ -181,7 +181,7 @@ Public Class ResourceByPerson
 
         SMQry.SelectStatement = sql
 
-        SMQry.RunQueryMode = CInt(SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smRunQueryConvertToClient)
+        SMQry.RunQueryMode = CInt(SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct)
         SMQry.Run()
         If SMQry.QueryResult.RecordCount > 0 Then
 
@@ -373,7 +373,7 @@ Public Class ResourceByPerson
 
         SMQry.SelectStatement = sql
 
-        SMQry.RunQueryMode = CInt(SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smRunQueryConvertToClient)
+        SMQry.RunQueryMode = CInt(SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct)
         SMQry.Run()
 
         For i = 0 To SMQry.QueryResult.RecordCount - 1

@@ -236,7 +236,7 @@ Public Class RetrieveOutputs
 
         ' *** Query Object ***
         Dim DocDelivQuery As SmApplic.ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        If SmSession.Database.DatabaseType = SmDBTypeEnum.smDBTypeMSSQL Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             sSelectStatement = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & Selected.ID & ", dp.CN_WEIGHT, d.REVISION, d." & Selected.Name & ", s.TDM_NAME AS STATE"
             ' The outer join keeps documents that have no state; they still appear, with an
             ' empty State.
@@ -244,7 +244,7 @@ Public Class RetrieveOutputs
             sSelectStatement += recLinkClass & " dp"
             ' This always-true condition lets the shared criteria below start with AND.
             sSelectStatement &= " WHERE d.OBJECT_ID IS NOT NULL"
-        ElseIf SmSession.Database.DatabaseType = SmDBTypeEnum.smDBTypeOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             sSelectStatement = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & Selected.ID & ", dp.CN_WEIGHT, d.REVISION, d." & Selected.Name & ", s.TDM_NAME AS STATE"
             sSelectStatement += " FROM " & recClass & " d, " & sStateTable & " s, " & recLinkClass & " dp"
             ' (+) is Oracle's outer-join form of the LEFT OUTER JOIN used for MSSQL.
@@ -255,7 +255,7 @@ Public Class RetrieveOutputs
         sSelectStatement &= " AND ((d.OBJECT_ID = dp.OBJECT_ID1 AND dp.OBJECT_ID2 = " & TaskObjectId & " AND dp.CLASS_ID2 = " & TaskClassId & ")"
         sSelectStatement &= " OR (d.OBJECT_ID = dp.OBJECT_ID2 AND dp.OBJECT_ID1 = " & TaskObjectId & " AND dp.CLASS_ID1 = " & TaskClassId & "))"
         DocDelivQuery.SelectStatement = sSelectStatement
-        DocDelivQuery.RunQueryMode = SmApplic.RunQueryModeEnum.smRunByStaticSQL
+        DocDelivQuery.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         DocDelivQuery.Run()
 
         ' NumOfDocuments must always match dtDocuments.Rows.Count, because btnSave_Click
@@ -337,7 +337,7 @@ Public Class RetrieveOutputs
             ' Confirmations are accepted and scripts are not run. Write access was already
             ' checked in Page_Load.
             smBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-            smBehavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.smAcceptAll
+            smBehavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.SmConfirmOperationYesToAll
             smBehavior.CheckAuthorization = False
             smBehavior.InvokeScripts = False
 
@@ -368,7 +368,7 @@ Public Class RetrieveOutputs
 
             Dim AddDocDelivQuery As SmApplic.ISmSimpleQuery
             AddDocDelivQuery = SmSession.ObjectStore.NewSimpleQuery
-            AddDocDelivQuery.RunQueryMode = SmApplic.RunQueryModeEnum.smRunByStaticSQL
+            AddDocDelivQuery.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
 
             ' ADD CONNECTIONS
             If Value > 0 Then

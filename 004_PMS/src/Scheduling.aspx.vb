@@ -203,15 +203,15 @@ Public Class Scheduling
         parentObj = SmSession.ObjectStore.RetrieveObject(ClassID, ObjectID)
         If Not parentObj Is Nothing Then
             query = SmSession.ObjectStore.NewSimpleQuery
-            query.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qmRecord
-            query.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.smSelect
+            query.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
+            query.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.SmSlctOnlyAtts
 
             PMSModule.Remove_Temp_Record(SmSession)
 
-            If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dtMsSql Then
+            If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 sCmd = "exec get_expand_pms " & parentObj.ObjectId & ","
                 sCmd = sCmd & SmSession.UserMetaInfo.UserId & ", '" & SmSession.SessionName & "'"
-            ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dtOracle Then
+            ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
                 sCmd = "call get_expand_pms (" & parentObj.ObjectId & ","
                 sCmd = sCmd & SmSession.UserMetaInfo.UserId & ", '" & SmSession.SessionName & "')"
             End If
@@ -219,7 +219,7 @@ Public Class Scheduling
             ExecSQL3Result = SmSession.DatabaseConnection.ExecSQL3(sCmd)
             SmSession.DatabaseConnection.TransactionCommit()
 
-            If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dtMsSql Then
+            If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 sCmd = "select a.son_object_id, c.class_id, a.par_object_id,"
                 sCmd = sCmd & " a.lvl , c.cn_wbs_code + ': ' + c." & PMSModule.GetRealName(SmSession, "PMS_NAME") & " as " & PMSModule.GetRealName(SmSession, "PMS_NAME") & ","
                 sCmd = sCmd & " c.cn_term, cn_plan_start, cn_plan_end"
@@ -230,7 +230,7 @@ Public Class Scheduling
                 sCmd = sCmd & " ) a, tn_pms c"
                 sCmd = sCmd & " where a.son_object_id = c.object_id order by c.cn_wbs_code"
 
-            ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.dtOracle Then
+            ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
                 sCmd = "select a.son_object_id, c.class_id, a.par_object_id,"
                 sCmd = sCmd & " a.lvl , c.cn_wbs_code ||': '|| c." & PMSModule.GetRealName(SmSession, "PMS_NAME") & " as " & PMSModule.GetRealName(SmSession, "PMS_NAME") & ","
                 sCmd = sCmd & " c.cn_term, cn_plan_start, cn_plan_end"
@@ -243,7 +243,7 @@ Public Class Scheduling
             End If
 
             query.SelectStatement = sCmd
-            query.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.smSelect
+            query.SelectMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.SelectModeEnum.SmSlctOnlyAtts
             query.Run()
             iCount = query.QueryResult.RecordCount
 
@@ -380,7 +380,7 @@ Public Class Scheduling
             NameValue = Me.Request.Form
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
             Behavior.CheckAuthorization = False
-            Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.cofNever
+            Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmNone
             Behavior.InvokeScripts = False
             Behavior.ViewObjectAuthorization = SmarTeam.Std.Interop.SmarTeam.SmApplic.ViewObjectAuthorizationEnum.voaAccepted
 
@@ -450,7 +450,7 @@ Public Class Scheduling
 
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
             Behavior.CheckAuthorization = False
-            Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.cofNever
+            Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmNone
             Behavior.InvokeScripts = False
             Behavior.ViewObjectAuthorization = SmarTeam.Std.Interop.SmarTeam.SmApplic.ViewObjectAuthorizationEnum.voaAccepted
 
@@ -502,7 +502,7 @@ Public Class Scheduling
         For ii = 0 To iCount - 1
             sCmd = "delete from pms_prectask where cn_task_id = " & TargetObject.ObjectId
             sCmd = sCmd & " and cn_reltask_id = " & query1.QueryResult.ValueAsInteger("cn_reltask_id", ii)
-            If SmSession.DatabaseConnection.ExecSQL3(sCmd) = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum.doOK Then
+            If SmSession.DatabaseConnection.ExecSQL3(sCmd) = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum.SmOperationSuccess Then
                 SmSession.DatabaseConnection.TransactionCommit()
             End If
         Next
@@ -520,12 +520,12 @@ Public Class Scheduling
         Dim tableName As String
 
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.cofNever
+        Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmNone
         Behavior.CheckAuthorization = False
         Behavior.InvokeScripts = False
 
         query1 = SmSession.ObjectStore.NewSimpleQuery
-        query1.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qmRecord
+        query1.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         Dim classId As Integer = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).ClassId
         tableName = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName
 
@@ -565,7 +565,7 @@ Public Class Scheduling
         sTmpClassId = SmSession.MetaInfo.SmClassByName(sRelName).ClassId
 
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.cofNever
+        Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmNone
         Behavior.CheckAuthorization = False
         Behavior.InvokeScripts = False
 
@@ -576,7 +576,7 @@ Public Class Scheduling
         sCmd = sCmd & " OR (d.OBJECT_ID = dp.OBJECT_ID2 AND dp.OBJECT_ID1 = " & TargetObject.ObjectId & " AND dp.CLASS_ID1 = " & TargetObject.ClassId & "))"
 
         rsCheck.SelectStatement = sCmd
-        rsCheck.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qmRecord
+        rsCheck.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         rsCheck.Run()
         jj = rsCheck.QueryResult.RecordCount
         For ii = 0 To jj - 1
@@ -636,7 +636,7 @@ Public Class Scheduling
 
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
             Behavior.CheckAuthorization = False
-            Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.cofNever
+            Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmNone
             Behavior.InvokeScripts = False
             Behavior.ViewObjectAuthorization = SmarTeam.Std.Interop.SmarTeam.SmApplic.ViewObjectAuthorizationEnum.voaAccepted
 
@@ -699,7 +699,7 @@ Public Class Scheduling
 
     Private Sub lbnTest_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lbnTest.Click
         Dim Behavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.cofNever
+        Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmNone
         Behavior.InvokeScripts = False
         Dim sdata As System.Collections.Specialized.NameValueCollection = Request.Form
         oid = CInt(sdata.Get("ObjectId"))
@@ -726,7 +726,7 @@ Public Class Scheduling
 
     Private Sub RegenerateWbsCode(ByVal SmObj As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject)
         Dim Behavior As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
-        Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.cofNever
+        Behavior.ConfirmOperations = SmarTeam.Std.Interop.SmarTeam.SmApplic.ConfirmOperationEnum.coConfirmNone
         Behavior.InvokeScripts = False
 
         Dim parentObjects As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObjects
@@ -738,7 +738,7 @@ Public Class Scheduling
 
         Dim WBSCode As String = SmObj.Data.ValueAsString("CN_WBS_CODE")
         query = SmSession.ObjectStore.NewSimpleQuery
-        query.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.qmRecord
+        query.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
         query.SelectStatement = "SELECT A.OBJECT_ID, A.CLASS_ID FROM TN_PMS A, PMS_TREE B " & _
                                 " WHERE B.PAR_OBJECT_ID = " & SmObj.Data.ValueAsString("OBJECT_ID") & _
                                 " AND A.OBJECT_ID = B.SON_OBJECT_ID  ORDER BY A.CN_WBS_CODE"

@@ -357,7 +357,7 @@ Public Class SetParticipants
 
             If Not IsLoginUserAdmin(SmSession) Then
                 SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-                SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmQueryModeOptimized
+                SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                 strQuery = "select count(*) as counting from users a, user_group b, auth_groups c"
                 strQuery = strQuery & " where a.object_id = " & SmSession.UserMetaInfo.UserId
                 strQuery = strQuery & " and a.object_id = b.usr_object_id"
@@ -417,7 +417,7 @@ Public Class SetParticipants
         LinkTypeList = SmSession.ObjectStore.GetLookUpList(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).Attributes.ItemByName("CN_LINK_TYPE").ReferencedClassId, Short))
 
         SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmQueryModeOptimized
+        SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         UsrPrjRelClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "USR_PRJ_REL")).ClassId
         UsrPrjRel = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "USR_PRJ_REL")).TableName
@@ -537,7 +537,7 @@ Public Class SetParticipants
         PMS_PRJ_REL_ClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
         SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
 
-        SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmQueryModeOptimized
+        SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         SQLExpression += "select count(a.cn_task_id) as itm_cnt"
         SQLExpression += " from pms_taskuser a, tn_pms b, " & SmSession.MetaInfo.SmClassByName("Projects").TableName & " c"
@@ -644,7 +644,7 @@ Public Class SetParticipants
             Dim dftBhv As ISmBehavior
             dftBhv = SmSession.ObjectStore.DefaultBehavior.Clone
             dftBhv.CheckAuthorization = True
-            dftBhv.ConfirmOperations = ConfirmOperationEnum.SmConfirmNone
+            dftBhv.ConfirmOperations = ConfirmOperationEnum.coConfirmNone
             dftBhv.InvokeScripts = False
 
             Dim UsrProjRelAdded As Integer = 0
@@ -824,7 +824,7 @@ Public Class SetParticipants
 
         ScheduleClassId = SmSession.MetaInfo.SmClassByName("Schedule").ClassId
         SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmQueryModeOptimized
+        SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         strQuery = "select object_id2 as object_id from " & SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PMS_PRJ_REL")).TableName
         strQuery = strQuery & " where class_id1 = " & rProjectObject.ClassId
@@ -842,11 +842,11 @@ Public Class SetParticipants
         SmSimpleQuery.Run()
         If SmSimpleQuery.QueryResult.RecordCount > 0 Then
             For i = 0 To SmSimpleQuery.QueryResult.RecordCount - 1
-                If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDBTypeMSSQL Then
+                If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                     strQuery = "exec get_expand_pms " & CStr(SmSimpleQuery.QueryResult.Value("OBJECT_ID", i)) & ","
                     strQuery = strQuery & SmSession.UserMetaInfo.UserId & ","
                     strQuery = strQuery & "'" & SmSession.SessionName & "'"
-                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDBTypeOracle Then
+                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                     strQuery = "call get_expand_pms (" & CStr(SmSimpleQuery.QueryResult.Value("OBJECT_ID", i)) & ","
                     strQuery = strQuery & SmSession.UserMetaInfo.UserId & ", '" & SmSession.SessionName & "')"
                 End If
@@ -855,7 +855,7 @@ Public Class SetParticipants
                 SmSession.DatabaseConnection.TransactionCommit()
 
                 ' set the new PL to all expanded schedules
-                If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDBTypeMSSQL Then
+                If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                     strQuery = "update tn_pms set user_object_id = " & rObjectIdPL
                     strQuery = strQuery & " from (select son_object_id from pms_expand"
                     strQuery = strQuery & " where Session_name = '" & SmSession.SessionName & "'"
@@ -863,7 +863,7 @@ Public Class SetParticipants
                     strQuery = strQuery & " select " & CStr(SmSimpleQuery.QueryResult.Value("OBJECT_ID", i)) & " as son_object_id"
                     strQuery = strQuery & " ) x"
                     strQuery = strQuery & " where tn_pms.object_id = x.son_object_id"
-                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDBTypeOracle Then
+                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                     strQuery = "update tn_pms set user_object_id = " & rObjectIdPL
                     strQuery = strQuery & " where object_id in (select son_object_id from pms_expand" & " where Session_name = '" & SmSession.SessionName & "'"
                     strQuery = strQuery & " union all " & " select 120303 as son_object_id from dual)"
@@ -895,7 +895,7 @@ Public Class SetParticipants
 
         Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
         Behavior.CheckAuthorization = True
-        Behavior.ConfirmOperations = ConfirmOperationEnum.SmConfirmNone
+        Behavior.ConfirmOperations = ConfirmOperationEnum.coConfirmNone
         Behavior.InvokeScripts = False
 
         PrjUserRel = SmSession.ObjectStore.RetrieveGeneralLinks(CType(SmSession.MetaInfo.SmClassByName(GetClassName(SmSession, Classes.UsersProject)).ClassId, Integer), _

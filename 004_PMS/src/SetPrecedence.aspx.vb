@@ -248,7 +248,7 @@ Public Class SetPrecedence
                         sQuery = sQuery + CStr(SmObject.ObjectId) + ","
                         sQuery = sQuery + CStr(CLng(ObjectIds(i))) + ","
                         sQuery = sQuery + "'" + Replace(Trim(Relations(i)), "'", "''") + "')"
-                        If SmSession.DatabaseConnection.ExecSQL3(sQuery) = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum.SM_OP_SUCCESS Then
+                        If SmSession.DatabaseConnection.ExecSQL3(sQuery) = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum.SmOperationSuccess Then
                             SmSession.DatabaseConnection.TransactionCommit()
                             nProperCount += 1
                         End If
@@ -257,7 +257,7 @@ Public Class SetPrecedence
                         sQuery = "update pms_prectask set cn_relation = '" + Replace(Trim(Relations(i)), "'", "''") + "'"
                         sQuery = sQuery + " where cn_task_id = " + CStr(SmObject.ObjectId)
                         sQuery = sQuery + " and cn_reltask_id = " + CStr(CLng(ObjectIds(i)))
-                        If SmSession.DatabaseConnection.ExecSQL3(sQuery) = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum.SM_OP_SUCCESS Then
+                        If SmSession.DatabaseConnection.ExecSQL3(sQuery) = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum.SmOperationSuccess Then
                             SmSession.DatabaseConnection.TransactionCommit()
                             nProperCount += 1
                         End If
@@ -281,7 +281,7 @@ Public Class SetPrecedence
 
                         sQuery = "delete from pms_prectask where cn_task_id = " + CStr(SmObject.ObjectId)
                         sQuery = sQuery + " and cn_reltask_id = " + CStr(dtTask.Rows(k).Item("ObjectId"))
-                        If SmSession.DatabaseConnection.ExecSQL3(sQuery) = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum.SM_OP_SUCCESS Then
+                        If SmSession.DatabaseConnection.ExecSQL3(sQuery) = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseOperationResultEnum.SmOperationSuccess Then
                             SmSession.DatabaseConnection.TransactionCommit()
                             nProperCount += 1
                         End If
@@ -322,7 +322,7 @@ Public Class SetPrecedence
         Dim i
         Dim oQuery As ISmSimpleQuery
         oQuery = SmSession.ObjectStore.NewSimpleQuery
-        oQuery.RunQueryMode = RunQueryModeEnum.SmRunSimpleQuery
+        oQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         Dim strSQL
         strSQL = "select P.CN_PLAN_START, P.CN_PLAN_END, PT.CN_RELATION from PMS_PRECTASK PT, TN_PMS P WHERE P.OBJECT_ID = PT.CN_RELTASK_ID "
         strSQL = strSQL & " AND CN_TASK_ID = '" & CStr(SmObject.ObjectId) & "'"

@@ -151,7 +151,7 @@ Public Class SetWeight
                 DynamicSql = "update tn_pms set cn_weight = 100"
 
                 DynamicSql &= " where object_id = " & MySimpleQuery.QueryResult.ValueAsString("SON_OBJECT_ID", 0)
-                If SmSession.DatabaseConnection.ExecSQL3(DynamicSql) = DatabaseOperationResultEnum.DatabaseOperationSucceeded Then
+                If SmSession.DatabaseConnection.ExecSQL3(DynamicSql) = DatabaseOperationResultEnum.SmOperationSuccess Then
                     SmSession.DatabaseConnection.TransactionCommit()
                 End If
 
@@ -166,8 +166,8 @@ Public Class SetWeight
             TaskClassId = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "TASK_CLASS")).ClassId
 
             MySimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-            MySimpleQuery.RunQueryMode = RunQueryModeEnum.RUN_QUERY_FROM_SERVER
-            MySimpleQuery.SelectMode = SelectModeEnum.SELECT_SINGLE_CLASS
+            MySimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
+            MySimpleQuery.SelectMode = SelectModeEnum.SmSlctOnlyAtts
 
             DynamicSql = "select a.son_object_id, b.class_id, b.cn_wbs_code, b.cn_term, b.cn_weight, b." & PMSModule.GetRealName(SmSession, "PMS_NAME") & ""
             DynamicSql &= " from pms_tree a, tn_pms b"
@@ -286,7 +286,7 @@ Public Class SetWeight
                     Save = "update tn_pms set cn_weight = " & sWeight(i).ToString(NumberFormat)
                     Save = Save & " where object_id = " & CStr(schedules.Rows(i).Item("ObjectId"))
                     Select Case SmSession.DatabaseConnection.ExecSQL3(Save)
-                        Case DatabaseOperationResultEnum.DatabaseOperationSucceeded
+                        Case DatabaseOperationResultEnum.SmOperationSuccess
                             SaveResult = True
                             ' Each row is committed on its own. If a later row fails, the rows
                             ' already committed stay saved.
@@ -317,8 +317,8 @@ Public Class SetWeight
             SaveBehavior.InvokeScripts = False
 
             SmQuery = SmSession.ObjectStore.NewSimpleQuery
-            SmQuery.RunQueryMode = RunQueryModeEnum.RUN_QUERY_FROM_SERVER
-            SmQuery.SelectMode = SelectModeEnum.SELECT_IDENTIFIER
+            SmQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
+            SmQuery.SelectMode = SelectModeEnum.SmSlctOnlyAtts
 
 
             ' When Propagation2 returns 1 and the parent is not of the Schedule class, the handler

@@ -187,7 +187,7 @@ Public Class TaskAttrib
         son = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).ClassId
 
         query = SmSession.ObjectStore.NewSimpleQuery
-        query.RunQueryMode = RunQueryModePreview
+        query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         If SmSession.Database.DatabaseType = 4 Then
             sql = "exec pms_tree_imp " & SelectedTask.ObjectId & ","
@@ -282,7 +282,7 @@ Public Class TaskAttrib
         Dim tblRow As TableRow, tblcell As TableCell
 
         query = SmSession.ObjectStore.NewSimpleQuery
-        query.RunQueryMode = RunQueryModePreview
+        query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         sql = "select b.login, b.last_name, b.first_name, a.cn_prate, b.user_division, b.user_phone, b.user_email, b.object_id, b.class_id"
         sql = sql & " from pms_taskuser a, users b"
@@ -400,7 +400,7 @@ Public Class TaskAttrib
         Dim TaskClass As Integer = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).ClassId
 
         query = SmSession.ObjectStore.NewSimpleQuery
-        query.RunQueryMode = RunQueryModePreview
+        query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         If SmSession.Database.DatabaseType = 4 Then
             sql = "select b.class_id, b.object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             sql += "convert(varchar(10), b.cn_plan_start, 120) as cn_plan_start,"
@@ -586,7 +586,7 @@ Public Class TaskAttrib
         tableName = SmSession.MetaInfo.SmClassByName(ClassName).TableName
 
         query = SmSession.ObjectStore.NewSimpleQuery
-        query.RunQueryMode = RunQueryModePreview
+        query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         If SmSession.Database.DatabaseType = 4 Then
             sql = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & ID & ", dp.CN_WEIGHT, d.REVISION, d." & Name & ", s.TDM_NAME AS STATE"

@@ -119,7 +119,7 @@ Public Class TaskLinkOutput
                 qQuery = SmSession.ObjectStore.NewSimpleQuery
                 sSelectStatement = "SELECT OBJECT_ID, TDM_NAME FROM STATE ORDER BY VALUE_ORDER"
                 qQuery.SelectStatement = sSelectStatement
-                qQuery.RunQueryMode = RunQueryModeEnum.RunQueryOnline
+                qQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                 qQuery.Run()
                 Dim nTotalCount As Integer = qQuery.QueryResult.RecordCount
                 Dim cboitm As New ListItem("", "")
@@ -145,12 +145,12 @@ Public Class TaskLinkOutput
             Dim fromStr As Object
             fromStr = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "DOC_CLASS")).TableName
 
-            If SmSession.Database.DatabaseType = DBTypeEnum.dbSQLServer Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 selectStatement = "SELECT TOP 1000 d.OBJECT_ID, d.CLASS_ID, d." & GetRealName(SmSession, "DOC_ID") & _
                    ", d.REVISION, d." & GetRealName(SmSession, "DOC_NAME") & ", s.TDM_NAME AS STATE"
                 selectStatement = selectStatement + (" from " + fromStr + " d ,STATE s")
                 selectStatement &= " where d.state = s.object_id "
-            ElseIf SmSession.Database.DatabaseType = DBTypeEnum.dbOracle Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                 selectStatement = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & GetRealName(SmSession, "DOC_ID") & _
                     ", d.REVISION, d." & GetRealName(SmSession, "DOC_NAME") & ", s.TDM_NAME AS STATE "
                 selectStatement = selectStatement + ("from " + fromStr + " d ,STATE s")
@@ -171,7 +171,7 @@ Public Class TaskLinkOutput
             End If
 
             qQuery.SelectStatement = selectStatement
-            qQuery.RunQueryMode = RunQueryModeEnum.RunQueryOnline
+            qQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
             qQuery.Run()
 
             dtDocuments = New DataTable("tblDocuments")

@@ -100,7 +100,7 @@ Public Class Tasks
             Dim taskClassId As Integer = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).ClassId
             Dim objQuery As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
 
-            objQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smRunQueryModeAllRecords
+            objQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
 
             If SmSession.Database.DatabaseType = 4 Then
                 strSelect = "select a.cn_task_id as son_task_id,"

@@ -438,7 +438,7 @@ Public Class UserPortalInfo
         Dim oSql As ISmSimpleQuery
 
         oSql = SmSession.ObjectStore.NewSimpleQuery
-        oSql.RunQueryMode = RunQueryModeEnum.RqmFromDatabase
+        oSql.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
         sql = "select d.state,a.cn_task_id,"
         sql = sql & "a.cn_prate,"

@@ -88,7 +88,7 @@ Partial Public Class UserPortalList
       intTemplateClass = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId
       '06/10/2016 - Bug 196727 - Sending the user Id to get the relevant projects.
       Dim oQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-      oQuery.RunQueryMode = RunQueryModeEnum.Environment
+      oQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
       strQuery = "select a.class_id1, a.object_id1, a.class_id2, a.object_id2, b." & PMSModule.GetRealName(SmSession, "PRJ_CODE") & ", b." & PMSModule.GetRealName(SmSession, "PRJ_NAME")
       strQuery += " from " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "USR_PRJ_REL")).TableName & " a, " & SmSession.MetaInfo.SmClassByName("Projects").TableName & " b"

@@ -149,7 +149,7 @@ Public Class UserSearch
                 Dim SQL As String = ""
                 Dim oQuery As ISmSimpleQuery
                 oQuery = SmSession.ObjectStore.NewSimpleQuery
-                oQuery.RunQueryMode = RunQueryModeEnum.RQMODE_IMMEDIATE
+                oQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
                 ' Modes 1 and 4 offer only Project Manager and modes 2 and 5 only Project Leader.
                 ' Modes 6 and 7 offer every PMS role from the database, with "All" first so that
@@ -195,7 +195,7 @@ Public Class UserSearch
                         End If
                         SQL = SQL & " and b.object_id = a.grp_object_id) order by last_name, first_name"
                         oQuery.SelectStatement = SQL
-                        oQuery.RunQueryMode = RunQueryModeEnum.RQMODE_IMMEDIATE
+                        oQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                         oQuery.Run()
                         Dim length As Integer = oQuery.QueryResult.RecordCount
                         If length > 0 Then
@@ -230,16 +230,16 @@ Public Class UserSearch
 
                         ' Blank divisions are listed as 'Others'. Only SQL Server and Oracle get a
                         ' division query.
-                        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.DBTYPE_SQL Then
+                        If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                             SQL = "select distinct ( case len(rtrim(user_division)) when 0 then 'Others'"
                             SQL = SQL & " else user_division end) as user_division from users order by 1"
-                        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.DBTYPE_ORACLE Then
+                        ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
                             SQL = "select distinct (decode(length(user_division),1,'Others',user_division))"
                             SQL = SQL & " as user_division from users order by 1"
                         End If
 
                         oQuery.SelectStatement = SQL
-                        oQuery.RunQueryMode = RunQueryModeEnum.RQMODE_IMMEDIATE
+                        oQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                         oQuery.Run()
 
                         Dim length As Integer = oQuery.QueryResult.RecordCount
@@ -413,7 +413,7 @@ Public Class UserSearch
 
 
             oQuery.SelectStatement = sSQL
-            oQuery.RunQueryMode = RunQueryModeEnum.RQMODE_IMMEDIATE
+            oQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
             oQuery.Run()
 
             Dim length As Integer = oQuery.QueryResult.RecordCount

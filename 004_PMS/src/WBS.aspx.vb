@@ -89,7 +89,7 @@ Public Class WBS
             ' Sorting by WBS code keeps siblings in code order, for example "1.2" before "1.3".
             StrQuery = StrQuery & " order by b.cn_wbs_code "
             SMSquery.SelectStatement = StrQuery
-            SMSquery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.smRunQueryNormal
+            SMSquery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
             Try
                 SMSquery.Run()
             Catch ex As Exception

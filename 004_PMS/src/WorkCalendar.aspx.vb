@@ -112,7 +112,7 @@ Public Class WorkCalendar
             sQuery = ""
 
             selQuery = SmSession.ObjectStore.NewSimpleQuery
-            selQuery.RunQueryMode = SmQryRunModeConst.smQRMRefreshRecords
+            selQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
 
             '확인메세지 설정
@@ -157,11 +157,11 @@ Public Class WorkCalendar
                                 ' Quotes are doubled so the description stays a single SQL string
                                 ' literal.
                                 sQuery = sQuery & " description = '" & Trim(sDesc).Replace("'", "''") & "'"
-                                If SmSession.Database.DatabaseType = SmDatabaseTypeConst.smMssql Then
+                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                                     ' Style 112 gives yyyymmdd, so the match ignores the time part
                                     ' of the stored value.
                                     sQuery = sQuery & " where convert(varchar(8), off_day.off_day, 112) = '" & sOffday & "'"
-                                ElseIf SmSession.Database.DatabaseType = SmDatabaseTypeConst.smOracle Then
+                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                                     ' Equality with to_date matches only rows stored at midnight,
                                     ' which is how the inserts on this page write them.
                                     sQuery = sQuery & " where off_day.off_day = to_date('" & sOffday & "','YYYYMMDD')"
@@ -171,17 +171,17 @@ Public Class WorkCalendar
                                     ' Commit only on success. Every other result leaves the
                                     ' statement uncommitted, and the four listed ones show an
                                     ' alert.
-                                    Case SmexecSQLExecResConst.smexecSQLDone
+                                    Case DatabaseOperationResultEnum.SmOperationSuccess
                                         SmSession.DatabaseConnection.TransactionCommit()
-                                    Case SmexecSQLExecResConst.smexecSQLDuplicateRecord
+                                    Case DatabaseOperationResultEnum.DatabaseDuplicateRecordError
                                         ' All alerts share the key "SmScript", so only the first
                                         ' one registered in a request is emitted.
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG3", "Error occurred while saving. Failure : Duplicate Record") & "')</script>")
-                                    Case SmexecSQLExecResConst.smexecSQLRecordNotFound
+                                    Case DatabaseOperationResultEnum.DatabaseRecordNotFoundError
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG4", "Error occurred while saving. Failure : Record Not Found") & "')</script>")
-                                    Case SmexecSQLExecResConst.smexecSQLInvalidReference
+                                    Case DatabaseOperationResultEnum.DatabaseInvalidReferenceError
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG5", "Error occurred while saving. Failure : Invalid Reference") & "')</script>")
-                                    Case SmexecSQLExecResConst.smexecSQLCanceled
+                                    Case DatabaseOperationResultEnum.DatabaseOperationCanceled
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG6", "Error occurred while saving. Failure : Canceled") & "')</script>")
                                 End Select
                             Else
@@ -189,29 +189,29 @@ Public Class WorkCalendar
                                 ' Every row written by this page uses project id 0. The reads and
                                 ' deletes here do not filter on it.
                                 sQuery = sQuery & "0 , "
-                                If SmSession.Database.DatabaseType = SmDatabaseTypeConst.smMssql Then
+                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                                     sQuery = sQuery & "convert(datetime, '" & sOffday & "', 120), "
-                                ElseIf SmSession.Database.DatabaseType = SmDatabaseTypeConst.smOracle Then
+                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                                     sQuery = sQuery & "to_date('" & sOffday & "', 'YYYYMMDD'), "
                                 End If
                                 sQuery = sQuery & fval & ", "
                                 sQuery = sQuery & "'" & Trim(sDesc).Replace("'", "''") & "')"
 
                                 Select Case SmSession.DatabaseConnection.ExecSQL3(sQuery)
-                                    Case SmexecSQLExecResConst.smexecSQLDone
+                                    Case DatabaseOperationResultEnum.SmOperationSuccess
                                         SmSession.DatabaseConnection.TransactionCommit()
                                         ' Kept in step with the new row, though the reload after
                                         ' the save replaces it anyway.
                                         DayAttrib(Rday - 1).tOffDay = True
                                         DayAttrib(Rday - 1).tOff = fval
                                         DayAttrib(Rday - 1).tDesc = Trim(sDesc)
-                                    Case SmexecSQLExecResConst.smexecSQLDuplicateRecord
+                                    Case DatabaseOperationResultEnum.DatabaseDuplicateRecordError
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG3", "Error occurred while saving. Failure : Duplicate Record") & "')</script>")
-                                    Case SmexecSQLExecResConst.smexecSQLRecordNotFound
+                                    Case DatabaseOperationResultEnum.DatabaseRecordNotFoundError
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG4", "Error occurred while saving. Failure : Record Not Found") & "')</script>")
-                                    Case SmexecSQLExecResConst.smexecSQLInvalidReference
+                                    Case DatabaseOperationResultEnum.DatabaseInvalidReferenceError
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG5", "Error occurred while saving. Failure : Invalid Reference") & "')</script>")
-                                    Case SmexecSQLExecResConst.smexecSQLCanceled
+                                    Case DatabaseOperationResultEnum.DatabaseOperationCanceled
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG6", "Error occurred while saving. Failure : Canceled") & "')</script>")
                                 End Select
                             End If
@@ -224,25 +224,25 @@ Public Class WorkCalendar
                             If DayAttrib(Rday - 1).tOffDay = True Then
 
                                 sQuery = "delete from off_day "
-                                If SmSession.Database.DatabaseType = SmDatabaseTypeConst.smMssql Then
+                                If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                                     sQuery = sQuery & " where convert(varchar(8), off_day.off_day, 112) = '" & sOffday & "'"
-                                ElseIf SmSession.Database.DatabaseType = SmDatabaseTypeConst.smOracle Then
+                                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                                     sQuery = sQuery & " where TO_CHAR (off_day,'YYYYMMDD')  = '" & sOffday & "'"
                                 End If
 
                                 Select Case SmSession.DatabaseConnection.ExecSQL3(sQuery)
-                                    Case SmexecSQLExecResConst.smexecSQLDone
+                                    Case DatabaseOperationResultEnum.SmOperationSuccess
                                         SmSession.DatabaseConnection.TransactionCommit()
                                         DayAttrib(Rday - 1).tOffDay = False
                                         DayAttrib(Rday - 1).tOff = 0
                                         DayAttrib(Rday - 1).tDesc = ""
-                                    Case SmexecSQLExecResConst.smexecSQLDuplicateRecord
+                                    Case DatabaseOperationResultEnum.DatabaseDuplicateRecordError
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG3", "Error occurred while saving. Failure : Duplicate Record") & "')</script>")
-                                    Case SmexecSQLExecResConst.smexecSQLRecordNotFound
+                                    Case DatabaseOperationResultEnum.DatabaseRecordNotFoundError
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG4", "Error occurred while saving. Failure : Record Not Found") & "')</script>")
-                                    Case SmexecSQLExecResConst.smexecSQLInvalidReference
+                                    Case DatabaseOperationResultEnum.DatabaseInvalidReferenceError
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG5", "Error occurred while saving. Failure : Invalid Reference") & "')</script>")
-                                    Case SmexecSQLExecResConst.smexecSQLCanceled
+                                    Case DatabaseOperationResultEnum.DatabaseOperationCanceled
                                         Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG6", "Error occurred while saving. Failure : Canceled") & "')</script>")
                                 End Select
                             End If
@@ -289,19 +289,19 @@ Public Class WorkCalendar
 
         sQuery = ""
         sQuery = "select off_day, yes_no, description from off_day"
-        If SmSession.Database.DatabaseType = SmDatabaseTypeConst.smMssql Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             sQuery = sQuery & " where off_day >= convert(datetime, '" & startday & "', 120)"
             ' Both bounds are midnight, so a row on the last day is included only if it is stored
             ' at midnight.
             sQuery = sQuery & " and off_day <= convert(datetime, '" & lastday & "', 120)"
-        ElseIf SmSession.Database.DatabaseType = SmDatabaseTypeConst.smOracle Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             sQuery = sQuery & " where off_day >= to_date('" & startday & "', 'MM/DD/YYYY')"
             sQuery = sQuery & " and off_day <= to_date('" & lastday & "', 'MM/DD/YYYY')"
         End If
         sQuery = sQuery & " order by off_day"
 
         curQuery = SmSession.ObjectStore.NewSimpleQuery
-        curQuery.RunQueryMode = SmQryRunModeConst.smQRMRefreshRecords
+        curQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
         curQuery.SelectStatement = sQuery
         curQuery.Run()
 
@@ -425,14 +425,14 @@ Public Class WorkCalendar
                             sOffday = dTmp.ToString("yyyyMMdd")
                             sQuery = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                             sQuery = sQuery & " 0, "
-                            If SmSession.Database.DatabaseType = SmDatabaseTypeConst.smMssql Then
+                            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                                 sQuery = sQuery & "convert(datetime, '" & sOffday & "', 120), "
-                            ElseIf SmSession.Database.DatabaseType = SmDatabaseTypeConst.smOracle Then
+                            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                                 sQuery = sQuery & "to_date('" & sOffday & "', 'YYYYMMDD'), "
                             End If
                             sQuery = sQuery & "1, '" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.OFFDAYSUNDAY", "Sunday") & "')"
                             Ival = SmSession.DatabaseConnection.ExecSQL3(sQuery)
-                            If Ival = SmExecSQLExecResConst.smexecSQLDone Then
+                            If Ival = DatabaseOperationResultEnum.SmOperationSuccess Then
                                 SmSession.DatabaseConnection.TransactionCommit()
                             End If
                         End If
@@ -456,9 +456,9 @@ Public Class WorkCalendar
                             sOffday = dTmp.ToString("yyyyMMdd")
                             sQuery = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                             sQuery = sQuery & " 0, "
-                            If SmSession.Database.DatabaseType = SmDatabaseTypeConst.smMssql Then
+                            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                                 sQuery = sQuery & "convert(datetime, '" & sOffday & "', 120), "
-                            ElseIf SmSession.Database.DatabaseType = SmDatabaseTypeConst.smOracle Then
+                            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                                 sQuery = sQuery & "to_date('" & sOffday & "', 'YYYYMMDD'), "
                             End If
 
@@ -471,7 +471,7 @@ Public Class WorkCalendar
 
                             sQuery = sQuery & "'" & sDesc & "')"
                             Ival = SmSession.DatabaseConnection.ExecSQL3(sQuery)
-                            If Ival = SmExecSQLExecResConst.smexecSQLDone Then
+                            If Ival = DatabaseOperationResultEnum.SmOperationSuccess Then
                                 SmSession.DatabaseConnection.TransactionCommit()
                             End If
                         End If
@@ -495,25 +495,25 @@ Public Class WorkCalendar
 
         Try
 
-            If SmSession.Database.DatabaseType = SmDatabaseTypeConst.smMssql Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 ' Style 112 gives yyyymmdd, and its first six characters are compared with yyyyMM.
                 sQuery = "delete from off_day where left(convert(varchar, off_day, 112),6) = '" & Left(curDate.ToString("yyyyMM"), 6) & "'"
-            ElseIf SmSession.Database.DatabaseType = SmDatabaseTypeConst.smOracle Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                 sQuery = "delete from off_day where TO_CHAR (off_day,'YYYYMM') = '" & Left(curDate.ToString("yyyyMM"), 6) & "'"
             End If
             Select Case SmSession.DatabaseConnection.ExecSQL3(sQuery)
-                Case SmexecSQLExecResConst.smexecSQLDone
+                Case DatabaseOperationResultEnum.SmOperationSuccess
                     SmSession.DatabaseConnection.TransactionCommit()
                     ' Reload only on success; on failure the calendar keeps the rows read at Load.
                     Call MakeMonthCalendar(curDate)
-                Case SmexecSQLExecResConst.smexecSQLDuplicateRecord
+                Case DatabaseOperationResultEnum.DatabaseDuplicateRecordError
                     Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG7", "Error occurred while initiating. Failure : Duplicate Record") & "')</script>")
-                Case SmexecSQLExecResConst.smexecSQLRecordNotFound
+                Case DatabaseOperationResultEnum.DatabaseRecordNotFoundError
                     ' Here RecordNotFound means the month had no holidays.
                     Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG8", "There is no data to initiate.") & "')</script>")
-                Case SmexecSQLExecResConst.smexecSQLInvalidReference
+                Case DatabaseOperationResultEnum.DatabaseInvalidReferenceError
                     Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG9", "Error occurred while initiating. Failure : Invalid Reference") & "')</script>")
-                Case SmexecSQLExecResConst.smexecSQLCanceled
+                Case DatabaseOperationResultEnum.DatabaseOperationCanceled
                     Page.ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.ALERTMSG10", "Error occurred while initiating. Failure : Canceled") & "')</script>")
             End Select
         Catch ex As Exception
@@ -546,14 +546,14 @@ Public Class WorkCalendar
                         sOffday = dTmp.ToString("yyyyMMdd")
                         sQuery = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         sQuery = sQuery & " 0, "
-                        If SmSession.Database.DatabaseType = SmDatabaseTypeConst.smMssql Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                             sQuery = sQuery & "convert(datetime, '" & sOffday & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = SmDatabaseTypeConst.smOracle Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                             sQuery = sQuery & "to_date('" & sOffday & "', 'YYYYMMDD'), "
                         End If
                         sQuery = sQuery & "1, '" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWORKCALENDAR.OFFDAYSUNDAY", "Sunday") & "')"
                         Ival = SmSession.DatabaseConnection.ExecSQL3(sQuery)
-                        If Ival = SmExecSQLExecResConst.smexecSQLDone Then
+                        If Ival = DatabaseOperationResultEnum.SmOperationSuccess Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If
@@ -564,16 +564,16 @@ Public Class WorkCalendar
                         sOffday = dTmp.ToString("yyyyMMdd")
                         sQuery = "insert into off_day (project_object_id, off_day, yes_no, description) values ("
                         sQuery = sQuery & " 0, "
-                        If SmSession.Database.DatabaseType = SmDatabaseTypeConst.smMssql Then
+                        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                             sQuery = sQuery & "convert(datetime, '" & sOffday & "', 120), "
-                        ElseIf SmSession.Database.DatabaseType = SmDatabaseTypeConst.smOracle Then
+                        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                             sQuery = sQuery & "to_date('" & sOffday & "', 'YYYYMMDD'), "
                         End If
                         ' fOff is always 1 here.
                         sQuery = sQuery & fOff & ", "
                         sQuery = sQuery & "'" & sDesc & "')"
                         Ival = SmSession.DatabaseConnection.ExecSQL3(sQuery)
-                        If Ival = SmExecSQLExecResConst.smexecSQLDone Then
+                        If Ival = DatabaseOperationResultEnum.SmOperationSuccess Then
                             SmSession.DatabaseConnection.TransactionCommit()
                         End If
                     End If

@@ -68,8 +68,8 @@ Public Class PrecRelation
                     " CONNECT BY PRIOR CN_RELTASK_ID = CN_TASK_ID) WHERE CN_RELTASK_ID = " & orgTaskID
 
             objSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-            objSimpleQuery.SelectMode = SelectModeEnum.smAll
-            objSimpleQuery.RunQueryMode = RunQueryModeEnum.smRunAllRecords
+            objSimpleQuery.SelectMode = SelectModeEnum.SmSlctOnlyAtts
+            objSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
             objSimpleQuery.SelectStatement = mQuery
             objSimpleQuery.Run()
             If objSimpleQuery.QueryResult.RecordCount > 0 Then
@@ -84,7 +84,7 @@ Public Class PrecRelation
         ElseIf SmSession.Database.DatabaseType = 4 Then  'SQL
             Dim ds As Long
             QueryResult.AddHeader("CNT", -1, SmDataTypesEnum.smDataTypeNumber)
-            SmSession.DatabaseConnection.OpenQuery("EXEC GET_EXPAND_PRC " & RelTaskID & ", " & orgTaskID, Nothing, SelectModeEnum.smAll, ds)
+            SmSession.DatabaseConnection.OpenQuery("EXEC GET_EXPAND_PRC " & RelTaskID & ", " & orgTaskID, Nothing, SelectModeEnum.SmSlctOnlyAtts, ds)
             SmSession.DatabaseConnection.GoFirstQueryRecord(ds)
             SmSession.DatabaseConnection.AppendRecordFromDBCursor(ds, QueryResult)
             If QueryResult.Value("CNT", 0) > 0 Then

@@ -124,13 +124,13 @@ Public Class TaskLinkSubProject
             Dim objectClassId As Object = CType(SmSession.MetaInfo, SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmMetaInfo).SmClassByName("Schedule").ClassId
             docQuery = SmSession.ObjectStore.NewSimpleQuery
 
-            If (SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmDatabase_DbType.SmDBMSSql) Then
+            If (SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer) Then
                 strSql = "SELECT TOP 1000 d.OBJECT_ID, d.CLASS_ID, d." + GetRealName(SmSession, "PMS_ID") + ", d.revision, d.CN_TERM, d.CN_PROGRESS, d.CN_COST, d." + _
                          GetRealName(SmSession, "PMS_NAME") + ", d.CN_PROGRESS, p." + GetRealName(SmSession, "PRJ_NAME") + " as PRJNAME"
                 strSql += " FROM " & objectTableName & " d, " & CType(CType(SmSession.MetaInfo, SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmMetaInfo).SmClassByName(GetRealName(SmSession, "PRJ_CLASS")), SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass).TableName & " p "
                 strSql += " WHERE d.CLASS_ID = " & objectClassId & " AND d.OBJECT_ID IS NOT NULL and p.object_id = d.cn_project_id "
             Else
-                If (SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmDatabase_DbType.SmDBMSOracle) Then
+                If (SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeOracle) Then
                     strSql = "SELECT d.OBJECT_ID, d.CLASS_ID, d." + GetRealName(SmSession, "PMS_ID") + ", d.revision, d.CN_TERM, d.CN_PROGRESS, d.CN_COST, d." + _
                              GetRealName(SmSession, "PMS_NAME") + " , p." + GetRealName(SmSession, "PRJ_NAME") + " as PRJNAME"
                     strSql += " FROM " & objectTableName & " d, " & CType(CType(SmSession.MetaInfo, SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmMetaInfo).SmClassByName(GetRealName(SmSession, "PRJ_CLASS")), SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmClass).TableName & " p "
@@ -144,7 +144,7 @@ Public Class TaskLinkSubProject
             If txtDescription.Text.Trim <> "" Then strSql += " AND d." + GetRealName(SmSession, "PMS_NAME") + " LIKE '%" & txtDescription.Text.Trim.Replace("'", "''") & "%'"
 
             docQuery.SelectStatement = strSql
-            docQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmRqSelect
+            docQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
             docQuery.Run()
 
             dtDocuments = New DataTable("tblDocuments")

@@ -104,7 +104,7 @@ Public Class UserSearchForResource
 
                 sSql = ""
                 SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery
-                SimpleQuery.RunQueryMode = RunQueryModeEnum.SmRunQueryRecordList
+                SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                 Select Case Me.AddMode
                     Case 1
                         cboRole.Items.Add("Project Manager(PM)")
@@ -140,7 +140,7 @@ Public Class UserSearchForResource
                         sSql = sSql & " and b.object_id = a.grp_object_id) order by last_name, first_name"
 
                         SimpleQuery.SelectStatement = sSql
-                        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmRunQueryRecordList
+                        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                         SimpleQuery.Run()
                         RecordCnt = SimpleQuery.QueryResult.RecordCount
                         Dim row As DataRow
@@ -173,7 +173,7 @@ Public Class UserSearchForResource
                             sSql = sSql & " as user_division from users order by 1"
                         End If
                         SimpleQuery.SelectStatement = sSql
-                        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmRunQueryRecordList
+                        SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                         SimpleQuery.Run()
                         RecordCnt = SimpleQuery.QueryResult.RecordCount
                         If RecordCnt > 0 Then
@@ -320,7 +320,7 @@ Public Class UserSearchForResource
             End Select
 
             SimpleQuery.SelectStatement = sSql
-            SimpleQuery.RunQueryMode = RunQueryModeEnum.SmRunQueryRecordList
+            SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
             SimpleQuery.Run()
             RecordCnt = SimpleQuery.QueryResult.RecordCount
 

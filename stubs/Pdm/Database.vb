@@ -6,6 +6,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Public Enum DatabaseTypeEnum
         SmDbTypeOracle = 2
+        SmDbTypeDB2 = 3
         SmDbTypeMSSQLServer = 4
     End Enum
 

@@ -23,6 +23,22 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                 Return Find(Function(A) String.Compare(A.Name, Name, True) = 0)
             End Get
         End Property
+
+        Public Function ItemByName(ByVal Name As String) As ISmAttribute
+            Return Item(Name)
+        End Function
+    End Class
+
+    Partial Public Class ISmClass
+        Public Function AttributeExists(ByVal Name As String) As Boolean
+            Return Attributes.ItemByName(Name) IsNot Nothing
+        End Function
+    End Class
+
+    Partial Public Class ISmUserMetaInfo
+        Public Function GetUserObject(ByVal ClassId As Short, ByVal ObjectId As Integer) As ISmObject
+            Return User.ObjectStore.RetrieveObject(ClassId, ObjectId)
+        End Function
     End Class
 
     Partial Public Class ISmObjectStore
@@ -38,6 +54,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ' The link classes that can join the two objects' classes; a link class that is not
         ' hierarchical joins them in either order.
+        Public Function NewObjects() As ISmObjects
+            Return New ISmObjects
+        End Function
+
         Public Function GetPossibleLinkClassesBetweenObjects(ByVal Parent As ISmObject, ByVal Child As ISmObject) As ISmClasses
             Dim Result As New ISmClasses
             Result.AddRange(Session.MetaInfo.LinkClasses().Where(Function(L) (Parent.SmClass.IsA(L.ClassId1) And Child.SmClass.IsA(L.ClassId2)) Or (Not L.IsHierarchical And Child.SmClass.IsA(L.ClassId1) And Parent.SmClass.IsA(L.ClassId2))))
@@ -76,6 +96,28 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ' The last revision of this object: the objects of its class family with the same value of
         ' the primary identifier, the highest REVISION (or id) last.
+        ' The object that a reference attribute names, of the attribute's referenced class.
+        Public Function GetReferencedObject(ByVal AttrName As String) As ISmObject
+            If TypeOf Data.Value(AttrName) Is DBNull Then Return Nothing
+            Return ObjectStore.RetrieveObject(SmClass.Attributes.ItemByName(AttrName).ReferencedClassId, CInt(Data.Value(AttrName)))
+        End Function
+
+        ' Every revision of the object (the rows of its key), the latest first.
+        Public Function RetrieveAllRevisions(Optional ByVal Attributes As ISmClassAttributes = Nothing) As ISmObjects
+            Dim Result As New ISmObjects
+            Dim Key As ISmAttribute = SmClass.Attributes.Find(Function(A) A.InPrimaryIdentifier(A.Name))
+            If Key Is Nothing Then
+                Result.Add(Me)
+                Return Result
+            End If
+            Dim Table As String = Key.SmClass.TableName
+            Dim Order As String = If(Data.Headers.HeaderExists("REVISION"), "revision desc, object_id desc", "object_id desc")
+            For Each Row As DataRow In PdmDb.Table("select object_id from " & Table & " where " & Key.Name & " = (select " & Key.Name & " from " & Table & " where object_id = @p0) order by " & Order, ObjectId).Rows
+                Result.Add(ObjectStore.RetrieveObject(ClassId, CInt(Row(0))))
+            Next
+            Return Result
+        End Function
+
         Public Function RetrieveLastRevisionObject(Optional ByVal Filter As RevisionFilterEnum = RevisionFilterEnum.SmRevisionFilterAccessibleForUser) As ISmObject
             Dim Key As ISmAttribute = SmClass.Attributes.Find(Function(A) A.InPrimaryIdentifier(A.Name))
             If Key Is Nothing Then Return Me

@@ -6,6 +6,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Partial Public Class ISmSimpleQuery
         Public SelectMode As SelectModeEnum
+        Public MaxSelectedRecords As Integer = -1
     End Class
 
     ' The attributes a query definition selects (name and role); the stand-in's queries return whole
@@ -20,6 +21,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Partial Public Class ISmQueryDefinition
         Public ReadOnly [Select] As New ISmQueryResultAttributes
+        Public RecordLimit As Integer
     End Class
 
     Public Class ISmQuery
@@ -30,6 +32,15 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public Function NewQuery() As ISmQuery
             Return New ISmQuery
         End Function
+
+        ' The objects whose CLASS_ID and OBJECT_ID the rows of a query result name.
+        Public Function ObjectsFromData(ByVal Data As SmRecordList, Optional ByVal Retrieve As Boolean = True) As ISmObjects
+            Dim Result As New ISmObjects
+            For i As Integer = 0 To Data.RecordCount - 1
+                Result.Add(RetrieveObject(CShort(Data.Value("CLASS_ID", i)), CInt(Data.Value("OBJECT_ID", i))))
+            Next
+            Return Result
+        End Function
     End Class
 
 End Namespace
@@ -38,6 +49,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
     Public Enum SmDataTypesEnum
         SM_DT_SMALLINT
+        smDataTypeNumber
     End Enum
 
     Partial Public Class ISmRecord
@@ -48,6 +60,23 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
     End Class
 
     Partial Public Class ISmRecordList
+        ' Gives the list a column of that name.
+        Public Sub AddHeader(ByVal Name As String, ByVal Size As Integer, ByVal Type As SmDataTypesEnum)
+            If Not Rows.Columns.Contains(Name) Then Rows.Columns.Add(Name)
+        End Sub
+
+        Public Function ValueAsDouble(ByVal Name As String, ByVal Row As Integer) As Double
+            Dim v As Object = Value(Name, Row)
+            If TypeOf v Is DBNull Then Return 0
+            Return CDbl(v)
+        End Function
+
+        Public Function ValueAsBoolean(ByVal Name As String, ByVal Row As Integer) As Boolean
+            Dim v As Object = Value(Name, Row)
+            If TypeOf v Is DBNull Then Return False
+            Return CBool(v)
+        End Function
+
         Public Function ValueByIndex(ByVal Column As Integer, ByVal Row As Integer) As Object
             Return Rows.Rows(Row)(Column)
         End Function

@@ -19,6 +19,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         coConfirmNone
         SmConfirmOperationYesToAll
         SM_CFG_DEFAULT
+        SmConfirmOperationNo
+        SM_CONFIRM_ENABLE_CANCEL
+        smConfirmChangeState
+        smConfirmDetachElement
     End Enum
 
     Public Enum SelectModeEnum
@@ -27,6 +31,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Public Enum DatabaseOperationResultEnum
         SmOperationSuccess = 0
+        DatabaseDuplicateRecordError
+        DatabaseRecordNotFoundError
+        DatabaseInvalidReferenceError
+        DatabaseOperationCanceled
     End Enum
 
     Public Enum CheckLinksOnDeleteEnum
@@ -35,6 +43,15 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Public Enum RevisionFilterEnum
         SmRevisionFilterAccessibleForUser = 2
+    End Enum
+
+    ' The operation that an authorization check asks about.
+    Public Enum SmAuthorizationValue
+        smAuthorizationRead = 14
+    End Enum
+
+    Public Enum ViewObjectAuthorizationEnum
+        voaAccepted
     End Enum
 
     ' The engine keeps the sessions that are logged in.
@@ -318,7 +335,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     ' A business object: a row in the table of its class and of each super class.
     Partial Public Class ISmObject
         Public ReadOnly ObjectStore As ISmObjectStore
-        Public ClassId As Short
+        Public Property ClassId As Short
         Public ObjectId As Integer
         Public Data As New SmRecord
 
@@ -406,13 +423,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Me
         End Function
 
-        Public Function UpdateEx(Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObject
+        Public Function UpdateEx(Optional ByVal Behavior As ISmBehavior = Nothing) As DatabaseOperationResultEnum
             If Ends IsNot Nothing Then
                 Dim LinkCols As List(Of String) = Columns(SmClass.TableName).Where(Function(C) Not {"CLASS_ID", "CLASS_ID1", "OBJECT_ID1", "CLASS_ID2", "OBJECT_ID2"}.Contains(C)).ToList()
                 Dim LinkArgs As New List(Of Object)(Ends.Cast(Of Object))
                 LinkArgs.AddRange(LinkCols.Select(Function(C) Stored(C)))
                 If LinkCols.Count > 0 Then PdmDb.Execute("update " & SmClass.TableName & " set " & String.Join(", ", LinkCols.Select(Function(C, i) C & " = @p" & (i + 4))) & LinkWhere, LinkArgs.ToArray())
-                Return Me
+                Return DatabaseOperationResultEnum.SmOperationSuccess
             End If
             For Each T As String In SmClass.Tables()
                 Dim Cols As List(Of String) = Columns(T).Where(Function(C) C <> "OBJECT_ID" And C <> "CLASS_ID").ToList()
@@ -422,7 +439,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                 Args.AddRange(Cols.Select(Function(C) Stored(C)))
                 PdmDb.Execute("update " & T & " set " & Sets & " where object_id = @p0", Args.ToArray())
             Next
-            Return Me
+            Return DatabaseOperationResultEnum.SmOperationSuccess
         End Function
 
         ' Deletes the object's rows and the links that hold it.

@@ -154,15 +154,24 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
                 Return Rows.Rows(Row)(Name)
             End Get
             Set(ByVal v As Object)
+                ' A list that the caller fills grows to the row it writes.
+                Do While Rows.Rows.Count <= Row
+                    Rows.Rows.Add(Rows.NewRow())
+                Loop
                 Rows.Rows(Row)(Name) = v
             End Set
         End Property
 
-        Public Function ValueAsString(ByVal Name As String, ByVal Row As Integer) As String
-            Dim v As Object = Value(Name, Row)
-            If TypeOf v Is DBNull Then Return Nothing
-            Return CStr(v)
-        End Function
+        Public Property ValueAsString(ByVal Name As String, ByVal Row As Integer) As String
+            Get
+                Dim v As Object = Value(Name, Row)
+                If TypeOf v Is DBNull Then Return Nothing
+                Return CStr(v)
+            End Get
+            Set(ByVal v As String)
+                Value(Name, Row) = v
+            End Set
+        End Property
 
         Public Function ValueAsInteger(ByVal Name As String, ByVal Row As Integer) As Integer
             Dim v As Object = Value(Name, Row)
@@ -185,6 +194,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
     Public Class SmRecordList
         Inherits ISmRecordList
+
+        Public Sub New()
+            MyBase.New(New DataTable)
+        End Sub
 
         Friend Sub New(ByVal Rows As DataTable)
             MyBase.New(Rows)

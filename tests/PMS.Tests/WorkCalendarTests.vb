@@ -19,7 +19,7 @@ Public Class WorkCalendarTests
         ' Three working days that end on Monday 4 March: 4 March, 29 and 28 February.
         Assert.Equal(#2/28/2024#, Date.FromOADate(GetStartDateAsDouble(S, 52, #3/4/2024#, 3)))
         ' Thursday 29 February to Tuesday 5 March: 29 February, 4 and 5 March.
-        Assert.Equal(3.0F, GetDuration(S, 52, #2/29/2024#, #3/5/2024#))
+        Assert.Equal(3.0F, PMSModule.GetDuration(S, 52, #2/29/2024#, #3/5/2024#))
         Assert.Equal(3.0F, GetDurationAsSingle(S, 52, "2024-02-29", "2024-03-05"))
     End Sub
 
@@ -30,7 +30,7 @@ Public Class WorkCalendarTests
         Using Kept("off_day")
             Sql("insert into off_day (project_object_id, off_day, yes_no, description) values (0, @p0, 0.5, 'Half day')", #4/3/2024#)
             ' Monday 1 to Friday 5 April with Wednesday 3 April half off.
-            Assert.Equal(4.5F, GetDuration(S, 52, #4/1/2024#, #4/5/2024#))
+            Assert.Equal(4.5F, PMSModule.GetDuration(S, 52, #4/1/2024#, #4/5/2024#))
             Assert.Equal(#4/5/2024#, Date.FromOADate(GetEndDateAsDouble(S, 52, #4/1/2024#, 4.5F)))
             ' The fifth working day is done on the next Monday.
             Assert.Equal(#4/8/2024#, Date.FromOADate(GetEndDateAsDouble(S, 52, #4/1/2024#, 5)))
