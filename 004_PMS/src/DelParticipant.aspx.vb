@@ -179,7 +179,7 @@ Public Class DelParticipant
             sSql = sSql & " ," & SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).ClassId & " as CLASS_ID"
             sSql = sSql & " from pms_taskuser a, tn_pms b, " & SmSession.MetaInfo.SmClassByName("Projects").TableName & " c"
             sSql = sSql & " where b.object_id = a.cn_task_id and"
-            sSql = sSql & " c.object_id = b." & GetRealName(SmSession, "PRJ_CODE") & " and"
+            sSql = sSql & " c.object_id = b.cn_project_id and"
             sSql = sSql & " a.cn_reluser_id = " & SelectedUser.ObjectId
             sSql = sSql & " and c.object_id = " & ProjectObjectId
 

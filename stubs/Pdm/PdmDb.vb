@@ -53,13 +53,15 @@ Friend Module PdmDb
     ' The SQL Server forms that the parts' SQL sends and PostgreSQL can't read, rewritten:
     ' convert(datetime, 'y-m-d'[, style]) to a timestamp, "exec p a, b" to "select p(a, b)",
     ' "select top n ..." to "select ... limit n", SYSTEM_USER to the login (current_user), "> =" and
-    ' "< =" to ">=" and "<=", and an UPDATE's SET targets named with their table to bare columns.
+    ' "< =" to ">=" and "<=", an UPDATE's SET targets named with their table to bare columns, and a select
+    ' list's "name = case ... end" to "case ... end as name".
     Friend Function Rewrite(ByVal Sql As String) As String
         Sql = Regex.Replace(Sql, "([<>])\s+=", "$1=")
         Dim Target As Match = Regex.Match(Sql, "^\s*update\s+(\w+)", RegexOptions.IgnoreCase)
         If Target.Success Then Sql = Regex.Replace(Sql, "(\bset\s+|,\s*)" & Target.Groups(1).Value & "\.(\w+\s*=)", "$1$2", RegexOptions.IgnoreCase)
         Sql = Regex.Replace(Sql, "convert\s*\(\s*datetime\s*,\s*('[^']*')\s*(,\s*\d+\s*)?\)", "cast($1 as timestamp)", RegexOptions.IgnoreCase)
         Sql = Regex.Replace(Sql, "^\s*exec\s+([\w.]+)\s*(.*?)\s*;?\s*$", "select $1($2)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        Sql = Regex.Replace(Sql, "^(\s*select\b.*?,\s*)(\w+)\s*=\s*(case\b.*?\bend)\b", "$1$3 as $2", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Dim Top As Match = Regex.Match(Sql, "^(\s*select\s+)top\s+(\d+)\s+", RegexOptions.IgnoreCase)
         If Top.Success Then Sql = Top.Groups(1).Value & Sql.Substring(Top.Length) & " limit " & Top.Groups(2).Value
         Return Regex.Replace(Sql, "\bSYSTEM_USER\b", "current_user", RegexOptions.IgnoreCase)

@@ -1,36 +1,10 @@
-Imports System.Net
-
 ' The site as web/serve.sh serves it: each page opens at its address for a sample object of the data
 ' model and shows the licence refusal, the licence manager's only answer here.
 Public Class SiteTests
-    Implements IClassFixture(Of SiteTests.Site)
-
-    Public Class Site
-        Implements IDisposable
-
-        Public Sub New()
-            Serve("")
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            Serve("stop")
-        End Sub
-
-        Private Shared Sub Serve(ByVal Args As String)
-            Dim Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", ".."))
-            Dim Info As New ProcessStartInfo("bash", Path.Combine(Root, "web", "serve.sh") & " " & Args)
-            Info.UseShellExecute = False
-            Info.RedirectStandardOutput = True
-            Dim P As Process = Process.Start(Info)
-            P.StandardOutput.ReadToEnd()
-            P.WaitForExit()
-        End Sub
-    End Class
+    Implements IClassFixture(Of Site)
 
     Private Shared Function [Get](ByVal Page As String) As String
-        Using Client As New WebClient
-            Return Client.DownloadString("http://127.0.0.1:8080/WebEditor/APQP/" & Page)
-        End Using
+        Return Site.Get("APQP/" & Page)
     End Function
 
     <Theory>
