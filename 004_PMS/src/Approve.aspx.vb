@@ -145,7 +145,7 @@ Public Class Approve
 
                                 '設定 LC
                                 Dim SmSessionUtil As SmUtil.SmSessionUtil = SmSession.Services("SmUtil.SmSessionUtil")
-                                Dim recCheckIn As SmRecList.SmRecord = CreateObject("SmRecList.SmRecord")
+                                Dim recCheckIn As SmRecList.SmRecord = New SmRecList.SmRecord
                                 recCheckIn.AddHeader("CHECKININ_MODE", 2, SmRecList.SmDataTypesEnum.SM_DT_SMALLINT)
                                 recCheckIn.ValueAsSmallInt("CHECKININ_MODE") = 1
 

@@ -44,11 +44,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public ReadOnly Config As New SmConfig
         Public ReadOnly ApplicationName As String = "SmarTeam"
 
-        ' The session's services by name ("SmUtil.SmSessionUtil", ...).
+        ' The session's services by name ("SmUtil.SmSessionUtil", "SmartFlow.SmFlowStore").
         Public Function Services(ByVal Name As String) As Object
             Select Case Name
                 Case "SmUtil.SmSessionUtil"
                     Return New SmUtil.SmSessionUtil(Me)
+                Case "SmartFlow.SmFlowStore"
+                    Return New SmartFlow.SmFlowStore(Me)
             End Select
             Throw New ArgumentException("No service " & Name)
         End Function

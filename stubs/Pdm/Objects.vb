@@ -1,5 +1,6 @@
 ' Stand-in for more of the PDM system's object store (SmApplic): attributes by name, lookups by id and
-' unique name, revisions, links as objects, defaults and global sequence numbers.
+' unique name, revisions, links as objects, related objects with their links, lists of object lists,
+' defaults and global sequence numbers.
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
@@ -14,6 +15,31 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Public Class ISmClasses
         Inherits List(Of ISmClass)
+    End Class
+
+    Public Class ISmMultiObjects
+        Inherits List(Of ISmObjects)
+    End Class
+
+    ' Objects that go together: a related object and its link.
+    Public Class ISmCompositeObject
+        Inherits List(Of ISmObject)
+
+        ' The one of that class or of a sub class of it; Nothing where there is none.
+        Public Function ItemByClassId(ByVal ClassId As Short) As ISmObject
+            Return Find(Function(O) O.SmClass.IsA(ClassId))
+        End Function
+    End Class
+
+    Public Class ISmCompositeObjects
+        Inherits List(Of ISmCompositeObject)
+
+        ' The related objects alone.
+        Friend Function Related() As ISmObjects
+            Dim Result As New ISmObjects
+            Result.AddRange(Me.Select(Function(C) C(1)))
+            Return Result
+        End Function
     End Class
 
     Partial Public Class ISmClassAttributes
@@ -138,6 +164,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             LinkObj.Ends = New Integer() {ClassId, ObjectId, Child.ClassId, Child.ObjectId}
             LinkObj.Retrieve()
             Return LinkObj
+        End Function
+
+        ' The objects related to this one (as RetrieveRelations), each with its link read.
+        Public Function RetrieveRelationsAndLinks(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmCompositeObjects
+            Dim Result As ISmCompositeObjects = Relations(QueryDefinition)
+            Result.ForEach(Sub(C) C(0).Retrieve())
+            Return Result
         End Function
 
         ' Links this object under Parent; a link class of 0 is the hierarchical one between them.

@@ -493,30 +493,43 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ' The objects linked under this one by hierarchical links.
         Public Function RetrieveChildren(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmObjects
-            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) L.IsHierarchical And SmClass.IsA(L.ClassId1)), QueryDefinition)
+            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) L.IsHierarchical And SmClass.IsA(L.ClassId1)), QueryDefinition).Related()
         End Function
 
-        ' The objects linked under this one by any link class; a query definition's roles narrow it to
-        ' the link classes ("L") and the classes of the linked objects ("S") it names.
+        ' The objects related to this one: linked under it by any link class, or above it by a link
+        ' class that is not hierarchical (such a link joins its objects in either order); a query
+        ' definition's roles narrow it to the link classes ("L") and the classes of the related
+        ' objects ("S") it names.
         Public Function RetrieveRelations(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmObjects
-            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) SmClass.IsA(L.ClassId1)), QueryDefinition)
+            Return Relations(QueryDefinition).Related()
+        End Function
+
+        ' The related objects of RetrieveRelations, each with its link (not yet read).
+        Private Function Relations(ByVal QueryDefinition As ISmQueryDefinition) As ISmCompositeObjects
+            Dim Result As ISmCompositeObjects = Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) SmClass.IsA(L.ClassId1)), QueryDefinition)
+            Result.AddRange(Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) Not L.IsHierarchical And SmClass.IsA(L.ClassId2)), QueryDefinition, True))
+            Return Result
         End Function
 
         ' The objects on this project's desktop: those AddToDesktopEx linked to it (it on side 2) by a
         ' link class that is not hierarchical; the query definition's roles narrow it likewise.
         Public Function RetrieveRelatedDesktopObjects(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmObjects
-            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) Not L.IsHierarchical And SmClass.IsA(L.ClassId2)), QueryDefinition, True)
+            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) Not L.IsHierarchical And SmClass.IsA(L.ClassId2)), QueryDefinition, True).Related()
         End Function
 
-        Private Function Linked(ByVal Links As IEnumerable(Of ISmClass), ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal OnSide2 As Boolean = False) As ISmObjects
-            Dim Result As New ISmObjects
+        ' The objects linked to this one (it on side 1, or on side 2 where OnSide2) by the link classes
+        ' and the query definition's roles, each with its link object (not yet read).
+        Private Function Linked(ByVal Links As IEnumerable(Of ISmClass), ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal OnSide2 As Boolean = False) As ISmCompositeObjects
+            Dim Result As New ISmCompositeObjects
             Dim Other As String = If(OnSide2, "1", "2"), Own As String = If(OnSide2, "2", "1")
             For Each L As ISmClass In Links
                 If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(L, "L") Then Continue For
-                For Each Row As DataRow In PdmDb.Table("select class_id" & Other & ", object_id" & Other & " from " & L.TableName & " where object_id" & Own & " = @p0 and class_id" & Own & " = @p1 order by object_id" & Other, ObjectId, ClassId).Rows
-                    Dim Cid As Short = CShort(Row(0))
+                For Each Row As DataRow In PdmDb.Table("select class_id1, object_id1, class_id2, object_id2 from " & L.TableName & " where object_id" & Own & " = @p0 and class_id" & Own & " = @p1 order by object_id" & Other, ObjectId, ClassId).Rows
+                    Dim Cid As Short = CShort(Row("class_id" & Other))
                     If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(ObjectStore.Session.MetaInfo.SmClass(Cid), "S") Then Continue For
-                    Result.Add(ObjectStore.RetrieveObject(Cid, CInt(Row(1))))
+                    Dim LinkObj As New ISmObject(ObjectStore, L.ClassId, 0)
+                    LinkObj.Ends = Row.ItemArray.Select(Function(V) CInt(V)).ToArray()
+                    Result.Add(New ISmCompositeObject From {LinkObj, ObjectStore.RetrieveObject(Cid, CInt(Row("object_id" & Other)))})
                 Next
             Next
             Return Result
