@@ -202,7 +202,7 @@ Public Class Approve
         Try
             Dim m As System.Web.Mail.MailMessage
             m = New System.Web.Mail.MailMessage
-            m.From = SmSession.USID
+            m.From = SmSession.UserMetaInfo.User.Data.ValueAsString("USER_EMAIL")
             m.To = Text1.Value
             m.Subject = Text2.Value
             m.BodyFormat = System.Web.Mail.MailFormat.Text

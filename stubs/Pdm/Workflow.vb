@@ -5,6 +5,17 @@ Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
 
+    ' The event that the workflow puts in the web session, under the key it hands the page it opens
+    ' (GuiIdForWFEvent): the process, the node and the response of the step, and where to go next.
+    Public Class SmFlowEvent
+        Public ProcessClassId As Short
+        Public ProcessObjectId As Integer
+        Public NodeObjectId As Integer
+        Public ResponseObjectId As Integer
+        Public NextUrl As String
+        Public TargetNextUrl As String
+    End Class
+
     Public Class SmFlowStore
         Inherits ISmFlowStore
 

@@ -1,7 +1,5 @@
 ' Helpers of the PMS tests: the sample's tasks, and tables kept as they are while a test changes
 ' their rows.
-' The tests share the process's sign-in and database: one test at a time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module Pdm
 

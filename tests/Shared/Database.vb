@@ -2,6 +2,9 @@ Imports Npgsql
 
 ' Helpers the test projects share: a fresh PDM database, loaded once a test run, and SQL of the
 ' tests' own, its values as parameters, run by the PDM stand-in's database layer.
+' The tests share the process's sign-in and database: one test at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Module Database
 
     Private ReadOnly Loaded As New Lazy(Of Boolean)(AddressOf LoadDatabase)

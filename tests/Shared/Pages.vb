@@ -2,10 +2,8 @@ Imports System.Collections.Specialized
 Imports System.Web.SessionState
 Imports System.Web.UI
 
-' Helpers of the APQP tests: a page object in a request of its own whose code is called directly,
+' Helpers of the page tests: a page object in a request of its own whose code is called directly,
 ' behind the licence check that the stand-in always refuses.
-' Pages share the process's sign-in and database: one test at a time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module Pages
 
@@ -13,7 +11,7 @@ Module Pages
     Private ReadOnly Hosted As New Lazy(Of Boolean)(Function()
                                                          AppDomain.CurrentDomain.SetData(".appPath", AppDomain.CurrentDomain.BaseDirectory)
                                                          AppDomain.CurrentDomain.SetData(".appVPath", "/")
-                                                         AppDomain.CurrentDomain.SetData(".appId", "APQP.Tests")
+                                                         AppDomain.CurrentDomain.SetData(".appId", Assembly.GetExecutingAssembly().GetName().Name)
                                                          Return True
                                                      End Function)
 
@@ -34,7 +32,7 @@ Module Pages
         Dim Done As Boolean = Hosted.Value
         Dim Writer As New StringWriter
         LastOutput = Writer
-        Dim Ctx As New HttpContext(New Hosting.SimpleWorkerRequest("WebEditor/APQP/" & GetType(T).Name & ".aspx", Query, Writer))
+        Dim Ctx As New HttpContext(New Hosting.SimpleWorkerRequest("WebEditor/" & GetType(T).Namespace & "/" & GetType(T).Name & ".aspx", Query, Writer))
         SessionStateUtility.AddHttpSessionStateToContext(Ctx, New HttpSessionStateContainer("test", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         If Form IsNot Nothing Then
             Dim Fields As NameValueCollection = Ctx.Request.Form
