@@ -34,6 +34,171 @@ Partial Public Class Images
     End Sub
 
     ''' <summary>
+    ''' Draws the image that ResourceBar (Type=RSRC) or WebForm_Aspx (Type=PERT) asks for, for the
+    ''' schedule cid/oid, Width x Height pixels, and streams it as a PNG.
+    ''' </summary>
+    Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        Dim MyObject As ISmObject
+        Dim StartDate As Date, EndDate As Date
+        Dim MonthDiff As Integer, UserNo As Integer, i As Integer
+        Dim PlanSum As Double, ResultSum As Double
+        Dim f As Font
+
+        SmSession = SmarTeam.Std.Foundation.SessionUtility.SmSession
+        MyObject = SmSession.ObjectStore.RetrieveObject(CShort(Request.QueryString("cid")), CInt(Request.QueryString("oid")))
+        bitMap = New Bitmap(CInt(Request.QueryString("Width")), CInt(Request.QueryString("Height")))
+        g = Graphics.FromImage(bitMap)
+        g.Clear(Color.White)
+        MyPen = New Pen(Color.Black)
+
+        If Request.QueryString("Type") = "RSRC" Then
+            RowHeight = CInt(Request.QueryString("RowHeight"))
+            ColumnWidth = CInt(Request.QueryString("ColumnWidth"))
+            UserNo = CInt(Request.QueryString("UserNo"))
+            ' Two 10 px lines of figures to a 20 px row.
+            f = New Font("Arial", 6)
+            ' Row i is the user UserID<i>. The ids go into DrawResource's SQL, so they are taken as
+            ' numbers.
+            For i = 0 To UserNo - 1
+                UserCollection.Add(CStr(CInt(Request.QueryString("UserID" & i))))
+                UserNames.Add(i, "U" & UserCollection.Item(i + 1))
+            Next
+            ' The months ResourceBar heads the image with: from the first of the month of the
+            ' earlier start (an empty one yields to the other) to the first of the month after the
+            ' later end, ColumnWidth pixels each.
+            StartDate = Date.FromOADate(MyObject.Data.ValueAsDate("CN_PLAN_START"))
+            If MyObject.Data.ValueAsDate("CN_PLAN_START") = 0 Or (MyObject.Data.ValueAsDate("CN_RESULT_START") <> 0 And MyObject.Data.ValueAsDate("CN_RESULT_START") < MyObject.Data.ValueAsDate("CN_PLAN_START")) Then StartDate = Date.FromOADate(MyObject.Data.ValueAsDate("CN_RESULT_START"))
+            EndDate = Date.FromOADate(Math.Max(MyObject.Data.ValueAsDate("CN_PLAN_END"), MyObject.Data.ValueAsDate("CN_RESULT_END")))
+            MonthDiff = DateDiff("m", StartDate, EndDate)
+            StartDate = DateAdd("d", -StartDate.Day + 1, StartDate)
+            EndDate = DateAdd("m", 1, DateAdd("d", -EndDate.Day + 1, EndDate))
+            PlanMMbyMonth = Array.CreateInstance(GetType(Double), MonthDiff + 10)
+            ResultMMbyMonth = Array.CreateInstance(GetType(Double), MonthDiff + 10)
+            PlanMMbyPerson = Array.CreateInstance(GetType(Double), UserNo)
+            PlanMMbyPersonUntilToday = Array.CreateInstance(GetType(Double), UserNo)
+            ResultMMbyPerson = Array.CreateInstance(GetType(Double), UserNo)
+            For i = 1 To MonthDiff + 1
+                g.DrawLine(Pens.LightGray, ColumnWidth * i - 1, 0, ColumnWidth * i - 1, bitMap.Height)
+            Next
+            For i = 1 To UserNo
+                g.DrawLine(Pens.LightGray, 0, RowHeight * i - 1, bitMap.Width, RowHeight * i - 1)
+            Next
+
+            DrawResource(MyObject, StartDate, MonthDiff, ColumnWidth * (MonthDiff + 1) / DateDiff("d", StartDate, EndDate))
+
+            ' The Sum column right of the months holds each user's planned (upper) and actual
+            ' (lower) man-months, and the row below the users the same by month, totals at the
+            ' corner.
+            For i = 0 To UserNo - 1
+                g.DrawString(Format(PlanMMbyPerson.GetValue(i), "#0.#"), f, MySolidBrush, ColumnWidth * (MonthDiff + 1), RowHeight * i)
+                g.DrawString(Format(ResultMMbyPerson.GetValue(i), "#0.#"), f, MySolidBrush, ColumnWidth * (MonthDiff + 1), RowHeight * i + RowHeight / 2)
+            Next
+            For i = 0 To MonthDiff
+                g.DrawString(Format(PlanMMbyMonth.GetValue(i), "#0.#"), f, MySolidBrush, ColumnWidth * i, RowHeight * UserNo)
+                g.DrawString(Format(ResultMMbyMonth.GetValue(i), "#0.#"), f, MySolidBrush, ColumnWidth * i, RowHeight * UserNo + RowHeight / 2)
+                PlanSum = PlanSum + PlanMMbyMonth.GetValue(i)
+                ResultSum = ResultSum + ResultMMbyMonth.GetValue(i)
+            Next
+            g.DrawString(Format(PlanSum, "#0.#"), f, MySolidBrush, ColumnWidth * (MonthDiff + 1), RowHeight * UserNo)
+            g.DrawString(Format(ResultSum, "#0.#"), f, MySolidBrush, ColumnWidth * (MonthDiff + 1), RowHeight * UserNo + RowHeight / 2)
+
+        ElseIf Request.QueryString("Type") = "PERT" Then
+            ' Activity-on-arrow: each leaf task is an arrow from the event where its finish-to-start
+            ' predecessor ends (or from Start) to its own end event; an event no task leaves (Start
+            ' too, when there is no task) leads to End by an arrow of no duration.
+            Dim Tasks As New Collection, Nodes As New ArrayList, Activity As PertClass.PertActivity, Task As ISmObject
+            Dim Prec As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
+            ' At 8 pt a line fits the Font.Height-high box of the Ellipses label helpers also under
+            ' libgdiplus, whose LineLimit drops a 7 pt line there.
+            f = New Font("Arial", 8)
+            StartPertNode = NewPertNode("Start")
+            EndPertNode = NewPertNode("End")
+            Nodes.Add(StartPertNode)
+            AddPertActivities(MyObject, Tasks)
+            Prec.SelectStatement = "select CN_TASK_ID, CN_RELTASK_ID from PMS_PRECTASK where CN_RELATION = 'FS'"
+            Prec.Run()
+            For Each Activity In Tasks
+                Activity.ParentNode = StartPertNode
+                For i = 0 To Prec.QueryResult.RecordCount - 1
+                    If Prec.QueryResult.ValueAsInteger("CN_TASK_ID", i) = Activity.ObjectID And Tasks.Contains("T" & Prec.QueryResult.ValueAsInteger("CN_RELTASK_ID", i)) Then Activity.ParentNode = Tasks("T" & Prec.QueryResult.ValueAsInteger("CN_RELTASK_ID", i)).ChildNode
+                Next
+                PertArrow(Activity)
+                Nodes.Add(Activity.ChildNode)
+            Next
+            For Each Node As PertClass.PertNode In Nodes
+                If Node.Children.Count = 0 Then PertArrow(New PertClass.PertActivity With {.ParentNode = Node, .ChildNode = EndPertNode})
+            Next
+            Nodes.Add(EndPertNode)
+            StartPertNode.Forward()
+            EndPertNode.Backward(0)
+
+            ' Column PosX and row PosY share out the image; a node shows its name and ES/LF, an
+            ' arrow its task's name, in red where the arrow or event has no float.
+            V_OFFSET = bitMap.Height \ (StartPertNode.SetPosition(0, 0) + 1)
+            H_OFFSET = bitMap.Width \ StartPertNode.Depth
+            NODE_WIDTH = H_OFFSET \ 3
+            NODE_HEIGHT = 2 * f.Height + 2
+            For Each Node As PertClass.PertNode In Nodes
+                g.DrawRectangle(IIf(Node.ES = Node.LF, RedPen, MyPen), H_OFFSET * Node.PosX, V_OFFSET * Node.PosY, NODE_WIDTH - 1, NODE_HEIGHT)
+                g.DrawString(Node.Name & vbCrLf & Node.ES & "/" & Node.LF, f, MySolidBrush, H_OFFSET * Node.PosX + 1, V_OFFSET * Node.PosY + 1)
+                For Each Arrow As PertClass.PertConnector In Node.Children
+                    Dim X1 As Integer = H_OFFSET * Node.PosX + NODE_WIDTH, X2 As Integer = H_OFFSET * Arrow.Node.PosX
+                    Dim Y1 As Integer = V_OFFSET * Node.PosY + NODE_HEIGHT \ 2, Y2 As Integer = V_OFFSET * Arrow.Node.PosY + NODE_HEIGHT \ 2
+                    g.DrawLine(IIf(Arrow.Node.LF - Node.ES = Arrow.Activity.Duration, RedPen, MyPen), X1, Y1, X2, Y2)
+                    g.DrawLine(MyPen, X2 - 4, Y2 - 3, X2, Y2)
+                    g.DrawLine(MyPen, X2 - 4, Y2 + 3, X2, Y2)
+                    If Not Arrow.Activity.Name Is Nothing Then
+                        Task = SmSession.ObjectStore.RetrieveObject(Arrow.Activity.ClassID, Arrow.Activity.ObjectID)
+                        ' Finished no later than planned: green; finished late, or unfinished past
+                        ' its planned end: red.
+                        If Task.Data.ValueAsInteger("CN_PROGRESS") = 100 And Task.Data.ValueAsDate("CN_RESULT_END") <= Task.Data.ValueAsDate("CN_PLAN_END") Then
+                            EllipsesDrawStringForTaskCompletedOnTime(f, Arrow.Activity.Name, (X1 + X2) \ 2, (Y1 + Y2) \ 2 - f.Height)
+                        ElseIf Task.Data.ValueAsInteger("CN_PROGRESS") = 100 Or Task.Data.ValueAsDate("CN_PLAN_END") < Date.Today.ToOADate Then
+                            EllipsesDrawStringForTaskDelayed(f, Arrow.Activity.Name, (X1 + X2) \ 2, (Y1 + Y2) \ 2 - f.Height)
+                        Else
+                            EllipsesDrawString(f, Arrow.Activity.Name, (X1 + X2) \ 2, (Y1 + Y2) \ 2 - f.Height)
+                        End If
+                    End If
+                Next
+            Next
+        End If
+
+        Response.ContentType = "image/png"
+        bitMap.Save(Response.OutputStream, Imaging.ImageFormat.Png)
+        g.Dispose()
+        bitMap.Dispose()
+        Response.End()
+    End Sub
+
+    Private Function NewPertNode(ByVal Name As String) As PertClass.PertNode
+        Return New PertClass.PertNode With {.Name = Name, .Children = New ArrayList, .Parents = New ArrayList}
+    End Function
+
+    ''' <summary>
+    ''' Joins the activity's two events, in both directions.
+    ''' </summary>
+    Private Sub PertArrow(ByVal Activity As PertClass.PertActivity)
+        Activity.ParentNode.Children.Add(New PertClass.PertConnector(Activity.ChildNode, Activity))
+        Activity.ChildNode.Parents.Add(New PertClass.PertConnector(Activity.ParentNode, Activity))
+    End Sub
+
+    ''' <summary>
+    ''' Adds an activity, keyed "T" & object id, for every task under TaskNode that has no children,
+    ''' depth first; each ends at its own event named by its WBS code.
+    ''' </summary>
+    Private Sub AddPertActivities(ByRef TaskNode As ISmObject, ByRef Activities As Collection)
+        Dim Children As ISmObjects = TaskNode.RetrieveChildren(Nothing)
+        Dim i As Integer
+        If Children.Count = 0 And TaskNode.ClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).ClassId Then
+            Activities.Add(New PertClass.PertActivity With {.ClassID = TaskNode.ClassId, .ObjectID = TaskNode.ObjectId, .Name = TaskNode.Data.ValueAsString(GetRealName(SmSession, "PMS_NAME")),
+                .WBSCode = TaskNode.Data.ValueAsString("CN_WBS_CODE"), .Duration = TaskNode.Data.ValueAsInteger("CN_TERM"), .ChildNode = NewPertNode(TaskNode.Data.ValueAsString("CN_WBS_CODE"))}, "T" & TaskNode.ObjectId)
+        End If
+        For i = 0 To Children.Count - 1
+            AddPertActivities(Children.Item(i), Activities)
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Draws a label centred on X in a box H_OFFSET - NODE_WIDTH wide, cut with an ellipsis.
     ''' LineLimit shows only whole lines of the one-line-high box. For example, H_OFFSET 120 and
     ''' NODE_WIDTH 80 give a 40 px box starting at X - 20.
@@ -224,7 +389,7 @@ Partial Public Class Images
                 Dim MonthDiffPlan2 As Integer
 
                 For k = 0 To MM1.RecordCount - 1
-                    MonthDiffPlan1 = 0
+                    MonthDiffPlan1 = DateDiff("m", StartDate, rStartDate)
                     ' Column offset of the plan's start month relative to the chart's StartDate.
                     ' PlanMMbyMonth and ResultMMbyMonth must be sized to hold this offset plus the
                     ' month span, because an index outside the array bounds throws.
@@ -274,9 +439,9 @@ Partial Public Class Images
                                 PlanMMbyPerson.SetValue(PlanMMbyPerson.GetValue(iUserId) + tmp, iUserId)
                                 PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(MonthDiffPlan2 + j) + tmp, MonthDiffPlan2 + j)
                             Else
-                                tmp += 1
+                                tmp = MM1.Value("CN_PRATE", k) / 100
                                 PlanMMbyPerson.SetValue(PlanMMbyPerson.GetValue(iUserId) + tmp, iUserId)
-                                PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(MonthDiffPlan2 + j) + 1, MonthDiffPlan2 + j)
+                                PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(MonthDiffPlan2 + j) + tmp, MonthDiffPlan2 + j)
                             End If
                         End If
                     Next
@@ -308,8 +473,8 @@ Partial Public Class Images
                                 tmp = (1 + DateDiff(DateInterval.Day, New Date(sEndD.Year, sEndD.Month, 1), sEndD)) * MM1.Value("CN_PRATE", k) / (100 * Date.DaysInMonth(sEndD.Year, sEndD.Month))
                                 PlanMMbyPersonUntilToday.SetValue(PlanMMbyPersonUntilToday.GetValue(iUserId) + tmp, iUserId)
                             Else
-                                tmp += 1
-                                PlanMMbyPersonUntilToday.SetValue(PlanMMbyPersonUntilToday.GetValue(iUserId) + 1, iUserId)
+                                tmp = MM1.Value("CN_PRATE", k) / 100
+                                PlanMMbyPersonUntilToday.SetValue(PlanMMbyPersonUntilToday.GetValue(iUserId) + tmp, iUserId)
                             End If
                         End If
                     Next
@@ -325,7 +490,7 @@ Partial Public Class Images
                                 ' numeric conversion, so a non-numeric value throws.
                                 tmp = (1 + DateDiff(DateInterval.Day, rStartDate, rEndDate)) * MM1.Value("CN_PRATE", k) * TaskNode.Data.ValueAsString("CN_PROGRESS") / (10000 * Date.DaysInMonth(rStartDate.Year, rStartDate.Month))
                                 ResultMMbyPerson.SetValue(ResultMMbyPerson.GetValue(iUserId) + tmp, iUserId)
-                                ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan2 + i) + tmp, MonthDiffPlan2 + i)
+                                ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan1 + i) + tmp, MonthDiffPlan1 + i)
                             Else
                                 If rStartDate.Month < 12 Then
                                     tmp = (1 + DateDiff(DateInterval.Day, rStartDate, New Date(rStartDate.Year, rStartDate.Month + 1, 1))) * MM1.Value("CN_PRATE", k) * TaskNode.Data.ValueAsString("CN_PROGRESS") / (10000 * Date.DaysInMonth(DateAdd(DateInterval.Month, i, rStartDate).Year, DateAdd(DateInterval.Month, i, rStartDate).Month))
@@ -333,17 +498,17 @@ Partial Public Class Images
                                     tmp = (1 + DateDiff(DateInterval.Day, rStartDate, New Date(rStartDate.Year + 1, 1, 1))) * MM1.Value("CN_PRATE", k) * TaskNode.Data.ValueAsString("CN_PROGRESS") / (10000 * Date.DaysInMonth(DateAdd(DateInterval.Month, i, rStartDate).Year, DateAdd(DateInterval.Month, i, rStartDate).Month))
                                 End If
                                 ResultMMbyPerson.SetValue(ResultMMbyPerson.GetValue(iUserId) + tmp, iUserId)
-                                ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan2 + i) + tmp, MonthDiffPlan2 + i)
+                                ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan1 + i) + tmp, MonthDiffPlan1 + i)
                             End If
                         Else
                             If i = rEndDate.Year * 12 + rEndDate.Month - rStartDate.Year * 12 - rStartDate.Month Then
                                 tmp = (1 + DateDiff(DateInterval.Day, New Date(rEndDate.Year, rEndDate.Month, 1), rEndDate)) * MM1.Value("CN_PRATE", k) * TaskNode.Data.ValueAsString("CN_PROGRESS") / (10000 * Date.DaysInMonth(rEndDate.Year, rEndDate.Month))
                                 ResultMMbyPerson.SetValue(ResultMMbyPerson.GetValue(iUserId) + tmp, iUserId)
-                                ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan2 + i) + tmp, MonthDiffPlan2 + i)
+                                ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan1 + i) + tmp, MonthDiffPlan1 + i)
                             Else
-                                tmp += 1
+                                tmp = MM1.Value("CN_PRATE", k) * TaskNode.Data.ValueAsString("CN_PROGRESS") / 10000
                                 ResultMMbyPerson.SetValue(ResultMMbyPerson.GetValue(iUserId) + tmp, iUserId)
-                                ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan2 + i) + tmp, MonthDiffPlan2 + i)
+                                ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan1 + i) + tmp, MonthDiffPlan1 + i)
                             End If
                         End If
                     Next

@@ -1,5 +1,5 @@
-' The PERT chart that WebForm_Aspx.aspx shows through Images.aspx?Type=PERT for schedule 101 (the
-' drawing code of Images is missing; it keeps the network's StartPertNode and EndPertNode). PertClass's
+' The PERT chart that WebForm_Aspx.aspx shows through Images.aspx?Type=PERT for schedule 101 (Images
+' builds this network the same way in its Page_Load, then draws it). PertClass's
 ' network is activity-on-arrow: a task is an arrow from the event where it starts to the event where it
 ' ends, and it starts where its finish-to-start predecessor ends; the other precedence kinds have no
 ' arrow in it. An end event that no task leaves leads to the end node by an arrow of no duration.
