@@ -19,6 +19,7 @@ Public Class SiteTests
     <InlineData("GanttBar2.aspx?cid=411&oid=101&Width=800&Height=600&nb=x")>
     <InlineData("GanttBar4.aspx?cid=411&oid=101&Width=800&Height=600&nb=x")>
     <InlineData("OutputReport.aspx?oid=101&cid=411&nb=x")>
+    <InlineData("OnSendBefore.aspx?GuiIdForWFEvent=x")>
     Public Sub EachPageThatChecksTheLicenceShowsTheRefusal(ByVal Page As String)
         Assert.Contains(" : 1008", [Get](Page))
     End Sub
@@ -31,8 +32,21 @@ Public Class SiteTests
     <InlineData("FrameProgressBar.aspx", "<body")>
     <InlineData("GanttLegend.aspx", "lblDelayed")>
     <InlineData("HelpAboutSP9.aspx", "<h3>SP9</h3>")>
+    <InlineData("Approve.aspx?GuiIdForWFEvent=x", "TEXTAREA1")>
     Public Sub EachPageWithoutACheckShows(ByVal Page As String, ByVal Part As String)
         Assert.Contains(Part, [Get](Page))
+    End Sub
+
+    ' ResourceBar's and WebForm_Aspx's image addresses for the schedule: an image of the size asked for,
+    ' with something drawn on it.
+    <Theory>
+    <InlineData("Type=RSRC&cid=411&oid=101&Width=685&Height=100&RowHeight=20&ColumnWidth=625&UserNo=4&UserID0=12&UserID1=13&UserID2=11&UserID3=14&rd=1", 685, 100)>
+    <InlineData("Type=PERT&cid=411&oid=101&Width=794&Height=473&du=1", 794, 473)>
+    Public Sub ImagesDrawsTheImageOfTheSchedule(ByVal Query As String, ByVal Width As Integer, ByVal Height As Integer)
+        Using Client As New Net.WebClient, Image As New Drawing.Bitmap(New MemoryStream(Client.DownloadData("http://127.0.0.1:8080/WebEditor/PMS/Images.aspx?" & Query)))
+            Assert.Equal(New Drawing.Size(Width, Height), Image.Size)
+            Assert.True(Enumerable.Range(0, Width).Any(Function(X) Enumerable.Range(0, Height).Any(Function(Y) Image.GetPixel(X, Y).ToArgb() <> Drawing.Color.White.ToArgb())))
+        End Using
     End Sub
 
     <Fact>
