@@ -518,11 +518,12 @@ Public Module PMSModule
                 ' tn_schedule untouched, including "." which ReadConfig returns as Nothing.
                 If SCH_UPDATE = "True" Or SCH_UPDATE = "TRUE" Or SCH_UPDATE = "true" Then
                     Dim phase As String
-                    ' The WBS code of the next-to-last row picks the phase columns. Code 1 gives
-                    ' "pl", so the update writes cn_plan_pl_s, cn_plan_pl_e, cn_actual_pl_s and
-                    ' cn_actual_pl_e, and code 3 gives "pd". CInt throws when the code is not
-                    ' numeric.
-                    Select Case CInt(sqlquery.QueryResult.Value("CN_WBS_CODE", sqlquery.QueryResult.RecordCount - 2)) - 1
+                    ' The WBS code of the next-to-last row picks the phase columns; a task right
+                    ' under the schedule is its own phase. Code 1 gives "pl", so the update writes
+                    ' cn_plan_pl_s, cn_plan_pl_e, cn_actual_pl_s and cn_actual_pl_e, and code 3
+                    ' gives "pd". CInt throws when the code is not numeric.
+                    If sqlquery.QueryResult.RecordCount = 1 Then ObjectId = CurObject.ObjectId
+                    Select Case CInt(If(sqlquery.QueryResult.RecordCount > 1, sqlquery.QueryResult.Value("CN_WBS_CODE", sqlquery.QueryResult.RecordCount - 2), CurObject.Data.Value("CN_WBS_CODE"))) - 1
                         Case 0 '1st Phase
                             phase = "pl"
                         Case 1 '2nd Phase
@@ -780,8 +781,9 @@ linksch:
                 'update start/end date for schedule based on phase -wbs_code
                 Dim phase As String
                 ' Same phase mapping as in Propagation2: WBS codes 1 to 6 give pl, cd, pd, pa, pe
-                ' and pp.
-                Select Case CInt(sqlquery.QueryResult.Value("CN_WBS_CODE", sqlquery.QueryResult.RecordCount - 2)) - 1
+                ' and pp; a task right under the schedule is its own phase.
+                If sqlquery.QueryResult.RecordCount = 1 Then ObjectId = CurObject.ObjectId
+                Select Case CInt(If(sqlquery.QueryResult.RecordCount > 1, sqlquery.QueryResult.Value("CN_WBS_CODE", sqlquery.QueryResult.RecordCount - 2), CurObject.Data.Value("CN_WBS_CODE"))) - 1
                     Case 0 '1st Phase
                         phase = "pl"
                     Case 1 '2nd Phase

@@ -68,6 +68,20 @@ Public Class RollUpTests
         End Using
     End Sub
 
+    ' A task right under the schedule is its own phase: its dates go to the schedule's phase columns.
+    <Fact>
+    Public Sub ATaskRightUnderTheScheduleRollsUpIntoItsOwnPhase()
+        Dim S As ISmSession = SessionUtility.SmSession
+        Using Kept("tn_pms", "tn_schedule")
+            Dim Design As ISmObject = Task(103)
+            Assert.Equal(0, Propagation2(S, Design, Design.ClassId))
+            Dim Schedule As ISmObject = Task(101)
+            ' Design is WBS 02, the second phase (cd).
+            Assert.Equal(#3/18/2024#, Day(Schedule, "CN_PLAN_CD_S"))
+            Assert.Equal(#3/29/2024#, Day(Schedule, "CN_PLAN_CD_E"))
+        End Using
+    End Sub
+
     ' The labor cost is only worked out from both actual dates; without them the stored one stays.
     ' A negative additional cost is stored as 0; the cost is labor plus additional cost.
     <Fact>
