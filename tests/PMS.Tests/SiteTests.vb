@@ -57,10 +57,14 @@ Public Class SiteTests
         Assert.DoesNotContain(" KO", Text)
     End Sub
 
-    <Fact>
-    Public Sub GetDurationPutsTheWorkingDaysIntoTheParentsField()
-        Dim Form As New NameValueCollection From {{"__EVENTTARGET", "lbnGetDuration"}, {"ObjectId", "52"}, {"sDates", "2024-02-29"}, {"eDates", "2024-03-05"}}
-        Assert.Contains("parent.getRef('txtDuration').value = 3;", Site.PostBack("PMS/GetDuration.aspx", Form))
+    ' From 29 February to 5 March are 3 working days (1 March is off); 5 working days from 28 February
+    ' end on 6 March.
+    <Theory>
+    <InlineData("lbnGetDuration", "eDates", "2024-03-05", "2024-02-29", "parent.getRef('txtDuration').value = 3;")>
+    <InlineData("lbnGetEndDate", "duration", "5", "2024-02-28", "parent.getRef('txtEndDate').value = '2024-03-06';")>
+    Public Sub GetDurationPutsTheWorkingDaysOrTheEndDateIntoTheParentsField(ByVal Button As String, ByVal Field As String, ByVal Value As String, ByVal Start As String, ByVal Script As String)
+        Dim Form As New NameValueCollection From {{"__EVENTTARGET", Button}, {"ObjectId", "52"}, {"sDates", Start}, {Field, Value}}
+        Assert.Contains(Script, Site.PostBack("PMS/GetDuration.aspx", Form))
     End Sub
 
     <Fact>
