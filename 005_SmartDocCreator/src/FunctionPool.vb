@@ -269,7 +269,7 @@ Class FunctionPool
     ''' object is inserted only after the loop, and the result is Nothing unless the insert reports
     ''' doeOK.
     ''' </summary>
-    Function InsertObjectUsingProfileCard(ByRef Session As SmSession, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal FileType As String = "", Optional ByVal filename As String = "", Optional ByVal Directory As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmObject
+    Function InsertObjectUsingProfileCard(ByRef Session As SmSession, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal FileType As String = "", Optional ByVal filename As String = "", Optional ByVal Directory As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmObject
         Dim ErrorString As String = ""
         Dim SmartInstance As SmIntegrationTools.SmIntegrationStore
         Dim MetaView As SmIntegrationTools.ISmIntegrationGUIStore
@@ -317,7 +317,7 @@ Class FunctionPool
                 DisplaySystemMessage(Session, 42, MessageDegree.mdError, myObject.SmClass.ExternalName, ErrorString)
             End If
         Loop While Done = False
-        If myObject.InsertEx2(DefaultBehavior) = DatabaseOperationResultEnum.doeOK Then
+        If myObject.InsertEx2(DefaultBehavior) = DatabaseOperationResultEnum.SmOperationSuccess Then
             InsertObjectUsingProfileCard = myObject
         Else
             InsertObjectUsingProfileCard = Nothing
@@ -331,7 +331,7 @@ Class FunctionPool
     ''' Returns the ParentObject produced by AddToDesktopEx. When both refresh flags are set,
     ''' RefreshAllWindows takes precedence.
     ''' </summary>
-    Public Function LinkObjectToDesktop(ByRef obj As ISmObject, ByRef MainObject As ISmObject, Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone, Optional ByVal RefreshActiveWindow As Boolean = False, Optional ByVal RefreshAllWindows As Boolean = False) As ISmObject
+    Public Function LinkObjectToDesktop(ByRef obj As ISmObject, ByRef MainObject As ISmObject, Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone, Optional ByVal RefreshActiveWindow As Boolean = False, Optional ByVal RefreshAllWindows As Boolean = False) As ISmObject
         LinkObjectToDesktop = Nothing
         Dim AddedObject As ISmObject = Nothing
         Dim Behavior As ISmBehavior = obj.ObjectStore.DefaultBehavior.Clone
@@ -360,7 +360,7 @@ Class FunctionPool
     ''' Links the two objects through the first link class allowed between their classes. Any error,
     ''' for example no link class at all, jumps to L0 and returns Nothing.
     ''' </summary>
-    Public Function LinkObjectToObject(ByRef Object1 As ISmObject, ByRef Object2 As ISmObject, Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmObject
+    Public Function LinkObjectToObject(ByRef Object1 As ISmObject, ByRef Object2 As ISmObject, Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmObject
         On Error GoTo L0
 
         Dim Behavior As ISmBehavior = Object1.ObjectStore.DefaultBehavior.Clone
@@ -376,7 +376,7 @@ L0:
     ''' Creates a hierarchy link using the parent class's default hierarchical link class. Errors
     ''' jump to L0 and return Nothing, skipping the window refresh.
     ''' </summary>
-    Public Function LinkObjectToParent(ByRef obj As ISmObject, ByRef Parent As ISmObject, Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone, Optional ByVal RefreshActiveWindow As Boolean = False, Optional ByVal RefreshAllWindows As Boolean = False) As ISmObject
+    Public Function LinkObjectToParent(ByRef obj As ISmObject, ByRef Parent As ISmObject, Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone, Optional ByVal RefreshActiveWindow As Boolean = False, Optional ByVal RefreshAllWindows As Boolean = False) As ISmObject
         On Error GoTo L0
 
         Dim result As ISmObject
@@ -457,7 +457,7 @@ L0:
     ''' Authorization checking is switched off on a cloned behavior for this call. An empty result
     ''' is returned as Nothing, not as an empty collection, so callers must test for Nothing.
     ''' </summary>
-    Function RetrieveChildren(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmObjects
+    Function RetrieveChildren(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmObjects
         Dim ObjClassId As Short
         Dim QueryDefinition As ISmQueryDefinition
         Dim Behavior As ISmBehavior
@@ -494,7 +494,7 @@ L0:
         End If
     End Function
 
-    Function RetrieveFolderChildren(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmObjects
+    Function RetrieveFolderChildren(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmObjects
         Dim ObjClassId As Short
         ' The Folder class is looked up through the class field Session, not obj's session.
         Dim FolderClass As ISmClass = Session.MetaInfo.SmClassByName("Folder")
@@ -534,7 +534,7 @@ L0:
 
     End Function
 
-    Function RetrieveChildrenAndLinks(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmCompositeObjects
+    Function RetrieveChildrenAndLinks(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmCompositeObjects
         Dim ObjClassId As Short
         Dim QueryDefinition As ISmQueryDefinition
         Dim Behavior As ISmBehavior
@@ -564,7 +564,7 @@ L0:
         Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
         RetrieveChildrenAndLinks = obj.RetrieveChildrenAndLinksEx(QueryDefinition, Behavior)
     End Function
-    Function RetrieveParents(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmObjects
+    Function RetrieveParents(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmObjects
         Dim ObjClassId As Short
         Dim QueryDefinition As ISmQueryDefinition
         Dim Behavior As ISmBehavior
@@ -596,7 +596,7 @@ L0:
         RetrieveParents = obj.RetrieveParentsEx(QueryDefinition, Behavior)
     End Function
 
-    Function RetrieveParentsAndLinks(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmCompositeObjects
+    Function RetrieveParentsAndLinks(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmCompositeObjects
         Dim ObjClassId As Short
         Dim QueryDefinition As ISmQueryDefinition
         Dim Behavior As ISmBehavior
@@ -628,7 +628,7 @@ L0:
         RetrieveParentsAndLinks = obj.RetrieveParentsAndLinksEx(QueryDefinition, Behavior)
     End Function
 
-    Function RetrieveRelations(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmObjects
+    Function RetrieveRelations(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmObjects
         Dim ObjClassId As Short
         Dim QueryDefinition As ISmQueryDefinition
         Dim Behavior As ISmBehavior
@@ -659,7 +659,7 @@ L0:
         RetrieveRelations = obj.RetrieveRelationsEx(QueryDefinition, Behavior)
 
     End Function
-    Function RetrieveDocRelations(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmObjects
+    Function RetrieveDocRelations(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmObjects
         Dim ObjClassId As Short
         Dim QueryDefinition As ISmQueryDefinition
         Dim Behavior As ISmBehavior
@@ -694,7 +694,7 @@ L0:
 
     End Function
 
-    Function RetrieveRelationsAndLinks(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.odbNone) As ISmCompositeObjects
+    Function RetrieveRelationsAndLinks(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmCompositeObjects
         Dim ObjClassId As Short
         Dim QueryDefinition As ISmQueryDefinition
         Dim Behavior As ISmBehavior
@@ -971,7 +971,7 @@ L0:
 
         If Modal Then
             SmViewWindow.ShowModal()
-            If SmViewWindow.ModalResult = ModalResultEnum.mdrOK Then
+            If SmViewWindow.ModalResult = ModalResultEnum.smOK Then
                 ResultObject = SmView.Selected.SingleObject
                 DisplayObject = ResultObject.Clone
             Else
@@ -1026,7 +1026,7 @@ L0:
         If UseActiveStyle Then SmViewWindow.Style = ActiveStyle
         If Modal Then
             SmViewWindow.ShowModal()
-            If SmViewWindow.ModalResult = ModalResultEnum.mdrOK Then
+            If SmViewWindow.ModalResult = ModalResultEnum.smOK Then
                 ResultObject = SmView.Selected.SingleObject
                 DisplayObjects = ResultObject.Clone
             Else
@@ -1550,7 +1550,7 @@ L0:
         ' gives day 31 again.
         HeuteTag = DateAdd(DateInterval.Month, 1, HeuteTag)
 
-        HeuteTag = DateAdd(DateInterval.Day, -Day(HeuteTag), HeuteTag)
+        HeuteTag = DateAdd(DateInterval.Day, -DateAndTime.Day(HeuteTag), HeuteTag)
 
         ' CStr formats the date with the current culture's short date pattern, so the layout of
         ' the returned text follows the regional settings. This also applies to the other
@@ -1566,7 +1566,7 @@ L0:
 
 
         ' Subtracting (day - 1) days always gives day 1. From day 15 that is a step of -14.
-        HeuteTag = DateAdd(DateInterval.Day, 1 - Day(HeuteTag), HeuteTag)
+        HeuteTag = DateAdd(DateInterval.Day, 1 - DateAndTime.Day(HeuteTag), HeuteTag)
 
 
         GetFirstdayOfTheMonth = CStr(HeuteTag) & " 00:00:00"
@@ -1781,7 +1781,7 @@ L0:
         ObjectStore = Newobject.ObjectStore
         Dim session As SmSession = ObjectStore.Session
         Behavior = session.ObjectStore.DefaultBehavior.Clone
-        Behavior.ConfirmOperations = ConfirmOperationEnum.odbNone
+        Behavior.ConfirmOperations = ConfirmOperationEnum.coConfirmNone
 
         guiDlgs = session.GetService("SmGUISrv.SmCommonGUI")
         ChooseProjectandFolder = guiDlgs.Dialogs.NewSaveAsDialog
@@ -2133,7 +2133,7 @@ L0:
         Dim behavior As ISmBehavior
         Session = Obj.ObjectStore.Session
         behavior = Session.ObjectStore.DefaultBehavior.Clone
-        behavior.ConfirmOperations = ConfirmOperationEnum.odbNone
+        behavior.ConfirmOperations = ConfirmOperationEnum.coConfirmNone
 
         If Dialog.ControlsProperties.ItemByName("chkAddToDesktop").Checked Then
             If Obj.SmClass.EnabledTopLevelAssignment Then
@@ -2158,7 +2158,7 @@ L0:
         Dim behavior As ISmBehavior
 
         behavior = Session.ObjectStore.DefaultBehavior.Clone
-        behavior.ConfirmOperations = ConfirmOperationEnum.odbNone
+        behavior.ConfirmOperations = ConfirmOperationEnum.coConfirmNone
         behavior.InvokeScripts = False
         Return behavior
 

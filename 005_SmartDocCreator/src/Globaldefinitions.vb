@@ -1,5 +1,5 @@
 Module Globaldefinitions
-    Public GSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.SmSession
+    Public GSession As Global.SmarTeam.Std.Interop.SmarTeam.SmApplic.SmSession
     Public GEngine
     Public MsgFlag As Boolean = False
     Public CN_FLAG As Boolean = False

@@ -878,7 +878,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
             progress = New ProgressBarForm(text, Treeobjs.Data.RecordCount)
 
             progress.Show()
-            Application.DoEvents()
+            System.Windows.Forms.Application.DoEvents()
             For i = 1 To Treeobjs.Data.RecordCount - 1
                 Try
                     dstring = Treeobjs.Data.ValueAsString("S.CAD_REF_FILE_NAME", i)
@@ -895,7 +895,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
                 Catch Ex As Exception
                 End Try
                 progress.PerformStep()
-                Application.DoEvents()
+                System.Windows.Forms.Application.DoEvents()
             Next
             progress.Close()
         End If
@@ -920,7 +920,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
         Try
             ' State and path are read from Data retrieved before the delete. Local files are
             ' removed only for new or checked-out projects.
-            If obj.DeleteEx2(ConfirmBehavior) = SmApplic.DatabaseOperationResultEnum.smDBOperationOK Then
+            If obj.DeleteEx2(ConfirmBehavior) = SmApplic.DatabaseOperationResultEnum.SmOperationSuccess Then
                 'Deletion was successful -> delete project folder from working directory
                 If obj.Data.ValueAsSmallInt(attrState) = CNEW Or obj.Data.ValueAsSmallInt(attrState) = CCHECKOUT Then
 
@@ -935,19 +935,19 @@ Imports SmarTeam.Std.Interop.SmarTeam
                         ' folder.
                         progress = New ProgressBarForm(text, files.Length + 1)
                         progress.Show()
-                        Application.DoEvents()
+                        System.Windows.Forms.Application.DoEvents()
 
                         For Each file As String In files
                             IO.File.Delete(file)
                             progress.PerformStep()
-                            Application.DoEvents()
+                            System.Windows.Forms.Application.DoEvents()
                         Next
                         ' Only top-level files are deleted. Directory.Delete is not recursive and
                         ' throws if subfolders remain. The outer catch swallows this and falls
                         ' through to the final license release.
                         IO.Directory.Delete(Directory)
                         progress.PerformStep()
-                        Application.DoEvents()
+                        System.Windows.Forms.Application.DoEvents()
                     End If
                 End If
                 TheLicense.UnReleaseLUM()
@@ -1391,7 +1391,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
         pathname = pathname & "\" & obj.Value(MySettings.IDAttributeName)
 
         Dim intlr = Session.ObjectStore.DefaultBehavior.Clone
-        intlr.ConfirmOperations = SmApplic.ConfirmOperationEnum.smOperationAlways
+        intlr.ConfirmOperations = SmApplic.ConfirmOperationEnum.SmConfirmOperationYesToAll
         intlr.InvokeScripts = False
 
         'Step 1: clean all links of type latest in current object 
@@ -1427,7 +1427,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
 
         '=======================================================================================
         'loop
-        For Each tsmg In xmlcontent.SmgData()
+        For Each tsmg In xmlcontent.SmgData
             tfilename = tsmg.Filename
             'Step 1: Copy to project directory
             Try
@@ -1494,7 +1494,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
         Dim intlr As SmApplic.ISmBehavior
         Dim Session As SmApplic.SmSession = proj.ObjectStore.Session
         Dim RecordKey As String
-        childprops = funcpool.RetrieveChildren(proj, Nothing, 0, "", SmApplic.ConfirmOperationEnum.smOperationAlways)
+        childprops = funcpool.RetrieveChildren(proj, Nothing, 0, "", SmApplic.ConfirmOperationEnum.SmConfirmOperationYesToAll)
 
         intlr = funcpool.SetStandardBehavior(Session)
         RecordKey = MySettings.IDAttributeName
@@ -1842,7 +1842,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
         Dim Session As SmApplic.SmSession = obj.ObjectStore.Session
         Dim intlr As SmApplic.ISmBehavior
         intlr = Session.ObjectStore.DefaultBehavior.Clone
-        intlr.ConfirmOperations = SmApplic.ConfirmOperationEnum.smOperationAlways
+        intlr.ConfirmOperations = SmApplic.ConfirmOperationEnum.SmConfirmOperationYesToAll
 
         MySettings = New Settings
         MySettings.Load(Session)
@@ -2098,7 +2098,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
         Dim Session As SmApplic.SmSession = Newobject.ObjectStore.Session
         beh = Session.ObjectStore.DefaultBehavior.Clone()
 
-        beh.ConfirmOperations = SmApplic.ConfirmOperationEnum.smOperationAlways
+        beh.ConfirmOperations = SmApplic.ConfirmOperationEnum.SmConfirmOperationYesToAll
 
         c = Session.GetService("SmGUISrv.SmCommonGUI")
         dlg = c.Dialogs.NewSaveAsDialog()
@@ -2576,7 +2576,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
         Dim ConfirmBehavior As SmApplic.ISmBehavior
 
         ConfirmBehavior = GSession.ObjectStore.DefaultBehavior.Clone
-        ConfirmBehavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.smOperationAlways
+        ConfirmBehavior.ConfirmOperations = SmApplic.ConfirmOperationEnum.SmConfirmOperationYesToAll
         If saveas.ControlsProperties.ItemByName("chkAddToDesktop").Checked Then
             If proj.SmClass.EnabledTopLevelAssignment Then
 

@@ -9,7 +9,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         SmDbTypeMSSQLServer = 4
     End Enum
 
-    Public Class SmDatabase
+    Partial Public Class SmDatabase
         Public ReadOnly DatabaseType As DatabaseTypeEnum = DatabaseTypeEnum.SmDbTypeMSSQLServer
         Public ReadOnly SiteId As String = "1"
         Public ReadOnly Identifier As String = "pdm"
@@ -32,7 +32,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
     End Class
 
-    Public Class SmConfig
+    Partial Public Class SmConfig
         ' The user's home folder: work files go under it.
         Public ReadOnly HomeDirectory As String = Path.GetTempPath()
     End Class

@@ -12,7 +12,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
     End Class
 
-    Public Class ISmClasses
+    Partial Public Class ISmClasses
         Inherits List(Of ISmClass)
     End Class
 

@@ -83,7 +83,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmUtil
         End Sub
     End Class
 
-    Public Class ISmSessionUtil
+    Partial Public Class ISmSessionUtil
         Protected ReadOnly Session As ISmSession
 
         Friend Sub New(ByVal Session As ISmSession)

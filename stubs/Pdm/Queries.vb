@@ -22,13 +22,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public ReadOnly [Select] As New ISmQueryResultAttributes
     End Class
 
-    Public Class ISmQuery
+    Partial Public Class ISmQuery
         Public ReadOnly QueryDefinition As New ISmQueryDefinition
     End Class
 
     Partial Public Class ISmObjectStore
         Public Function NewQuery() As ISmQuery
-            Return New ISmQuery
+            Return New ISmQuery With {.Store = Me}
         End Function
     End Class
 
@@ -38,6 +38,14 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
     Public Enum SmDataTypesEnum
         SM_DT_SMALLINT
+        smString
+        smDate
+        smTime
+        smDateTime
+        smBoolean
+        smGuid
+        smReference
+        smDataTypeNumber
     End Enum
 
     Partial Public Class ISmRecord

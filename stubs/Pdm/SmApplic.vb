@@ -34,12 +34,15 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     End Enum
 
     Public Enum RevisionFilterEnum
+        rfeNone = 0
+        smApprovedOnly = 1
         SmRevisionFilterAccessibleForUser = 2
+        smCheckedOutOnly = 4
     End Enum
 
     ' The engine keeps the sessions that are logged in.
     Partial Public Class SmEngine
-        Friend Shared ReadOnly Sessions As New Dictionary(Of String, ISmSession)
+        Public Shared ReadOnly Sessions As New SmSessions
 
         Public Function CreateSession(ByVal Name As String) As ISmSession
             Return New SmSession(Me, Name)
@@ -121,7 +124,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Next
             For Each Row As DataRow In PdmDb.Table("select * from sm_attribute order by attr_order").Rows
                 Dim C As ISmClass = Nothing
-                If Classes.TryGetValue(CShort(Row("class_id")), C) Then C.Declared.Add(New ISmAttribute(C, Row))
+                If Classes.TryGetValue(CShort(Row("class_id")), C) Then C.Declared.Add(New ISmClassAttribute(C, Row))
             Next
         End Sub
 
@@ -253,7 +256,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     ' The object store: objects by class and id, lookups, sequences and queries.
     Partial Public Class ISmObjectStore
-        Friend ReadOnly Session As ISmSession
+        Public ReadOnly Session As ISmSession
         Public ReadOnly DefaultBehavior As New ISmBehavior
         Public ReadOnly Sequences As ISmSequences
 
@@ -549,7 +552,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public ReadOnly Roles As New ISmQueryRoles
     End Class
 
-    Public Class ISmQueryRoles
+    Partial Public Class ISmQueryRoles
         Private ReadOnly Items As New List(Of KeyValuePair(Of Integer, String))
 
         Public Sub Add(ByVal ClassId As Integer, ByVal Role As String)

@@ -117,7 +117,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
         Inherits ISmRecord
     End Class
 
-    Public Class SmHeaders
+    Partial Public Class SmHeaders
         Private ReadOnly Record As ISmRecord
 
         Friend Sub New(ByVal Record As ISmRecord)

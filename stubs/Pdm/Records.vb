@@ -1,0 +1,77 @@
+' Stand-in for more of the PDM system's record lists (SmRecList): small integers by row, headers
+' added to a list, a record's headers by name or index, and record lists made from records.
+Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
+
+    Partial Public Class ISmRecordList
+        Public Function ValueAsSmallInt(ByVal Name As String, ByVal Row As Integer) As Short
+            Return CShort(ValueAsInteger(Name, Row))
+        End Function
+
+        ' Gives the list a column of that name (its values empty).
+        Public Sub AddHeader(ByVal Name As String, ByVal Size As Integer, ByVal Type As SmDataTypesEnum)
+            If Not Rows.Columns.Contains(Name) Then Rows.Columns.Add(Name, GetType(Object))
+        End Sub
+    End Class
+
+    Partial Public Class SmHeaders
+        Public Function ItemByName(ByVal Name As String) As ISmRecordListHeader
+            Dim i As Integer = Record.IndexOf(Name)
+            If i < 0 Then Return Nothing
+            Return ItemByIndex(i)
+        End Function
+
+        Public Function ItemByIndex(ByVal Index As Integer) As ISmRecordListHeader
+            Return New ISmRecordListHeader(Record.Names(Index), Record.Values(Index))
+        End Function
+    End Class
+
+    ' A value's name, size and type, as the value it holds shows them: text is its length, a number
+    ' four bytes.
+    Public Class ISmRecordListHeader
+        Public ReadOnly Name As String
+        Public ReadOnly ValueSize As Integer
+        Public ReadOnly ValueType As SmDataTypesEnum
+
+        Friend Sub New(ByVal Name As String, ByVal Value As Object)
+            Me.Name = Name
+            ValueSize = 4
+            Select Case True
+                Case TypeOf Value Is String
+                    ValueType = SmDataTypesEnum.smString
+                    ValueSize = CStr(Value).Length
+                Case TypeOf Value Is Date
+                    ValueType = SmDataTypesEnum.smDateTime
+                Case TypeOf Value Is Boolean
+                    ValueType = SmDataTypesEnum.smBoolean
+                Case TypeOf Value Is Guid
+                    ValueType = SmDataTypesEnum.smGuid
+                Case TypeOf Value Is Short
+                    ValueType = SmDataTypesEnum.SM_DT_SMALLINT
+                    ValueSize = 2
+                Case Else
+                    ValueType = SmDataTypesEnum.smDataTypeNumber
+            End Select
+        End Sub
+    End Class
+
+    Friend Module Records
+        ' A record list of the records, with a column for every name any of them holds.
+        Friend Function ListOf(ByVal Items As IEnumerable(Of ISmRecord)) As SmRecordList
+            Dim Table As New DataTable
+            For Each R As ISmRecord In Items
+                For Each N As String In R.Names
+                    If Not Table.Columns.Contains(N) Then Table.Columns.Add(N, GetType(Object))
+                Next
+            Next
+            For Each R As ISmRecord In Items
+                Dim Row As DataRow = Table.NewRow()
+                For i As Integer = 0 To R.Names.Count - 1
+                    Row(R.Names(i)) = If(R.Values(i), DBNull.Value)
+                Next
+                Table.Rows.Add(Row)
+            Next
+            Return New SmRecordList(Table)
+        End Function
+    End Module
+
+End Namespace
