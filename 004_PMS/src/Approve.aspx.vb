@@ -145,8 +145,8 @@ Public Class Approve
 
                                 '設定 LC
                                 Dim SmSessionUtil As SmUtil.SmSessionUtil = SmSession.Services("SmUtil.SmSessionUtil")
-                                Dim recCheckIn As SmRecList.SmRecord = CreateObject("SmRecList.SmRecord")
-                                recCheckIn.AddHeader("CHECKININ_MODE", 2, SmRecList.SmDataTypesEnum.smINT16)
+                                Dim recCheckIn As SmRecList.SmRecord = New SmRecList.SmRecord
+                                recCheckIn.AddHeader("CHECKININ_MODE", 2, SmRecList.SmDataTypesEnum.SM_DT_SMALLINT)
                                 recCheckIn.ValueAsSmallInt("CHECKININ_MODE") = 1
 
                                 Dim x As Integer
@@ -202,7 +202,7 @@ Public Class Approve
         Try
             Dim m As System.Web.Mail.MailMessage
             m = New System.Web.Mail.MailMessage
-            m.From = SmSession.USID
+            m.From = SmSession.UserMetaInfo.User.Data.ValueAsString("USER_EMAIL")
             m.To = Text1.Value
             m.Subject = Text2.Value
             m.BodyFormat = System.Web.Mail.MailFormat.Text

@@ -222,7 +222,7 @@ Class FunctionPool
     Public Sub IncrementSequences(ByRef obj As ISmObject, Optional ByVal SaveSequenceValue As Boolean = False)
         Dim i As Integer
         Dim AttribName As String
-        Dim TheAttribute As ISmClassAttribute            ' one attribute, from the object's attributes collection
+        Dim TheAttribute As ISmAttribute            ' one attribute, from the object's attributes collection
         Dim TheSeq As ISmSequence                         ' to hold the Sequence object of particular attribute
         For i = 0 To obj.Data.Headers.Count - 1
             AttribName = obj.Data.Headers.ItemByIndex(i).Name
@@ -484,7 +484,7 @@ L0:
         Behavior = obj.ObjectStore.DefaultBehavior.Clone
         Behavior.ConfirmOperations = ConfirmOperation
         Behavior.CheckAuthorization = False
-        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
+        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.voaAccepted
 
         RetrieveChildren = obj.RetrieveChildrenEx(QueryDefinition, Behavior)
         ' Only this function converts an empty result to Nothing. The other Retrieve... helpers
@@ -529,7 +529,7 @@ L0:
         Behavior = obj.ObjectStore.DefaultBehavior.Clone
         Behavior.ConfirmOperations = ConfirmOperation
         Behavior.CheckAuthorization = False
-        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
+        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.voaAccepted
         RetrieveFolderChildren = obj.RetrieveChildrenEx(QueryDefinition, Behavior)
 
     End Function
@@ -561,7 +561,7 @@ L0:
         Behavior = obj.ObjectStore.DefaultBehavior.Clone
         Behavior.ConfirmOperations = ConfirmOperation
         Behavior.CheckAuthorization = False
-        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
+        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.voaAccepted
         RetrieveChildrenAndLinks = obj.RetrieveChildrenAndLinksEx(QueryDefinition, Behavior)
     End Function
     Function RetrieveParents(ByRef obj As ISmObject, Optional ByRef cls As ISmClass = Nothing, Optional ByVal classid As Short = 0, Optional ByVal ClassName As String = "", Optional ByVal ConfirmOperation As ConfirmOperationEnum = ConfirmOperationEnum.coConfirmNone) As ISmObjects
@@ -592,7 +592,7 @@ L0:
         Behavior = obj.ObjectStore.DefaultBehavior.Clone
         Behavior.ConfirmOperations = ConfirmOperation
         Behavior.CheckAuthorization = False
-        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
+        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.voaAccepted
         RetrieveParents = obj.RetrieveParentsEx(QueryDefinition, Behavior)
     End Function
 
@@ -624,7 +624,7 @@ L0:
         Behavior = obj.ObjectStore.DefaultBehavior.Clone
         Behavior.ConfirmOperations = ConfirmOperation
         Behavior.CheckAuthorization = False
-        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
+        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.voaAccepted
         RetrieveParentsAndLinks = obj.RetrieveParentsAndLinksEx(QueryDefinition, Behavior)
     End Function
 
@@ -655,7 +655,7 @@ L0:
         Behavior = obj.ObjectStore.DefaultBehavior.Clone
         Behavior.ConfirmOperations = ConfirmOperation
         Behavior.CheckAuthorization = False
-        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
+        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.voaAccepted
         RetrieveRelations = obj.RetrieveRelationsEx(QueryDefinition, Behavior)
 
     End Function
@@ -689,7 +689,7 @@ L0:
         Behavior = obj.ObjectStore.DefaultBehavior.Clone
         Behavior.ConfirmOperations = ConfirmOperation
         Behavior.CheckAuthorization = False
-        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
+        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.voaAccepted
         RetrieveDocRelations = obj.RetrieveRelationsEx(QueryDefinition, Behavior)
 
     End Function
@@ -721,7 +721,7 @@ L0:
         Behavior = obj.ObjectStore.DefaultBehavior.Clone
         Behavior.ConfirmOperations = ConfirmOperation
         Behavior.CheckAuthorization = False
-        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
+        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.voaAccepted
         RetrieveRelationsAndLinks = obj.RetrieveRelationsAndLinksEx(QueryDefinition, Behavior)
     End Function
 
@@ -827,7 +827,7 @@ L0:
             qquery.QueryDefinition.Where.Add("", Attrib, "=", Value, , "F")
         End If
         Behavior.CheckAuthorization = False
-        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.veaView
+        Behavior.ViewObjectAuthorization = ViewObjectAuthorizationEnum.voaAccepted
         qquery.RunEx(Behavior)
         If qquery.QueryResult.RecordCount > 0 Then
             SelectObject = Session.ObjectStore.ObjectFromData(qquery.QueryResult.GetRecord(0), True)
@@ -1147,7 +1147,7 @@ L0:
         AttributeValue = result
     End Function
 
-    Function MandatoryAttributeHasValue(ByRef obj As ISmObject, ByRef Attrib As ISmClassAttribute) As Boolean
+    Function MandatoryAttributeHasValue(ByRef obj As ISmObject, ByRef Attrib As ISmAttribute) As Boolean
         ' FILE_TYPE is checked regardless of its Mandatory flag. It is required exactly when
         ' FILE_NAME is filled, so FILE_NAME "a.doc" with no file type fails, and an empty
         ' FILE_NAME always passes.
@@ -1176,7 +1176,7 @@ L0:
     Function MandatoryAttributesHaveValues(ByRef obj As ISmObject, ByRef AttributesWithoutValue As String, Optional ByVal Separator As String = ", ") As Boolean
 
         AttributesWithoutValue = ""
-        Dim ClassAttr As ISmClassAttribute
+        Dim ClassAttr As ISmAttribute
         Dim i As Integer
         Dim result As Boolean
         Dim bm As Boolean
@@ -1392,8 +1392,8 @@ L0:
         Dim flowStore As SmFlowStore
         Dim flowSession As SmFlowSession
         Dim FlowChart As SmFlowchart
-        Dim SourceNode As SmNode = Nothing
-        Dim SourceResponse As SmResponse = Nothing
+        Dim SourceNode As ISmNode = Nothing
+        Dim SourceResponse As ISmResponse = Nothing
         Dim Approver As ISmObject = Nothing
         Dim smclass3 As ISmClass = Nothing
         Dim counter As Integer = Nothing
@@ -1975,7 +1975,7 @@ L0:
         Dim MaxLength As Int16
         Dim Values() As String
         Dim Attribname As String
-        Dim ClassAttr2 As ISmClassAttribute
+        Dim ClassAttr2 As ISmAttribute
         Dim ReferClid As Integer
         Dim ReferObj As ISmObject
         PropValues = New Collection

@@ -1,15 +1,12 @@
 ' Stand-in for more of the PDM system's object store (SmApplic): objects made from records,
-' composite objects (one object for each role "F", "L", "S" of a row, whose columns are named
-' "<role>.<attribute>"), tree files that walk an object's children, and running an object's program.
+' composite objects made from records (one object for each role "F", "L", "S" of a row, whose columns
+' are named "<role>.<attribute>"; the classes are in Objects.vb), tree files that walk an object's
+' children, and running an object's program.
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Partial Public Class ISmObjectStore
-        Public Function NewObjects() As ISmObjects
-            Return New ISmObjects
-        End Function
-
         ' The object whose CLASS_ID and OBJECT_ID the record holds, with the record as its data (a
         ' link's record also names its ends); with Retrieve set, its stored values are read too.
         Public Function ObjectFromData(ByVal Record As ISmRecord, Optional ByVal Retrieve As Boolean = False) As ISmObject
@@ -23,14 +20,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         ' The object of the list's first record.
         Public Function ObjectFromData(ByVal Records As ISmRecordList, Optional ByVal Retrieve As Boolean = False) As ISmObject
             Return ObjectFromData(Records.GetRecord(0), Retrieve)
-        End Function
-
-        Public Function ObjectsFromData(ByVal Records As ISmRecordList, Optional ByVal Retrieve As Boolean = False) As ISmObjects
-            Dim Result As New ISmObjects
-            For i As Integer = 0 To Records.RecordCount - 1
-                Result.Add(ObjectFromData(Records.GetRecord(i), Retrieve))
-            Next
-            Return Result
         End Function
 
         ' Row Index as a composite object: its columns "<role>.<name>" split by role, in the order the
@@ -68,64 +57,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Dim Tool As ISmApplicationTool = Session.MetaInfo.DefaultApplicationTools.ItemByFileType(ApplicationToolTypeEnum.attAppModule, Obj.Data.ValueAsInteger("FILE_TYPE"))
             If Tool Is Nothing Then Throw New InvalidOperationException("No program for " & Operation.Name & " of file type " & Obj.Data.ValueAsString("FILE_TYPE"))
             Process.Start(Tool.CommandLine, """" & Path.Combine(Obj.Data.ValueAsString("DIRECTORY"), Obj.Data.ValueAsString("FILE_NAME")) & """")
-        End Sub
-    End Class
-
-    ' One object for each role.
-    Public Class ISmCompositeObject
-        Private ReadOnly Roles() As String
-        Private ReadOnly Objects() As ISmObject
-
-        Friend Sub New(ByVal Roles() As String, ByVal Objects() As ISmObject)
-            Me.Roles = Roles
-            Me.Objects = Objects
-        End Sub
-
-        Public Function ItemByIndex(ByVal Index As Integer) As ISmObject
-            Return Objects(Index)
-        End Function
-
-        ' Nothing when the composite has no such role.
-        Public Function ItemByRole(ByVal Role As String) As ISmObject
-            Dim i As Integer = Array.IndexOf(Roles, Role)
-            If i < 0 Then Return Nothing
-            Return Objects(i)
-        End Function
-
-        ' The roles' data in one record, each name as "<role>.<name>".
-        Public ReadOnly Property Data As SmRecord
-            Get
-                Dim Record As New SmRecord
-                For i As Integer = 0 To Roles.Length - 1
-                    For j As Integer = 0 To Objects(i).Data.Names.Count - 1
-                        Record.Value(If(Roles(i) = "", "", Roles(i) & ".") & Objects(i).Data.Names(j)) = Objects(i).Data.Values(j)
-                    Next
-                Next
-                Return Record
-            End Get
-        End Property
-    End Class
-
-    Public Class ISmCompositeObjects
-        Inherits List(Of ISmCompositeObject)
-        Public ReadOnly ObjectStore As ISmObjectStore
-
-        Friend Sub New(ByVal Store As ISmObjectStore)
-            ObjectStore = Store
-        End Sub
-
-        Public ReadOnly Property Data As ISmRecordList
-            Get
-                Return Records.ListOf(Me.Select(Function(C) CType(C.Data, ISmRecord)))
-            End Get
-        End Property
-    End Class
-
-    Public Class SmCompositeObjects
-        Inherits ISmCompositeObjects
-
-        Friend Sub New(ByVal Store As ISmObjectStore)
-            MyBase.New(Store)
         End Sub
     End Class
 

@@ -130,7 +130,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmIntegrationTools
     End Class
 
     Public Class ISmClassMapping
-        Public Attribute As ISmClassAttribute
+        Public Attribute As ISmAttribute
         Public MaxLength As Integer
     End Class
 

@@ -42,44 +42,32 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
 
         Public Function RetrieveChildrenEx(ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObjects
-            Return Linked(Hierarchical().Where(Function(L) SmClass.IsA(L.ClassId1)), QueryDefinition)
+            Return RetrieveChildren(QueryDefinition)
         End Function
 
         Public Function RetrieveParentsEx(ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObjects
-            Return Linked(Hierarchical().Where(Function(L) SmClass.IsA(L.ClassId2)), QueryDefinition, True)
+            Return Linked(Hierarchical().Where(Function(L) SmClass.IsA(L.ClassId2)), QueryDefinition, True).Related()
         End Function
 
         Public Function RetrieveRelationsEx(ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObjects
             Return RetrieveRelations(QueryDefinition)
         End Function
 
-        ' The same objects as the calls above, each with its link: roles "L" (the link) and "S".
+        ' The same objects as the calls above, each with its link read: roles "L" (the link) and "S".
         Public Function RetrieveChildrenAndLinksEx(ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmCompositeObjects
-            Return WithLinks(Hierarchical().Where(Function(L) SmClass.IsA(L.ClassId1)), QueryDefinition, False)
+            Return LinksRead(Linked(Hierarchical().Where(Function(L) SmClass.IsA(L.ClassId1)), QueryDefinition))
         End Function
 
         Public Function RetrieveParentsAndLinksEx(ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmCompositeObjects
-            Return WithLinks(Hierarchical().Where(Function(L) SmClass.IsA(L.ClassId2)), QueryDefinition, True)
+            Return LinksRead(Linked(Hierarchical().Where(Function(L) SmClass.IsA(L.ClassId2)), QueryDefinition, True))
         End Function
 
         Public Function RetrieveRelationsAndLinksEx(ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmCompositeObjects
-            Return WithLinks(Meta.LinkClasses().Where(Function(L) SmClass.IsA(L.ClassId1)), QueryDefinition, False)
+            Return RetrieveRelationsAndLinks(QueryDefinition)
         End Function
 
-        Private Function WithLinks(ByVal Links As IEnumerable(Of ISmClass), ByVal QueryDefinition As ISmQueryDefinition, ByVal OnSide2 As Boolean) As ISmCompositeObjects
-            Dim Result As New ISmCompositeObjects(ObjectStore)
-            Dim Other As String = If(OnSide2, "1", "2"), Own As String = If(OnSide2, "2", "1")
-            For Each L As ISmClass In Links
-                If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(L, "L") Then Continue For
-                For Each Row As DataRow In PdmDb.Table("select class_id" & Other & ", object_id" & Other & " from " & L.TableName & " where object_id" & Own & " = @p0 and class_id" & Own & " = @p1 order by object_id" & Other, ObjectId, ClassId).Rows
-                    Dim Found As ISmObject = ObjectStore.RetrieveObject(CShort(Row(0)), CInt(Row(1)))
-                    If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(Found.SmClass, "S") Then Continue For
-                    Dim LinkObj As New ISmObject(ObjectStore, L.ClassId, 0)
-                    LinkObj.Ends = If(OnSide2, New Integer() {Found.ClassId, Found.ObjectId, ClassId, ObjectId}, New Integer() {ClassId, ObjectId, Found.ClassId, Found.ObjectId})
-                    LinkObj.Retrieve()
-                    Result.Add(New ISmCompositeObject(New String() {"L", "S"}, New ISmObject() {LinkObj, Found}))
-                Next
-            Next
+        Private Shared Function LinksRead(ByVal Result As ISmCompositeObjects) As ISmCompositeObjects
+            Result.ForEach(Sub(C) C(0).Retrieve())
             Return Result
         End Function
 
@@ -114,11 +102,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                 Return Records.ListOf(Me.Select(Function(O) CType(O.Data, ISmRecord)))
             End Get
         End Property
-    End Class
-
-    ' The objects that a selection from several query results gives, one list for each result.
-    Public Class ISmMultiObjects
-        Inherits List(Of ISmObjects)
     End Class
 
 End Namespace

@@ -1,7 +1,7 @@
 ' Stand-in for more of the PDM system's metadata (SmApplic): what a class is (object, lookup), its
-' leaf classes, its links, whether it holds files and revisions, its attributes by name, the main
-' class, and the programs registered for file types (table sm_application_tool of
-' stubs/Pdm/db/02_integration.sql).
+' leaf classes, its links, whether it holds files and revisions, its attributes' external names and
+' whether they must have a value, the main class, and the programs registered for file types (table
+' sm_application_tool of stubs/Pdm/db/02_integration.sql).
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
@@ -9,10 +9,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     Public Enum ClassTypeEnum
         octObjectClass = 1
         octLookUpClass = 2
-    End Enum
-
-    Public Enum ViewObjectAuthorizationEnum
-        veaView
     End Enum
 
     Public Enum ApplicationToolTypeEnum
@@ -142,14 +138,8 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
     End Class
 
-    ' An attribute as a class declares it; a primary identifier attribute must have a value.
-    Public Class ISmClassAttribute
-        Inherits ISmAttribute
-
-        Friend Sub New(ByVal C As ISmClass, ByVal Row As DataRow)
-            MyBase.New(C, Row)
-        End Sub
-
+    ' A primary identifier attribute must have a value.
+    Partial Public Class ISmAttribute
         Public ReadOnly Property ExternalName As String
             Get
                 Return Name
@@ -161,13 +151,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                 Return InPrimaryIdentifier(Name)
             End Get
         End Property
-    End Class
-
-    Partial Public Class ISmClassAttributes
-        ' The attribute of that name, Nothing where the class has none.
-        Public Function ItemByName(ByVal Name As String) As ISmClassAttribute
-            Return CType(Item(Name), ISmClassAttribute)
-        End Function
     End Class
 
     ' The programs registered for file types.

@@ -1,5 +1,6 @@
 ' Stand-in for more of the PDM system's object store (SmApplic): attributes by name, lookups by id and
-' unique name, revisions, links as objects, defaults and global sequence numbers.
+' unique name, revisions, links as objects, related objects with their links (composite objects, each
+' object in its role), lists of object lists, defaults and global sequence numbers.
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
@@ -16,6 +17,82 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Inherits List(Of ISmClass)
     End Class
 
+    Public Class ISmMultiObjects
+        Inherits List(Of ISmObjects)
+    End Class
+
+    ' Objects that go together, each in its role: a related object and its link ("L", "S"), or a row
+    ' of composite data or of a tree (Composites.vb).
+    Public Class ISmCompositeObject
+        Inherits List(Of ISmObject)
+        Private ReadOnly Roles() As String
+
+        Friend Sub New(ByVal Roles() As String, ByVal Objects() As ISmObject)
+            MyBase.New(Objects)
+            Me.Roles = Roles
+        End Sub
+
+        ' The one of that class or of a sub class of it; Nothing where there is none.
+        Public Function ItemByClassId(ByVal ClassId As Short) As ISmObject
+            Return Find(Function(O) O.SmClass.IsA(ClassId))
+        End Function
+
+        Public Function ItemByIndex(ByVal Index As Integer) As ISmObject
+            Return Me(Index)
+        End Function
+
+        ' Nothing when the composite has no such role.
+        Public Function ItemByRole(ByVal Role As String) As ISmObject
+            Dim i As Integer = Array.IndexOf(Roles, Role)
+            If i < 0 Then Return Nothing
+            Return Me(i)
+        End Function
+
+        ' The roles' data in one record, each name as "<role>.<name>".
+        Public ReadOnly Property Data As SmRecord
+            Get
+                Dim Record As New SmRecord
+                For i As Integer = 0 To Roles.Length - 1
+                    For j As Integer = 0 To Me(i).Data.Names.Count - 1
+                        Record.Value(If(Roles(i) = "", "", Roles(i) & ".") & Me(i).Data.Names(j)) = Me(i).Data.Values(j)
+                    Next
+                Next
+                Return Record
+            End Get
+        End Property
+    End Class
+
+    Public Class ISmCompositeObjects
+        Inherits List(Of ISmCompositeObject)
+        Public ReadOnly ObjectStore As ISmObjectStore
+
+        Friend Sub New(ByVal Store As ISmObjectStore)
+            ObjectStore = Store
+        End Sub
+
+        ' The related objects alone.
+        Friend Function Related() As ISmObjects
+            Dim Result As New ISmObjects
+            Result.AddRange(Me.Select(Function(C) C(1)))
+            Return Result
+        End Function
+
+        ' The composites' data, one record each.
+        Public ReadOnly Property Data As ISmRecordList
+            Get
+                Return Records.ListOf(Me.Select(Function(C) CType(C.Data, ISmRecord)))
+            End Get
+        End Property
+    End Class
+
+    Public Class SmCompositeObjects
+        Inherits ISmCompositeObjects
+
+        Friend Sub New(ByVal Store As ISmObjectStore)
+            MyBase.New(Store)
+        End Sub
+    End Class
+
     Partial Public Class ISmClassAttributes
         ' The attribute of that name, Nothing where the class has none.
         Default Public Overloads ReadOnly Property Item(ByVal Name As String) As ISmAttribute
@@ -23,6 +100,22 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                 Return Find(Function(A) String.Compare(A.Name, Name, True) = 0)
             End Get
         End Property
+
+        Public Function ItemByName(ByVal Name As String) As ISmAttribute
+            Return Item(Name)
+        End Function
+    End Class
+
+    Partial Public Class ISmClass
+        Public Function AttributeExists(ByVal Name As String) As Boolean
+            Return Attributes.ItemByName(Name) IsNot Nothing
+        End Function
+    End Class
+
+    Partial Public Class ISmUserMetaInfo
+        Public Function GetUserObject(ByVal ClassId As Short, ByVal ObjectId As Integer) As ISmObject
+            Return User.ObjectStore.RetrieveObject(ClassId, ObjectId)
+        End Function
     End Class
 
     Partial Public Class ISmObjectStore
@@ -38,6 +131,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ' The link classes that can join the two objects' classes; a link class that is not
         ' hierarchical joins them in either order.
+        Public Function NewObjects() As ISmObjects
+            Return New ISmObjects
+        End Function
+
         Public Function GetPossibleLinkClassesBetweenObjects(ByVal Parent As ISmObject, ByVal Child As ISmObject) As ISmClasses
             Dim Result As New ISmClasses
             Result.AddRange(Session.MetaInfo.LinkClasses().Where(Function(L) (Parent.SmClass.IsA(L.ClassId1) And Child.SmClass.IsA(L.ClassId2)) Or (Not L.IsHierarchical And Child.SmClass.IsA(L.ClassId1) And Parent.SmClass.IsA(L.ClassId2))))
@@ -76,6 +173,28 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ' The last revision of this object: the objects of its class family with the same value of
         ' the primary identifier, the highest REVISION (or id) last.
+        ' The object that a reference attribute names, of the attribute's referenced class.
+        Public Function GetReferencedObject(ByVal AttrName As String) As ISmObject
+            If TypeOf Data.Value(AttrName) Is DBNull Then Return Nothing
+            Return ObjectStore.RetrieveObject(SmClass.Attributes.ItemByName(AttrName).ReferencedClassId, CInt(Data.Value(AttrName)))
+        End Function
+
+        ' Every revision of the object (the rows of its key), the latest first.
+        Public Function RetrieveAllRevisions(Optional ByVal Attributes As ISmClassAttributes = Nothing) As ISmObjects
+            Dim Result As New ISmObjects
+            Dim Key As ISmAttribute = SmClass.Attributes.Find(Function(A) A.InPrimaryIdentifier(A.Name))
+            If Key Is Nothing Then
+                Result.Add(Me)
+                Return Result
+            End If
+            Dim Table As String = Key.SmClass.TableName
+            Dim Order As String = If(Data.Headers.HeaderExists("REVISION"), "revision desc, object_id desc", "object_id desc")
+            For Each Row As DataRow In PdmDb.Table("select object_id from " & Table & " where " & Key.Name & " = (select " & Key.Name & " from " & Table & " where object_id = @p0) order by " & Order, ObjectId).Rows
+                Result.Add(ObjectStore.RetrieveObject(ClassId, CInt(Row(0))))
+            Next
+            Return Result
+        End Function
+
         Public Function RetrieveLastRevisionObject(Optional ByVal Filter As RevisionFilterEnum = RevisionFilterEnum.SmRevisionFilterAccessibleForUser) As ISmObject
             Dim Key As ISmAttribute = SmClass.Attributes.Find(Function(A) A.InPrimaryIdentifier(A.Name))
             If Key Is Nothing Then Return Me
@@ -96,6 +215,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             LinkObj.Ends = New Integer() {ClassId, ObjectId, Child.ClassId, Child.ObjectId}
             LinkObj.Retrieve()
             Return LinkObj
+        End Function
+
+        ' The objects related to this one (as RetrieveRelations), each with its link read.
+        Public Function RetrieveRelationsAndLinks(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmCompositeObjects
+            Dim Result As ISmCompositeObjects = Relations(QueryDefinition)
+            Result.ForEach(Sub(C) C(0).Retrieve())
+            Return Result
         End Function
 
         ' Links this object under Parent; a link class of 0 is the hierarchical one between them.

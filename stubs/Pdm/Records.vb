@@ -1,16 +1,11 @@
-' Stand-in for more of the PDM system's record lists (SmRecList): small integers by row, headers
-' added to a list, a record's headers by name or index, and record lists made from records.
+' Stand-in for more of the PDM system's record lists (SmRecList): small integers by row, a record's
+' headers by name or index, and record lists made from records.
 Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
     Partial Public Class ISmRecordList
         Public Function ValueAsSmallInt(ByVal Name As String, ByVal Row As Integer) As Short
             Return CShort(ValueAsInteger(Name, Row))
         End Function
-
-        ' Gives the list a column of that name (its values empty).
-        Public Sub AddHeader(ByVal Name As String, ByVal Size As Integer, ByVal Type As SmDataTypesEnum)
-            If Not Rows.Columns.Contains(Name) Then Rows.Columns.Add(Name, GetType(Object))
-        End Sub
     End Class
 
     Partial Public Class SmHeaders

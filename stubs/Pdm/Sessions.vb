@@ -114,23 +114,19 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             End SyncLock
         End Sub
 
-        ' The session's services by ProgID.
+        ' The session's services by ProgID: those of Services and the desktop's.
         Public Function GetService(ByVal ProgId As String) As Object
             Select Case ProgId
-                Case "SmUtil.SmSessionUtil"
-                    Return New SmUtil.SmSessionUtil(Me)
                 Case "SmGUISrv.SmGUIServices"
                     Return New SmGUISrv.SmGUIServices(Me)
                 Case "SmGUISrv.SmCommonGUI"
                     Return New SmGUISrv.SmCommonGUI(Me)
                 Case "SmIntegrationTool.SmIntegrationStore"
                     Return New SmIntegrationTools.SmIntegrationStore(Me)
-                Case "SmartFlow.SmFlowStore"
-                    Return New SmartFlow.SmFlowStore(Me)
                 Case "SmCad.SmCADInterface"
                     Return New SmCad.SmCADInterface(Me)
             End Select
-            Throw New ArgumentException("No service " & ProgId)
+            Return Services(ProgId)
         End Function
 
         Public Function NewVariantList() As ISmVariantList

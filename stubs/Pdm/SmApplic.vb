@@ -19,6 +19,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         coConfirmNone
         SmConfirmOperationYesToAll
         SM_CFG_DEFAULT
+        SmConfirmOperationNo
+        SM_CONFIRM_ENABLE_CANCEL
+        smConfirmChangeState
+        smConfirmDetachElement
     End Enum
 
     Public Enum SelectModeEnum
@@ -27,6 +31,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Public Enum DatabaseOperationResultEnum
         SmOperationSuccess = 0
+        DatabaseDuplicateRecordError
+        DatabaseRecordNotFoundError
+        DatabaseInvalidReferenceError
+        DatabaseOperationCanceled
     End Enum
 
     Public Enum CheckLinksOnDeleteEnum
@@ -38,6 +46,15 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         smApprovedOnly = 1
         SmRevisionFilterAccessibleForUser = 2
         smCheckedOutOnly = 4
+    End Enum
+
+    ' The operation that an authorization check asks about.
+    Public Enum SmAuthorizationValue
+        smAuthorizationRead = 14
+    End Enum
+
+    Public Enum ViewObjectAuthorizationEnum
+        voaAccepted
     End Enum
 
     ' The engine keeps the sessions that are logged in.
@@ -124,7 +141,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Next
             For Each Row As DataRow In PdmDb.Table("select * from sm_attribute order by attr_order").Rows
                 Dim C As ISmClass = Nothing
-                If Classes.TryGetValue(CShort(Row("class_id")), C) Then C.Declared.Add(New ISmClassAttribute(C, Row))
+                If Classes.TryGetValue(CShort(Row("class_id")), C) Then C.Declared.Add(New ISmAttribute(C, Row))
             Next
         End Sub
 
@@ -321,7 +338,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     ' A business object: a row in the table of its class and of each super class.
     Partial Public Class ISmObject
         Public ReadOnly ObjectStore As ISmObjectStore
-        Public ClassId As Short
+        Public Property ClassId As Short
         Public ObjectId As Integer
         Public Data As New SmRecord
 
@@ -409,13 +426,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Me
         End Function
 
-        Public Function UpdateEx(Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObject
+        Public Function UpdateEx(Optional ByVal Behavior As ISmBehavior = Nothing) As DatabaseOperationResultEnum
             If Ends IsNot Nothing Then
                 Dim LinkCols As List(Of String) = Columns(SmClass.TableName).Where(Function(C) Not {"CLASS_ID", "CLASS_ID1", "OBJECT_ID1", "CLASS_ID2", "OBJECT_ID2"}.Contains(C)).ToList()
                 Dim LinkArgs As New List(Of Object)(Ends.Cast(Of Object))
                 LinkArgs.AddRange(LinkCols.Select(Function(C) Stored(C)))
                 If LinkCols.Count > 0 Then PdmDb.Execute("update " & SmClass.TableName & " set " & String.Join(", ", LinkCols.Select(Function(C, i) C & " = @p" & (i + 4))) & LinkWhere, LinkArgs.ToArray())
-                Return Me
+                Return DatabaseOperationResultEnum.SmOperationSuccess
             End If
             For Each T As String In SmClass.Tables()
                 Dim Cols As List(Of String) = Columns(T).Where(Function(C) C <> "OBJECT_ID" And C <> "CLASS_ID").ToList()
@@ -425,7 +442,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                 Args.AddRange(Cols.Select(Function(C) Stored(C)))
                 PdmDb.Execute("update " & T & " set " & Sets & " where object_id = @p0", Args.ToArray())
             Next
-            Return Me
+            Return DatabaseOperationResultEnum.SmOperationSuccess
         End Function
 
         ' Deletes the object's rows and the links that hold it.
@@ -479,30 +496,43 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ' The objects linked under this one by hierarchical links.
         Public Function RetrieveChildren(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmObjects
-            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) L.IsHierarchical And SmClass.IsA(L.ClassId1)), QueryDefinition)
+            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) L.IsHierarchical And SmClass.IsA(L.ClassId1)), QueryDefinition).Related()
         End Function
 
-        ' The objects linked under this one by any link class; a query definition's roles narrow it to
-        ' the link classes ("L") and the classes of the linked objects ("S") it names.
+        ' The objects related to this one: linked under it by any link class, or above it by a link
+        ' class that is not hierarchical (such a link joins its objects in either order); a query
+        ' definition's roles narrow it to the link classes ("L") and the classes of the related
+        ' objects ("S") it names.
         Public Function RetrieveRelations(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmObjects
-            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) SmClass.IsA(L.ClassId1)), QueryDefinition)
+            Return Relations(QueryDefinition).Related()
+        End Function
+
+        ' The related objects of RetrieveRelations, each with its link (not yet read).
+        Private Function Relations(ByVal QueryDefinition As ISmQueryDefinition) As ISmCompositeObjects
+            Dim Result As ISmCompositeObjects = Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) SmClass.IsA(L.ClassId1)), QueryDefinition)
+            Result.AddRange(Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) Not L.IsHierarchical And SmClass.IsA(L.ClassId2)), QueryDefinition, True))
+            Return Result
         End Function
 
         ' The objects on this project's desktop: those AddToDesktopEx linked to it (it on side 2) by a
         ' link class that is not hierarchical; the query definition's roles narrow it likewise.
         Public Function RetrieveRelatedDesktopObjects(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmObjects
-            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) Not L.IsHierarchical And SmClass.IsA(L.ClassId2)), QueryDefinition, True)
+            Return Linked(ObjectStore.Session.MetaInfo.LinkClasses().Where(Function(L) Not L.IsHierarchical And SmClass.IsA(L.ClassId2)), QueryDefinition, True).Related()
         End Function
 
-        Private Function Linked(ByVal Links As IEnumerable(Of ISmClass), ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal OnSide2 As Boolean = False) As ISmObjects
-            Dim Result As New ISmObjects
+        ' The objects linked to this one (it on side 1, or on side 2 where OnSide2) by the link classes
+        ' and the query definition's roles, each with its link object (not yet read): roles "L" and "S".
+        Private Function Linked(ByVal Links As IEnumerable(Of ISmClass), ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal OnSide2 As Boolean = False) As ISmCompositeObjects
+            Dim Result As New ISmCompositeObjects(ObjectStore)
             Dim Other As String = If(OnSide2, "1", "2"), Own As String = If(OnSide2, "2", "1")
             For Each L As ISmClass In Links
                 If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(L, "L") Then Continue For
-                For Each Row As DataRow In PdmDb.Table("select class_id" & Other & ", object_id" & Other & " from " & L.TableName & " where object_id" & Own & " = @p0 and class_id" & Own & " = @p1 order by object_id" & Other, ObjectId, ClassId).Rows
-                    Dim Cid As Short = CShort(Row(0))
+                For Each Row As DataRow In PdmDb.Table("select class_id1, object_id1, class_id2, object_id2 from " & L.TableName & " where object_id" & Own & " = @p0 and class_id" & Own & " = @p1 order by object_id" & Other, ObjectId, ClassId).Rows
+                    Dim Cid As Short = CShort(Row("class_id" & Other))
                     If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(ObjectStore.Session.MetaInfo.SmClass(Cid), "S") Then Continue For
-                    Result.Add(ObjectStore.RetrieveObject(Cid, CInt(Row(1))))
+                    Dim LinkObj As New ISmObject(ObjectStore, L.ClassId, 0)
+                    LinkObj.Ends = Row.ItemArray.Select(Function(V) CInt(V)).ToArray()
+                    Result.Add(New ISmCompositeObject(New String() {"L", "S"}, New ISmObject() {LinkObj, ObjectStore.RetrieveObject(Cid, CInt(Row("object_id" & Other)))}))
                 Next
             Next
             Return Result
