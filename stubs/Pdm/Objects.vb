@@ -1,6 +1,6 @@
 ' Stand-in for more of the PDM system's object store (SmApplic): attributes by name, lookups by id and
-' unique name, revisions, links as objects, related objects with their links, lists of object lists,
-' defaults and global sequence numbers.
+' unique name, revisions, links as objects, related objects with their links (composite objects, each
+' object in its role), lists of object lists, defaults and global sequence numbers.
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
@@ -13,7 +13,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Sub
     End Class
 
-    Public Class ISmClasses
+    Partial Public Class ISmClasses
         Inherits List(Of ISmClass)
     End Class
 
@@ -21,18 +21,54 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Inherits List(Of ISmObjects)
     End Class
 
-    ' Objects that go together: a related object and its link.
+    ' Objects that go together, each in its role: a related object and its link ("L", "S"), or a row
+    ' of composite data or of a tree (Composites.vb).
     Public Class ISmCompositeObject
         Inherits List(Of ISmObject)
+        Private ReadOnly Roles() As String
+
+        Friend Sub New(ByVal Roles() As String, ByVal Objects() As ISmObject)
+            MyBase.New(Objects)
+            Me.Roles = Roles
+        End Sub
 
         ' The one of that class or of a sub class of it; Nothing where there is none.
         Public Function ItemByClassId(ByVal ClassId As Short) As ISmObject
             Return Find(Function(O) O.SmClass.IsA(ClassId))
         End Function
+
+        Public Function ItemByIndex(ByVal Index As Integer) As ISmObject
+            Return Me(Index)
+        End Function
+
+        ' Nothing when the composite has no such role.
+        Public Function ItemByRole(ByVal Role As String) As ISmObject
+            Dim i As Integer = Array.IndexOf(Roles, Role)
+            If i < 0 Then Return Nothing
+            Return Me(i)
+        End Function
+
+        ' The roles' data in one record, each name as "<role>.<name>".
+        Public ReadOnly Property Data As SmRecord
+            Get
+                Dim Record As New SmRecord
+                For i As Integer = 0 To Roles.Length - 1
+                    For j As Integer = 0 To Me(i).Data.Names.Count - 1
+                        Record.Value(If(Roles(i) = "", "", Roles(i) & ".") & Me(i).Data.Names(j)) = Me(i).Data.Values(j)
+                    Next
+                Next
+                Return Record
+            End Get
+        End Property
     End Class
 
     Public Class ISmCompositeObjects
         Inherits List(Of ISmCompositeObject)
+        Public ReadOnly ObjectStore As ISmObjectStore
+
+        Friend Sub New(ByVal Store As ISmObjectStore)
+            ObjectStore = Store
+        End Sub
 
         ' The related objects alone.
         Friend Function Related() As ISmObjects
@@ -40,6 +76,21 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Result.AddRange(Me.Select(Function(C) C(1)))
             Return Result
         End Function
+
+        ' The composites' data, one record each.
+        Public ReadOnly Property Data As ISmRecordList
+            Get
+                Return Records.ListOf(Me.Select(Function(C) CType(C.Data, ISmRecord)))
+            End Get
+        End Property
+    End Class
+
+    Public Class SmCompositeObjects
+        Inherits ISmCompositeObjects
+
+        Friend Sub New(ByVal Store As ISmObjectStore)
+            MyBase.New(Store)
+        End Sub
     End Class
 
     Partial Public Class ISmClassAttributes

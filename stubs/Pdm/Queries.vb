@@ -24,13 +24,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public RecordLimit As Integer
     End Class
 
-    Public Class ISmQuery
+    Partial Public Class ISmQuery
         Public ReadOnly QueryDefinition As New ISmQueryDefinition
     End Class
 
     Partial Public Class ISmObjectStore
         Public Function NewQuery() As ISmQuery
-            Return New ISmQuery
+            Return New ISmQuery With {.Store = Me}
         End Function
 
         ' The objects whose CLASS_ID and OBJECT_ID the rows of a query result name.
@@ -50,6 +50,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
     Public Enum SmDataTypesEnum
         SM_DT_SMALLINT
         smDataTypeNumber
+        smString
+        smDate
+        smTime
+        smDateTime
+        smBoolean
+        smGuid
+        smReference
     End Enum
 
     Partial Public Class ISmRecord

@@ -42,7 +42,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
     End Enum
 
     Public Enum RevisionFilterEnum
+        rfeNone = 0
+        smApprovedOnly = 1
         SmRevisionFilterAccessibleForUser = 2
+        smCheckedOutOnly = 4
     End Enum
 
     ' The operation that an authorization check asks about.
@@ -56,7 +59,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     ' The engine keeps the sessions that are logged in.
     Partial Public Class SmEngine
-        Friend Shared ReadOnly Sessions As New Dictionary(Of String, ISmSession)
+        Public Shared ReadOnly Sessions As New SmSessions
 
         Public Function CreateSession(ByVal Name As String) As ISmSession
             Return New SmSession(Me, Name)
@@ -270,7 +273,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     ' The object store: objects by class and id, lookups, sequences and queries.
     Partial Public Class ISmObjectStore
-        Friend ReadOnly Session As ISmSession
+        Public ReadOnly Session As ISmSession
         Public ReadOnly DefaultBehavior As New ISmBehavior
         Public ReadOnly Sequences As ISmSequences
 
@@ -518,9 +521,9 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
 
         ' The objects linked to this one (it on side 1, or on side 2 where OnSide2) by the link classes
-        ' and the query definition's roles, each with its link object (not yet read).
+        ' and the query definition's roles, each with its link object (not yet read): roles "L" and "S".
         Private Function Linked(ByVal Links As IEnumerable(Of ISmClass), ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal OnSide2 As Boolean = False) As ISmCompositeObjects
-            Dim Result As New ISmCompositeObjects
+            Dim Result As New ISmCompositeObjects(ObjectStore)
             Dim Other As String = If(OnSide2, "1", "2"), Own As String = If(OnSide2, "2", "1")
             For Each L As ISmClass In Links
                 If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(L, "L") Then Continue For
@@ -529,7 +532,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                     If QueryDefinition IsNot Nothing AndAlso Not QueryDefinition.Roles.Allows(ObjectStore.Session.MetaInfo.SmClass(Cid), "S") Then Continue For
                     Dim LinkObj As New ISmObject(ObjectStore, L.ClassId, 0)
                     LinkObj.Ends = Row.ItemArray.Select(Function(V) CInt(V)).ToArray()
-                    Result.Add(New ISmCompositeObject From {LinkObj, ObjectStore.RetrieveObject(Cid, CInt(Row("object_id" & Other)))})
+                    Result.Add(New ISmCompositeObject(New String() {"L", "S"}, New ISmObject() {LinkObj, ObjectStore.RetrieveObject(Cid, CInt(Row("object_id" & Other)))}))
                 Next
             Next
             Return Result
@@ -579,7 +582,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public ReadOnly Roles As New ISmQueryRoles
     End Class
 
-    Public Class ISmQueryRoles
+    Partial Public Class ISmQueryRoles
         Private ReadOnly Items As New List(Of KeyValuePair(Of Integer, String))
 
         Public Sub Add(ByVal ClassId As Integer, ByVal Role As String)

@@ -1,6 +1,9 @@
 ' Stand-in for the PDM system's workflow (SmartFlow): the flow store, its processes (Flow Process
 ' objects) with the objects they carry, their nodes, the responses that lead from a node to the next
-' and each node's users, over the tables of stubs/Pdm/db/02_flow.sql.
+' and each node's users, over the tables of stubs/Pdm/db/02_flow.sql. A new process is a new object of
+' a flow class; the stand-in has no flowchart definitions, so its default flowchart holds the nodes
+' the tables give the process (none for a new one), and initiating it only keeps the response and the
+' comment.
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
@@ -24,8 +27,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
         End Sub
     End Class
 
+    ' Only handed back to the store by the callers.
+    Public Class SmFlowSession
+    End Class
+
     Public Class ISmFlowStore
         Friend ReadOnly Session As ISmSession
+        Public ReadOnly FlowSession As New SmFlowSession
 
         Friend Sub New(ByVal Session As ISmSession)
             Me.Session = Session
@@ -34,6 +42,11 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
         ' The process of that class and id.
         Public Function RetrieveFlowProcess(ByVal ClassId As Short, ByVal ObjectId As Integer) As SmFlowProcess
             Return New SmFlowProcess(Me, Session.ObjectStore.RetrieveObject(ClassId, ObjectId))
+        End Function
+
+        ' A new process: a new object of that flow class, not yet inserted.
+        Public Function NewFlowProcess(ByVal ClassId As Short) As SmFlowProcess
+            Return New SmFlowProcess(Me, Session.ObjectStore.NewObject(ClassId))
         End Function
 
         ' The node of that id; Nothing where there is none.
@@ -52,6 +65,9 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
     Public Class SmFlowProcess
         Private ReadOnly Store As ISmFlowStore
         Public ReadOnly SmObject As ISmObject
+        Public Flowchart As SmFlowchart
+        Friend Response As ISmResponse
+        Friend Comment As String
 
         Friend Sub New(ByVal Store As ISmFlowStore, ByVal SmObject As ISmObject)
             Me.Store = Store
@@ -75,6 +91,25 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
             Return New ISmNodes(Store, "select object_id, tdm_name from tdm_sf_node where process_id = @p0 and working order by object_id", ObjectId)
         End Function
 
+        Public Sub FillDefaults()
+            SmObject.SetDefaultValues()
+        End Sub
+
+        ' The flowchart of the process's nodes, by id.
+        Public Sub AttachDefaultFlowchart()
+            Flowchart = New SmFlowchart(New ISmNodes(Store, "select object_id, tdm_name from tdm_sf_node where process_id = @p0 order by object_id", ObjectId))
+        End Sub
+
+        ' The process carries Obj: a TDM_SF_PROCS_CONT link from the process to it.
+        Public Sub LinkObjectAsPrimary(ByVal Obj As ISmObject)
+            PdmDb.Execute("insert into tdm_sf_procs_cont (class_id1, object_id1, class_id2, object_id2) values (@p0, @p1, @p2, @p3) on conflict do nothing", ClassId, ObjectId, Obj.ClassId, Obj.ObjectId)
+        End Sub
+
+        Public Sub InitiateProcess(ByVal FlowSession As SmFlowSession, ByVal Response As ISmResponse, ByVal Comment As String)
+            Me.Response = Response
+            Me.Comment = Comment
+        End Sub
+
         ' The objects the process carries (its TDM_SF_PROCS_CONT links): one list a class, by class id,
         ' each by object id.
         Public ReadOnly Property ObjectsData As ISmMultiObjects
@@ -89,6 +124,14 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
                 Return Result
             End Get
         End Property
+    End Class
+
+    Public Class SmFlowchart
+        Public ReadOnly Nodes As ISmNodes
+
+        Friend Sub New(ByVal Nodes As ISmNodes)
+            Me.Nodes = Nodes
+        End Sub
     End Class
 
     Public Class ISmNode
@@ -129,6 +172,11 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
                 Add(New ISmNode(Store, CInt(Row(0)), CStr(Row(1))))
             Next
         End Sub
+
+        ' The node of that name; Nothing where there is none.
+        Public Function ItemByName(ByVal Name As String) As ISmNode
+            Return Find(Function(N) N.Name = Name)
+        End Function
     End Class
 
     Public Class ISmResponse
@@ -153,6 +201,11 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
         Public Function ItemByObjectID(ByVal ObjectId As Integer) As ISmResponse
             Return Find(Function(R) R.ObjectId = ObjectId)
         End Function
+
+        ' The response of that name; Nothing where there is none.
+        Public Function ItemByName(ByVal Name As String) As ISmResponse
+            Return Find(Function(R) CStr(PdmDb.Scalar("select tdm_name from tdm_sf_response where object_id = @p0", R.ObjectId)) = Name)
+        End Function
     End Class
 
     ' The users of a node.
@@ -173,6 +226,11 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmartFlow
             Next
             Return Result
         End Function
+
+        ' Makes the user one who responds at the node.
+        Public Sub Add(ByVal User As ISmObject)
+            PdmDb.Execute("insert into tdm_sf_node_user (node_id, user_id) values (@p0, @p1) on conflict do nothing", NodeId, User.ObjectId)
+        End Sub
     End Class
 
 End Namespace
