@@ -138,7 +138,7 @@ Public Class RetrieveOutputs
 
             ' Write access on the task is required to open the page at all. The save relies on
             ' this check and turns authorization off in smBehavior.
-            If MyPMSModule.CheckAuthorization(SmSession, TaskObject, SmApplic.AuthorizationTypeEnum.smAuthorizationWrite) = False Then
+            If MyPMSModule.CheckAuthorization(SmSession, TaskObject, SmApplic.SmAuthorizationValue.smAuthorizationWrite) = False Then
                 Throw New Exception(MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             End If
 

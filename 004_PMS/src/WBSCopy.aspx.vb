@@ -137,7 +137,7 @@ Public Class WBSCopy : Inherits System.Web.UI.Page
                 iclass_id = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, ("PRJ_FOLDER_CLASS"))).ClassId
 
                 MyQuery = SmSession.ObjectStore.NewSimpleQuery()
-                MyQuery.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
+                MyQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
                 ' The where clause keeps only rows of the project-group folder class. "order by 2"
                 ' sorts by the second selected column, the name.
@@ -190,7 +190,7 @@ Public Class WBSCopy : Inherits System.Web.UI.Page
 
                     Dim projectId As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
                     projectId = SmSession.ObjectStore.NewSimpleQuery()
-                    projectId.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
+                    projectId.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     projectId.SelectStatement = sqlstr
                     projectId.Run()
                     cboSourceProject.Items.Clear()
@@ -273,7 +273,7 @@ Public Class WBSCopy : Inherits System.Web.UI.Page
                         SqlStr = SqlStr & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(projlist(1)), "'", "''") & "'"
                         Dim projectId As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
                         projectId = SmSession.ObjectStore.NewSimpleQuery()
-                        projectId.RunQueryMode = SmApplic.RunQueryModeEnum.SmConnectionAndStruct
+                        projectId.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                         projectId.SelectStatement = SqlStr
                         projectId.Run()
                         If projectId.QueryResult.RecordCount > 0 Then

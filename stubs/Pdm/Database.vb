@@ -1,5 +1,6 @@
 ' Stand-in for the PDM system's database access (SmApplic): the database reports SQL Server, whose SQL
-' the parts carry, and runs it on PostgreSQL after the rewrites of PdmDb.Rewrite.
+' the parts carry, and runs it on PostgreSQL after the rewrites of PdmDb.Rewrite; a query opened on
+' the connection is a cursor, a number, whose current record goes into a record list.
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
@@ -30,6 +31,30 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ' Each statement commits by itself.
         Public Sub TransactionCommit()
+        End Sub
+
+        ' The rows of the queries opened, by cursor, and the row each cursor is on.
+        Private ReadOnly Cursors As New Dictionary(Of Long, DataTable)
+        Private ReadOnly Positions As New Dictionary(Of Long, Integer)
+
+        ' Runs the query; Cursor is then the number of its rows, on none yet.
+        Public Sub OpenQuery(ByVal Sql As String, ByVal Parameters As Object, ByVal SelectMode As SelectModeEnum, ByRef Cursor As Long)
+            Cursor = Cursors.Count + 1
+            Cursors(Cursor) = PdmDb.Table(PdmDb.Rewrite(Sql))
+            Positions(Cursor) = -1
+        End Sub
+
+        ' Puts the cursor on its first row; False when there is none.
+        Public Function GoFirstQueryRecord(ByVal Cursor As Long) As Boolean
+            Positions(Cursor) = 0
+            Return Cursors(Cursor).Rows.Count > 0
+        End Function
+
+        ' Adds the cursor's row to the list (see ISmRecordList.AppendRow).
+        Public Sub AppendRecordFromDBCursor(ByVal Cursor As Long, ByVal List As ISmRecordList)
+            Dim Rows As DataTable = Cursors(Cursor)
+            If Positions(Cursor) < 0 OrElse Positions(Cursor) >= Rows.Rows.Count Then Return
+            List.AppendRow(Rows.Rows(Positions(Cursor)))
         End Sub
     End Class
 

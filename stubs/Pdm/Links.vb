@@ -1,6 +1,6 @@
 ' Stand-in for more of the PDM system's objects (SmApplic): insert and delete with a result, parents,
-' children and relations with or without their links, and unlinking, over the link tables of
-' stubs/Pdm/db/01_pdm.sql (side 1 is the parent, side 2 the child).
+' children and relations with or without their links, the links between two objects, and unlinking,
+' over the link tables of stubs/Pdm/db/01_pdm.sql (side 1 is the parent, side 2 the child).
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
@@ -49,6 +49,11 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Linked(Hierarchical().Where(Function(L) SmClass.IsA(L.ClassId2)), QueryDefinition, True).Related()
         End Function
 
+        ' The objects this one is linked under by hierarchical links.
+        Public Function RetrieveParents(Optional ByVal QueryDefinition As ISmQueryDefinition = Nothing) As ISmObjects
+            Return RetrieveParentsEx(QueryDefinition)
+        End Function
+
         Public Function RetrieveRelationsEx(ByVal QueryDefinition As ISmQueryDefinition, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObjects
             Return RetrieveRelations(QueryDefinition)
         End Function
@@ -89,6 +94,21 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Dim Classes As Short() = Meta.AllClasses().Where(Function(C) C.IsA(OtherClassId)).Select(Function(C) C.ClassId).ToArray()
             PdmDb.Execute("delete from " & Meta.SmClass(LinkClassId).TableName & " where (class_id1 = @p0 and object_id1 = @p1 and class_id2 = any(@p2)) or (class_id2 = @p0 and object_id2 = @p1 and class_id1 = any(@p2))", ClassId, ObjectId, Classes)
         End Sub
+    End Class
+
+    Partial Public Class ISmObjectStore
+        ' The links of that class between the two objects, in either order, each a link object read;
+        ' an empty list when there is none.
+        Public Function RetrieveGeneralLinks(ByVal LinkClassId As Short, ByVal ClassId1 As Short, ByVal ObjectId1 As Integer, ByVal ClassId2 As Short, ByVal ObjectId2 As Integer) As ISmObjects
+            Dim Result As New ISmObjects
+            For Each Row As DataRow In PdmDb.Table("select class_id1, object_id1, class_id2, object_id2 from " & Session.MetaInfo.SmClass(LinkClassId).TableName & " where (class_id1 = @p0 and object_id1 = @p1 and class_id2 = @p2 and object_id2 = @p3) or (class_id1 = @p2 and object_id1 = @p3 and class_id2 = @p0 and object_id2 = @p1)", ClassId1, ObjectId1, ClassId2, ObjectId2).Rows
+                Dim LinkObj As New ISmObject(Me, LinkClassId, 0)
+                LinkObj.Ends = Row.ItemArray.Select(Function(V) CInt(V)).ToArray()
+                LinkObj.Retrieve()
+                Result.Add(LinkObj)
+            Next
+            Return Result
+        End Function
     End Class
 
     Partial Public Class ISmObjects

@@ -1,7 +1,8 @@
 ' Stand-in for more of the PDM system's metadata (SmApplic): what a class is (object, lookup), its
-' leaf classes, its links, whether it holds files and revisions, its attributes' external names and
-' whether they must have a value, the main class, and the programs registered for file types (table
-' sm_application_tool of stubs/Pdm/db/02_integration.sql).
+' leaf classes, its links, its object tree (the classes that may go under it), whether it holds files
+' and revisions, its attributes' external names and whether they must have a value, the main class,
+' and the programs registered for file types (table sm_application_tool of
+' stubs/Pdm/db/02_integration.sql).
 
 Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
@@ -103,6 +104,35 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
                 Return New ISmGeneralLinks(Meta, Me)
             End Get
         End Property
+
+        Public ReadOnly Property ObjectTree As ISmObjectTree
+            Get
+                Return New ISmObjectTree(Meta, Me)
+            End Get
+        End Property
+    End Class
+
+    ' The classes whose objects may go under an object of one class.
+    Public Class ISmObjectTree
+        Private ReadOnly Meta As ISmMetaInfo
+        Private ReadOnly Owner As ISmClass
+
+        Friend Sub New(ByVal Meta As ISmMetaInfo, ByVal Owner As ISmClass)
+            Me.Meta = Meta
+            Me.Owner = Owner
+        End Sub
+
+        ' By the hierarchical link class: the leaf classes of its child side (that class itself when
+        ' it has none below it); none when the owner is not of its parent side.
+        Public Function GetChildClasses(ByVal LinkClassId As Short) As ISmClasses
+            Dim Result As New ISmClasses(Meta)
+            Dim L As ISmClass = Meta.SmClass(LinkClassId)
+            If L Is Nothing OrElse Not L.IsHierarchical OrElse Not Owner.IsA(L.ClassId1) Then Return Result
+            Dim Child As ISmClass = Meta.SmClass(L.ClassId2)
+            Result.AddRange(Child.LeafClasses)
+            If Result.Count = 0 Then Result.Add(Child)
+            Return Result
+        End Function
     End Class
 
     ' The link classes that are not hierarchical, from one class to others.

@@ -1,7 +1,8 @@
 ' Stand-in for the PDM system's operations and life cycle (SmApplic) and its session utilities
-' (SmUtil): the user signed in may do every operation; check-in puts the object's file into the vault
-' and the object in state Checked In, approval puts it in state Released (the STATE lookup of
-' stubs/Pdm/db/01_pdm.sql).
+' (SmUtil): the user signed in may do every operation, and is an administrator when a member of the
+' administrators' group (group 1 of user_group, 004_PMS/db/01_pms.sql); check-in puts the object's
+' file into the vault and the object in state Checked In, approval puts it in state Released (the
+' STATE lookup of stubs/Pdm/db/01_pdm.sql).
 Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 Imports SmarTeam.Std.Interop.SmarTeam.SmRecList
 
@@ -32,6 +33,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public ReadOnly Property UserId As Integer
             Get
                 Return User.ObjectId
+            End Get
+        End Property
+
+        ' The user is a member of the administrators' group, group 1.
+        Public ReadOnly Property UserAdmin As Boolean
+            Get
+                Return PdmDb.Scalar("select 1 from user_group where usr_object_id = @p0 and grp_object_id = 1", UserId) IsNot Nothing
             End Get
         End Property
 

@@ -1,11 +1,31 @@
 ' Stand-in for more of the PDM system's record lists (SmRecList): small integers by row, a record's
-' headers by name or index, and record lists made from records.
+' headers by name or index, record lists made from records, and rows added from a query's cursor.
 Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
     Partial Public Class ISmRecordList
         Public Function ValueAsSmallInt(ByVal Name As String, ByVal Row As Integer) As Short
             Return CShort(ValueAsInteger(Name, Row))
         End Function
+
+        ' Adds a query's row: a list with no columns takes the row's; each column of the list takes
+        ' the row's value of the same name, or where the row has none, the value in the same place.
+        Friend Sub AppendRow(ByVal Source As DataRow)
+            If Rows.Columns.Count = 0 Then
+                For Each Col As DataColumn In Source.Table.Columns
+                    Rows.Columns.Add(Col.ColumnName, GetType(Object))
+                Next
+            End If
+            Dim Row As DataRow = Rows.NewRow()
+            For i As Integer = 0 To Rows.Columns.Count - 1
+                Dim Name As String = Rows.Columns(i).ColumnName
+                If Source.Table.Columns.Contains(Name) Then
+                    Row(i) = Source(Name)
+                ElseIf i < Source.Table.Columns.Count Then
+                    Row(i) = Source(i)
+                End If
+            Next
+            Rows.Rows.Add(Row)
+        End Sub
     End Class
 
     Partial Public Class SmHeaders

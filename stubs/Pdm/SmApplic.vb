@@ -50,6 +50,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     ' The operation that an authorization check asks about.
     Public Enum SmAuthorizationValue
+        smAuthorizationWrite = 2
         smAuthorizationRead = 14
     End Enum
 
@@ -312,7 +313,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public Function GetLookUpList(ByVal ClassId As Short) As ISmLookUpObjects
             Dim Result As New ISmLookUpObjects
             For Each Row As DataRow In PdmDb.Table("select object_id, tdm_name from " & Session.MetaInfo.SmClass(ClassId).TableName & " where class_id = @p0 order by value_order, object_id", ClassId).Rows
-                Result.Add(New ISmLookUpObject With {.Id = CInt(Row(0)), .DisplayName = CStr(Row(1))})
+                Result.Add(New ISmLookUpObject With {.Id = CInt(Row(0)), .TdmName = CStr(Row(1))})
             Next
             Return Result
         End Function
@@ -328,7 +329,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
     Partial Public Class ISmLookUpObject
         Public Id As Integer
-        Public DisplayName As String
+        Friend TdmName As String
+
+        ' The display text, its TDM_NAME; a function, as the parts call it with an empty argument list.
+        Public Function DisplayName() As String
+            Return TdmName
+        End Function
     End Class
 
     Partial Public Class ISmLookUpObjects
@@ -393,6 +399,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public Function Clone() As ISmObject
             Dim Copy As New ISmObject(ObjectStore, ClassId, ObjectId)
             Copy.Data = Data.Clone()
+            Copy.Ends = Ends
             Return Copy
         End Function
 
@@ -445,8 +452,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return DatabaseOperationResultEnum.SmOperationSuccess
         End Function
 
-        ' Deletes the object's rows and the links that hold it.
+        ' Deletes the object's rows and the links that hold it; a link object, its row.
         Public Function DeleteEx(Optional ByVal Behavior As ISmBehavior = Nothing) As Boolean
+            If Ends IsNot Nothing Then
+                PdmDb.Execute("delete from " & SmClass.TableName & LinkWhere, Ends.Cast(Of Object).ToArray())
+                Return True
+            End If
             For Each L As ISmClass In ObjectStore.Session.MetaInfo.LinkClasses()
                 PdmDb.Execute("delete from " & L.TableName & " where (object_id1 = @p0 and class_id1 = @p1) or (object_id2 = @p0 and class_id2 = @p1)", ObjectId, ClassId)
             Next
