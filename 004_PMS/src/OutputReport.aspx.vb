@@ -364,7 +364,7 @@ Public Class OutputReport
                     ' ddlOEM items are OEM names, which are the keys of OEMCollection, so the
                     ' lookup yields the attribute column name. The task is kept when that flag is
                     ' true.
-                    If ddlOEM.SelectedValue = "All" Or SmQuery.QueryResult.ValueAsBoolean(OEMCollection.Item(ddlOEM.SelectedValue), i) = True Then
+                    If ddlOEM.SelectedValue = "All" OrElse SmQuery.QueryResult.ValueAsBoolean(OEMCollection.Item(ddlOEM.SelectedValue), i) = True Then
                         If GetRealName(SmSession, "DivisionName") Is Nothing = True Then
                             bln = True
                         Else

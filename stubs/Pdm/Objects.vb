@@ -124,7 +124,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         ' the primary identifier, the highest REVISION (or id) last.
         ' The object that a reference attribute names, of the attribute's referenced class.
         Public Function GetReferencedObject(ByVal AttrName As String) As ISmObject
-            If TypeOf Data.Value(AttrName) Is DBNull Then Return Nothing
+            If Data.Value(AttrName) Is Nothing OrElse TypeOf Data.Value(AttrName) Is DBNull Then Return Nothing
             Return ObjectStore.RetrieveObject(SmClass.Attributes.ItemByName(AttrName).ReferencedClassId, CInt(Data.Value(AttrName)))
         End Function
 

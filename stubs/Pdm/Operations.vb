@@ -105,7 +105,8 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmUtil
         ' Puts DIRECTORY\FILE_NAME into the vault, when the object has a file, and the object in state
         ' Checked In.
         Public Sub CheckIn(ByVal Obj As ISmObject, Optional ByVal Record As SmRecord = Nothing, Optional ByVal InvokeScripts As Boolean = True)
-            If Not TypeOf Obj.Data.Value("DIRECTORY") Is DBNull AndAlso Not TypeOf Obj.Data.Value("FILE_NAME") Is DBNull Then
+            If Obj.Data.Value("DIRECTORY") IsNot Nothing AndAlso Not TypeOf Obj.Data.Value("DIRECTORY") Is DBNull AndAlso
+               Obj.Data.Value("FILE_NAME") IsNot Nothing AndAlso Not TypeOf Obj.Data.Value("FILE_NAME") Is DBNull Then
                 Dim Source As String = Path.Combine(CStr(Obj.Data.Value("DIRECTORY")).Replace("\", "/"), CStr(Obj.Data.Value("FILE_NAME")))
                 If File.Exists(Source) Then File.Copy(Source, Path.Combine(ISmObject.Vault, Path.GetFileName(Source)), True)
             End If

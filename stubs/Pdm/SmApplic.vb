@@ -393,10 +393,11 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Copy
         End Function
 
-        ' Gives every attribute of the class a place in Data.
+        ' Gives every attribute of the class a place in Data, empty (Nothing) until it is set; what is
+        ' read from the database holds DBNull for NULL.
         Public Sub AddAllAttributes()
             For Each A As ISmAttribute In SmClass.Attributes
-                If Not Data.Headers.HeaderExists(A.Name) Then Data.Value(A.Name) = DBNull.Value
+                If Not Data.Headers.HeaderExists(A.Name) Then Data.Value(A.Name) = Nothing
             Next
         End Sub
 
@@ -405,7 +406,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         Public Sub SetDefaultValues()
             AddAllAttributes()
             For Each A As ISmAttribute In SmClass.Attributes
-                If (A.AttributeType = "lookup" Or A.AttributeType = "reference") AndAlso A.Name <> "STATE" AndAlso TypeOf Data.Value(A.Name) Is DBNull Then Data.Value(A.Name) = -2147483647
+                If (A.AttributeType = "lookup" Or A.AttributeType = "reference") AndAlso A.Name <> "STATE" AndAlso (Data.Value(A.Name) Is Nothing OrElse TypeOf Data.Value(A.Name) Is DBNull) Then Data.Value(A.Name) = -2147483647
             Next
         End Sub
 

@@ -10,7 +10,8 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
             Return Names.FindIndex(Function(N) String.Compare(N, Name, True) = 0)
         End Function
 
-        ' DBNull for NULL and for a name the record doesn't hold.
+        ' DBNull for NULL and for a name the record doesn't hold; Nothing for an attribute that an
+        ' object's AddAllAttributes gave a place and nothing has set.
         Default Public Property Value(ByVal Name As String) As Object
             Get
                 Dim i As Integer = IndexOf(Name)
@@ -62,7 +63,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
         Public Property ValueAsDouble(ByVal Name As String) As Double
             Get
                 Dim v As Object = Value(Name)
-                If TypeOf v Is DBNull Then Return -1
+                If v Is Nothing OrElse TypeOf v Is DBNull Then Return -1
                 Return CDbl(v)
             End Get
             Set(ByVal v As Double)
