@@ -64,6 +64,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
             Get
                 Dim v As Object = Value(Name)
                 If v Is Nothing OrElse TypeOf v Is DBNull Then Return -1
+                If TypeOf v Is Date Then Return ValueAsDate(Name)
                 Return CDbl(v)
             End Get
             Set(ByVal v As Double)
