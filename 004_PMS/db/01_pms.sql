@@ -451,7 +451,7 @@ on conflict do nothing;
 -- Sample data -------------------------------------------------------------------------------------
 -- Users: a project manager, a project leader and two engineers; admin may create projects.
 update users set login = user_name where login is null;
-update users set user_email = 'admin@example.com' where login = 'admin' and user_email is null;
+update users set user_email = 'admin@example.com', user_division = 'Design' where login = 'admin' and user_email is null;
 insert into users (object_id, class_id, user_name, tdm_description, login, last_name, first_name, cn_korean_name,
     user_title, user_division, user_phone, user_email, cn_daily_rate, cn_skill_category1, cn_skill_category2,
     cn_skill_subcategory1, cn_skill_subcategory2, cn_additional_skill) values
