@@ -213,7 +213,7 @@ Public Class ProjectStat
         If ProjectClass.AttributeExists("CN_STATUS") Then
             strSQL = strSQL & "p.CN_OEM_NAME,"
         End If
-        strSQL = strSQL & " p." & PMSModule.GetRealName(SmSession, "PRJ_NAME") & ",B.CN_PLAN_END, B.CN_RESULT_END ," & "B." & PMSModule.GetRealName(SmSession, "PMS_NAME") & ", B.CN_PROGRESS"
+        strSQL = strSQL & " p." & PMSModule.GetRealName(SmSession, "PRJ_NAME") & ",B.CN_PLAN_END, B.CN_RESULT_END ," & "B." & PMSModule.GetRealName(SmSession, "PMS_NAME") & ", B.CN_PROGRESS, B.CN_WBS_CODE"
         strSQL += " FROM " & Projecttable & " p," & PrjPMSLink & " a, " & PMSLink & " B"
         If Division > 0 Then
             strSQL += ", TN_SCHEDULE S "

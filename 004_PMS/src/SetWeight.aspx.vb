@@ -321,10 +321,11 @@ Public Class SetWeight
             SmQuery.SelectMode = SelectModeEnum.SmSlctOnlyAtts
 
 
-            ' When Propagation2 returns 1 and the parent is not of the Schedule class, the handler
-            ' ends here. Updates already committed remain, but no saved or unchanged message is
-            ' registered.
-            If PMSModule.Propagation2(SmSession, ScheduleObject, TaskClassId) = 1 Then
+            ' The roll-up starts from the first child, so that the parent's own dates and progress
+            ' follow its children's new weights, and those above it follow. When Propagation2
+            ' returns 1 and the parent is not of the Schedule class, the handler ends here. Updates
+            ' already committed remain, but no saved or unchanged message is registered.
+            If PMSModule.Propagation2(SmSession, SmSession.ObjectStore.RetrieveObject(TaskClassId, CInt(schedules.Rows(0).Item("ObjectId"))), TaskClassId) = 1 Then
                 If ScheduleObject.ClassId <> SmSession.MetaInfo.SmClassByName("Schedule").ClassId Then
                     Exit Sub
                 End If

@@ -206,8 +206,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
 
         ' Links Child under this object by the link class and returns the link, whose Data are the
         ' link's attributes. A link class that is not hierarchical keeps its classes on their sides:
-        ' linked from the object of its side 2, the ends swap.
+        ' linked from the object of its side 2, the ends swap. A link class of 0 is the one between
+        ' their classes, a general one before the hierarchical.
         Public Function LinkOneLevelEx(ByVal LinkClassId As Short, ByVal Child As ISmObject, Optional ByVal LinkData As SmRecord = Nothing, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObject
+            If LinkClassId = 0 Then
+                Dim General As ISmClasses = SmClass.GeneralLinks.GetLinkClasses(Child.ClassId)
+                LinkClassId = If(General.Count > 0, General(0).ClassId, ObjectStore.Session.MetaInfo.HierarchicalLinkClassByClasses(ClassId, Child.ClassId))
+            End If
             Dim L As ISmClass = ObjectStore.Session.MetaInfo.SmClass(LinkClassId)
             If Not L.IsHierarchical AndAlso Not SmClass.IsA(L.ClassId1) AndAlso Child.SmClass.IsA(L.ClassId1) Then Return Child.LinkOneLevelEx(LinkClassId, Me, LinkData, Behavior)
             Link(LinkClassId, Me, Child, LinkData)

@@ -72,16 +72,15 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
             If Not Rows.Columns.Contains(Name) Then Rows.Columns.Add(Name)
         End Sub
 
+        ' A date column as its OLE date, as ValueAsDate gives it.
         Public Function ValueAsDouble(ByVal Name As String, ByVal Row As Integer) As Double
             Dim v As Object = Value(Name, Row)
-            If TypeOf v Is DBNull Then Return 0
+            If TypeOf v Is Date Then Return ValueAsDate(Name, Row)
             Return CDbl(v)
         End Function
 
         Public Function ValueAsBoolean(ByVal Name As String, ByVal Row As Integer) As Boolean
-            Dim v As Object = Value(Name, Row)
-            If TypeOf v Is DBNull Then Return False
-            Return CBool(v)
+            Return CBool(Value(Name, Row))
         End Function
 
         Public Function ValueByIndex(ByVal Column As Integer, ByVal Row As Integer) As Object
@@ -91,7 +90,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
         ' A date column as an OLE date; 0 when empty.
         Public Function ValueAsDate(ByVal Name As String, ByVal Row As Integer) As Double
             Dim v As Object = Value(Name, Row)
-            If TypeOf v Is DBNull Then Return 0
+            If v Is Nothing Then Return 0
             Return CDate(v).ToOADate()
         End Function
     End Class

@@ -478,11 +478,13 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         End Function
 
         ' A value as the database stores it: a text given to a number or date attribute is converted
-        ' to the attribute's type (an empty text is no value).
+        ' to the attribute's type (an empty text is no value); a number given to a date attribute is
+        ' an OLE date, as ValueAsDate takes it (0 is no date).
         Private Function Stored(ByVal Col As String) As Object
             Dim V As Object = Data.Value(Col)
             If V Is Nothing Then Return DBNull.Value
             Dim A As ISmAttribute = SmClass.Attribute(Col)
+            If A IsNot Nothing AndAlso A.AttributeType = "date" AndAlso TypeOf V Is Double Then Return If(CDbl(V) = 0, DBNull.Value, CObj(Date.FromOADate(CDbl(V))))
             If A Is Nothing OrElse Not TypeOf V Is String OrElse A.AttributeType = "string" Then Return V
             If CStr(V).Trim() = "" Then Return DBNull.Value
             Select Case A.AttributeType

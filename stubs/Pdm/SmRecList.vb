@@ -151,9 +151,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
             End Get
         End Property
 
+        ' Nothing for NULL, as the callers test it (Is Nothing; IsDBNull(v) Or v = "").
         Public Property Value(ByVal Name As String, ByVal Row As Integer) As Object
             Get
-                Return Rows.Rows(Row)(Name)
+                Dim v As Object = Rows.Rows(Row)(Name)
+                If TypeOf v Is DBNull Then Return Nothing
+                Return v
             End Get
             Set(ByVal v As Object)
                 ' A list that the caller fills grows to the row it writes.
@@ -166,9 +169,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
 
         Public Property ValueAsString(ByVal Name As String, ByVal Row As Integer) As String
             Get
-                Dim v As Object = Value(Name, Row)
-                If TypeOf v Is DBNull Then Return Nothing
-                Return CStr(v)
+                Return CStr(Value(Name, Row))
             End Get
             Set(ByVal v As String)
                 Value(Name, Row) = v
@@ -176,9 +177,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmRecList
         End Property
 
         Public Function ValueAsInteger(ByVal Name As String, ByVal Row As Integer) As Integer
-            Dim v As Object = Value(Name, Row)
-            If TypeOf v Is DBNull Then Return 0
-            Return CInt(v)
+            Return CInt(Value(Name, Row))
         End Function
 
         Public Function GetRecord(ByVal Row As Integer) As SmRecord

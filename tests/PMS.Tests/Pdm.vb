@@ -25,9 +25,12 @@ Module Pdm
             Next
         End Sub
 
+        ' The columns a table is given (not those it generates itself) are put back.
         Public Sub Dispose() Implements IDisposable.Dispose
             For Each T As String In Tables
-                Sql("delete from " & T & "; insert into " & T & " select * from kept_" & T & "; drop table kept_" & T)
+                Dim Columns As String = CStr(Sql("select string_agg(column_name, ', ' order by ordinal_position) from information_schema.columns " &
+                                                 "where table_schema = 'public' and table_name = @p0 and is_generated = 'NEVER'", T))
+                Sql("delete from " & T & "; insert into " & T & " (" & Columns & ") select " & Columns & " from kept_" & T & "; drop table kept_" & T)
             Next
         End Sub
     End Class
