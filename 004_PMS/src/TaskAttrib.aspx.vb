@@ -519,49 +519,49 @@ Public Class TaskAttrib
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(CType(query.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), i), String)))
+                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i)))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(CType(query.QueryResult.Value("CN_RELATION", i), String)))
+                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("CN_RELATION", i)))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(CType(query.QueryResult.Value("CN_PLAN_START", i), String)))
+                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("CN_PLAN_START", i)))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(CType(query.QueryResult.Value("CN_PLAN_END", i), String)))
+                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("CN_PLAN_END", i)))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(CType(query.QueryResult.Value("CN_TERM", i), String)))
+                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("CN_TERM", i)))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(CType(query.QueryResult.Value("CN_PROGRESS", i), String)))
+                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("CN_PROGRESS", i)))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(CType(query.QueryResult.Value("CN_RESULT_START", i), String)))
+                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("CN_RESULT_START", i)))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(CType(query.QueryResult.Value("CN_RESULT_END", i), String)))
+                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("CN_RESULT_END", i)))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
@@ -699,8 +699,6 @@ Public Class TaskAttrib
         Dim CurTime As DateTime
         Dim PlanStart As DateTime = SelectedTask.Data.Value("CN_PLAN_START")
         Dim PlanEnd As DateTime = SelectedTask.Data.Value("CN_PLAN_END")
-        Dim ResultStart As DateTime = SelectedTask.Data.Value("CN_RESULT_START")
-        Dim ResultEnd As DateTime = SelectedTask.Data.Value("CN_RESULT_END")
 
         Dim Progress As Double = SelectedTask.Data.Value("CN_PROGRESS")
 
@@ -902,10 +900,10 @@ Public Class TaskAttrib
         PlanStart = TruncateTime(PlanStart)
         PlanEnd = TruncateTime(PlanEnd)
 
-        txtCommentPL.Text = SelectedTask.Data.Value("CN_COMMENT_PL")
+        txtCommentPL.Text = SelectedTask.Data.ValueAsString("CN_COMMENT_PL")
 
         ' Issues comment
-        txtCommentIssue.Text = SelectedTask.Data.Value("CN_COMMENT_ISSUE")
+        txtCommentIssue.Text = SelectedTask.Data.ValueAsString("CN_COMMENT_ISSUE")
     End Sub
 
     Private Sub TreeView1_SelectedNodeChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles TreeView1.SelectedNodeChanged

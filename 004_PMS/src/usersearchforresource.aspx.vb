@@ -220,7 +220,7 @@ Public Class UserSearchForResource
 
             SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery
 
-            sSql = "select object_id, login, first_name, last_name, user_title, user_division from " & user
+            sSql = "select object_id, login, first_name, last_name, user_title, user_division, CN_SKILL_CATEGORY1, CN_SKILL_CATEGORY2 from " & user
             tmpDivision = Trim(cboDivision.SelectedValue)
 
             'for role

@@ -76,6 +76,31 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Result
         End Function
 
+        ' The link class that joins this object's class to Other's (as parent and child, or either way
+        ' round for a link that is not hierarchical) and names their classes most closely: the fewest
+        ' steps up from the two classes to the classes of its sides. 0 when none joins them.
+        Private Function LinkClassTo(ByVal Other As ISmObject) As Short
+            Dim Best As Short = 0, Fewest As Integer = Integer.MaxValue
+            For Each L As ISmClass In Meta.LinkClasses()
+                Dim Steps As Integer = StepsTo(L.ClassId1, L.ClassId2, SmClass, Other.SmClass)
+                If Not L.IsHierarchical Then Steps = Math.Min(Steps, StepsTo(L.ClassId1, L.ClassId2, Other.SmClass, SmClass))
+                If Steps < Fewest Then
+                    Best = L.ClassId
+                    Fewest = Steps
+                End If
+            Next
+            Return Best
+        End Function
+
+        ' The steps up from Parent's class to Side1 plus those from Child's to Side2; Integer.MaxValue
+        ' when either is not below its side.
+        Private Shared Function StepsTo(ByVal Side1 As Short, ByVal Side2 As Short, ByVal Parent As ISmClass, ByVal Child As ISmClass) As Integer
+            Dim Up1 As Integer = Parent.Chain().FindIndex(Function(C) C.ClassId = Side1)
+            Dim Up2 As Integer = Child.Chain().FindIndex(Function(C) C.ClassId = Side2)
+            If Up1 < 0 OrElse Up2 < 0 Then Return Integer.MaxValue
+            Return Up1 + Up2
+        End Function
+
         ' Removes the link of that class (0: any hierarchical one) that has Child under this object.
         Public Sub UnlinkChildEx(ByVal LinkClassId As Short, ByVal Child As ISmObject, Optional ByVal Behavior As ISmBehavior = Nothing)
             For Each L As ISmClass In Hierarchical().Where(Function(H) LinkClassId = 0 OrElse H.ClassId = LinkClassId)

@@ -204,10 +204,11 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return ObjectStore.RetrieveObject(ClassId, CInt(Last))
         End Function
 
-        ' Links Child under this object by the link class and returns the link, whose Data are the
-        ' link's attributes. A link class that is not hierarchical keeps its classes on their sides:
-        ' linked from the object of its side 2, the ends swap.
+        ' Links Child under this object by the link class (0: the one that joins their classes) and
+        ' returns the link, whose Data are the link's attributes. A link class that is not hierarchical
+        ' keeps its classes on their sides: linked from the object of its side 2, the ends swap.
         Public Function LinkOneLevelEx(ByVal LinkClassId As Short, ByVal Child As ISmObject, Optional ByVal LinkData As SmRecord = Nothing, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObject
+            If LinkClassId = 0 Then LinkClassId = LinkClassTo(Child)
             Dim L As ISmClass = ObjectStore.Session.MetaInfo.SmClass(LinkClassId)
             If Not L.IsHierarchical AndAlso Not SmClass.IsA(L.ClassId1) AndAlso Child.SmClass.IsA(L.ClassId1) Then Return Child.LinkOneLevelEx(LinkClassId, Me, LinkData, Behavior)
             Link(LinkClassId, Me, Child, LinkData)

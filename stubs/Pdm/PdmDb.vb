@@ -51,7 +51,8 @@ Friend Module PdmDb
     End Function
 
     ' The SQL Server forms that the parts' SQL sends and PostgreSQL can't read, rewritten:
-    ' convert(datetime, 'y-m-d'[, style]) to a timestamp, "exec p a, b" to "select p(a, b)",
+    ' convert(datetime, 'y-m-d'[, style]) to a timestamp, convert(varchar[(n)], date, style) to the
+    ' text SQL Server gives for that style, "exec p a, b" to "select p(a, b)",
     ' "select top n ..." to "select ... limit n", SYSTEM_USER to the login (current_user), "> =" and
     ' "< =" to ">=" and "<=", an UPDATE's SET targets named with their table to bare columns, and a select
     ' list's "name = case ... end" to "case ... end as name".
@@ -60,11 +61,23 @@ Friend Module PdmDb
         Dim Target As Match = Regex.Match(Sql, "^\s*update\s+(\w+)", RegexOptions.IgnoreCase)
         If Target.Success Then Sql = Regex.Replace(Sql, "(\bset\s+|,\s*)" & Target.Groups(1).Value & "\.(\w+\s*=)", "$1$2", RegexOptions.IgnoreCase)
         Sql = Regex.Replace(Sql, "convert\s*\(\s*datetime\s*,\s*('[^']*')\s*(,\s*\d+\s*)?\)", "cast($1 as timestamp)", RegexOptions.IgnoreCase)
+        Sql = DateText(Sql)
         Sql = Regex.Replace(Sql, "^\s*exec\s+([\w.]+)\s*(.*?)\s*;?\s*$", "select $1($2)", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Sql = Regex.Replace(Sql, "^(\s*select\b.*?,\s*)(\w+)\s*=\s*(case\b.*?\bend)\b", "$1$3 as $2", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         Dim Top As Match = Regex.Match(Sql, "^(\s*select\s+)top\s+(\d+)\s+", RegexOptions.IgnoreCase)
         If Top.Success Then Sql = Top.Groups(1).Value & Sql.Substring(Top.Length) & " limit " & Top.Groups(2).Value
         Return Regex.Replace(Sql, "\bSYSTEM_USER\b", "current_user", RegexOptions.IgnoreCase)
+    End Function
+
+    ' The text SQL Server gives a date in the styles the parts send: 112 yyyymmdd, 120 yyyy-mm-dd hh:mi:ss.
+    Private ReadOnly DateStyles As New Dictionary(Of String, String) From {{"112", "YYYYMMDD"}, {"120", "YYYY-MM-DD HH24:MI:SS"}}
+
+    ' Each convert(varchar[(n)], expr, style) of a style above to expr's text in that style, cut to n
+    ' characters (30 without a length, as SQL Server does).
+    Private Function DateText(ByVal Sql As String) As String
+        Return Regex.Replace(Sql, "convert\s*\(\s*varchar\s*(?:\(\s*(\d+)\s*\))?\s*,\s*([^,()]+?)\s*,\s*(112|120)\s*\)",
+                             Function(M) "cast(to_char(" & M.Groups(2).Value & ", '" & DateStyles(M.Groups(3).Value) & "') as varchar(" & If(M.Groups(1).Success, M.Groups(1).Value, "30") & "))",
+                             RegexOptions.IgnoreCase)
     End Function
 
 End Module

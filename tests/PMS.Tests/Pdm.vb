@@ -27,7 +27,9 @@ Module Pdm
 
         Public Sub Dispose() Implements IDisposable.Dispose
             For Each T As String In Tables
-                Sql("delete from " & T & "; insert into " & T & " select * from kept_" & T & "; drop table kept_" & T)
+                ' Generated columns (PMS_TREE's PAR_OBJECT_ID, SON_OBJECT_ID) are the database's to fill.
+                Dim Columns As String = String.Join(", ", Table("select column_name from information_schema.columns where table_name = @p0 and table_schema = 'public' and is_generated = 'NEVER' order by ordinal_position", T).Rows.Cast(Of DataRow).Select(Function(R) CStr(R(0))))
+                Sql("delete from " & T & "; insert into " & T & " (" & Columns & ") select " & Columns & " from kept_" & T & "; drop table kept_" & T)
             Next
         End Sub
     End Class

@@ -93,3 +93,13 @@ on conflict do nothing;
 create table if not exists dual (dummy varchar(1));
 insert into dual select 'X' where not exists (select 1 from dual);
 create or replace function len(text) returns int language sql immutable as 'select length($1)';
+-- LIKE on a number compares its text, as SQL Server's implicit conversion to varchar does.
+create or replace function numeric_like(numeric, text) returns boolean language sql immutable as 'select $1::text like $2';
+do $$
+begin
+  if not exists (select 1 from pg_operator
+                 where oprname = '~~' and oprleft = 'numeric'::regtype and oprright = 'text'::regtype) then
+    create operator ~~ (leftarg = numeric, rightarg = text, function = numeric_like);
+  end if;
+end
+$$;
