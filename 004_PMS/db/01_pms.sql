@@ -515,25 +515,25 @@ on conflict do nothing;
 insert into tn_pms (object_id, class_id, cn_pms_id, cn_pms_name, revision, state, cn_wbs_code, cn_project_id,
     cn_ref_pms_id, cn_plan_start, cn_plan_end, cn_result_start, cn_result_end, cn_term, cn_weight, cn_progress,
     cn_budget, cn_cost, cn_labor_cost, cn_is_leaf, user_object_id, cn_comment_pl, cn_comment_issue) values
-  (101, 411, 'PMS-000001', 'Front Bumper Development', 'A', 2, null, 52,
+  (101, 411, 'PMS-000001', 'Front Bumper Development', 'A', 1, null, 52,
     101, '2024-03-04', '2024-03-29', '2024-03-04', '2024-03-08', 20, 100, 38,
     8000, 2400, 0, false, 12, null, null),
-  (102, 412, 'PMS-000002', 'Planning', 'A', 2, '01', 52,
+  (102, 412, 'PMS-000002', 'Planning', 'A', 1, '01', 52,
     101, '2024-03-04', '2024-03-15', '2024-03-04', '2024-03-08', 10, 40, 75,
     3000, 1800, 0, false, 12, null, null),
-  (103, 412, 'PMS-000003', 'Design', 'A', 2, '02', 52,
+  (103, 412, 'PMS-000003', 'Design', 'A', 1, '02', 52,
     101, '2024-03-18', '2024-03-29', '2024-03-18', null, 10, 60, 14,
     5000, 600, 0, false, 12, null, null),
-  (104, 412, 'PMS-000004', 'Requirements', 'A', 2, '0101', 52,
+  (104, 412, 'PMS-000004', 'Requirements', 'A', 1, '0101', 52,
     101, '2024-03-04', '2024-03-08', '2024-03-04', '2024-03-08', 5, 50, 100,
     1000, 1000, 1000, true, 12, 'Signed off by the customer', null),
-  (105, 412, 'PMS-000005', 'Concept design', 'A', 2, '0102', 52,
+  (105, 412, 'PMS-000005', 'Concept design', 'A', 1, '0102', 52,
     101, '2024-03-11', '2024-03-15', '2024-03-11', null, 5, 50, 50,
     2000, 800, 800, true, 12, null, 'Styling surface arrives late'),
-  (106, 412, 'PMS-000006', 'Detail design', 'A', 2, '0201', 52,
+  (106, 412, 'PMS-000006', 'Detail design', 'A', 1, '0201', 52,
     101, '2024-03-18', '2024-03-29', '2024-03-18', null, 10, 70, 20,
     4000, 600, 600, true, 12, null, null),
-  (107, 412, 'PMS-000007', 'Design review', 'A', 2, '0202', 52,
+  (107, 412, 'PMS-000007', 'Design review', 'A', 1, '0202', 52,
     101, '2024-03-25', '2024-03-29', null, null, 5, 30, 0,
     1000, 0, 0, true, 12, null, null)
 on conflict do nothing;
@@ -589,8 +589,8 @@ where not exists (select 1 from pms_taskuser t
 -- deliverables of a task (the copy pages take this structure to another project).
 insert into tn_document (object_id, class_id, cn_doc_id, cn_doc_name, revision, state, user_object_id,
     cn_doc_prjcode, cn_doc_prjname, file_name, directory, file_type, cad_ref_file_name) values
-  (61, 421, 'DOC-000001', 'Design documents', 'A', 2, 12, 'PRJ-101', 'Sedan S1 Front Bumper', '', null, null, null),
-  (62, 420, 'DOC-000002', 'Bumper concept report', 'A', 2, 13, 'PRJ-101', 'Sedan S1 Front Bumper', '', null, null, null),
+  (61, 421, 'DOC-000001', 'Design documents', 'A', 1, 12, 'PRJ-101', 'Sedan S1 Front Bumper', '', null, null, null),
+  (62, 420, 'DOC-000002', 'Bumper concept report', 'A', 1, 13, 'PRJ-101', 'Sedan S1 Front Bumper', '', null, null, null),
   (63, 420, 'DOC-000003', 'Bumper detail drawing', 'A', 3, 14, 'PRJ-101', 'Sedan S1 Front Bumper', '', null, null, null)
 on conflict do nothing;
 insert into tn_document_projects (class_id, class_id1, object_id1, class_id2, object_id2) values

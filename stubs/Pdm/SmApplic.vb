@@ -544,8 +544,10 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Return Parent
         End Function
 
-        ' Links Child under this object by the link class; returns the child.
+        ' Links Child under this object by the link class (0: the hierarchical one between them);
+        ' returns the child.
         Public Function LinkToChildEx(ByVal LinkClassId As Short, ByVal Child As ISmObject, Optional ByRef LinkData As Object = Nothing, Optional ByVal Behavior As ISmBehavior = Nothing) As ISmObject
+            If LinkClassId = 0 Then LinkClassId = ObjectStore.Session.MetaInfo.HierarchicalLinkClassByClasses(ClassId, Child.ClassId)
             Link(LinkClassId, Me, Child, TryCast(LinkData, SmRecord))
             Return Child
         End Function

@@ -3,6 +3,8 @@
 ' (.smgProj, whose ProductRoot names its product file relative to it) or a product file (.smgXml);
 ' its products are the CLitAssyGroup elements under the product file's CLitAssyRoot, with their
 ' file in IsInstanceOf and their name in Neutral/Actor.Name, as the project files hold them.
+' Late-bound callers create it by its ProgID.
+<Runtime.InteropServices.ProgId("3DVIAComposer.Application")>
 Public Class Application
     Private Window As Form
     Private ReadOnly Products As New ListBox With {.Dock = DockStyle.Fill}

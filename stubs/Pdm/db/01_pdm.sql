@@ -69,7 +69,7 @@ create table if not exists state (
   value_order int
 );
 insert into state (object_id, tdm_name, tdm_description, value_order) values
-  (0, 'New', 'New', 0), (1, 'Checked Out', 'Checked Out', 1), (2, 'Checked In', 'Checked In', 2),
+  (0, 'New', 'New', 0), (2, 'Checked Out', 'Checked Out', 1), (1, 'Checked In', 'Checked In', 2),
   (3, 'Released', 'Released', 3), (4, 'Obsolete', 'Obsolete', 4)
 on conflict do nothing;
 insert into sm_attribute (class_id, attr_name, attr_type, attr_order, in_primary_identifier) values

@@ -1,0 +1,21 @@
+' Stand-in for the viewer's command helper (ProgID RunComposerCommand.Command), which scripts create
+' late-bound: it starts the viewer program and saves a document as a viewer file.
+Namespace Global.RunComposerCommand
+
+    <Runtime.InteropServices.ProgId("RunComposerCommand.Command")>
+    Public Class Command
+
+        ' Starts the program at ExePath.
+        Public Sub StartComposer(ByVal ExePath As String)
+            Process.Start(ExePath)
+        End Sub
+
+        ' Saves Doc as the viewer file FileName; the level of detail (in percent) and the flag after
+        ' it are taken as given.
+        Public Sub SaveAs(ByVal Doc As DS3DVIAComposer.Document, ByVal Detail As String, ByVal FileName As String, ByVal Flag As Boolean)
+            Doc.SaveSMG(FileName)
+        End Sub
+
+    End Class
+
+End Namespace
