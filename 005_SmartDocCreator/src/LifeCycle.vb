@@ -326,9 +326,9 @@ Public Class LifeCycle
                 MkDir(TempDir)
             Catch ex As Exception
             End Try
-            ' UCase makes the match case-insensitive. If the configured name does not contain
-            ' IZARCC.EXE, the same program is used for extraction.
-            Dim ComposerZIP As String = Replace(UCase(Zip), "IZARCC.EXE", "IZARCE.EXE")
+            ' The match ignores case and leaves the rest of the path as it is. If the configured
+            ' name does not contain IZARCC.EXE, the same program is used for extraction.
+            Dim ComposerZIP As String = Replace(Zip, "IZARCC.EXE", "IZARCE.EXE", , , CompareMethod.Text)
             Dim program As String = ComposerZIP
             ZipProc.StartInfo.FileName = program
             ZipProc.StartInfo.Arguments = " /e /d /o """ & ZipFile & """ /p""" & Destination & """"

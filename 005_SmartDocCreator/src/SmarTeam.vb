@@ -644,9 +644,9 @@ Imports SmarTeam.Std.Interop.SmarTeam
         Doc = Proj.Data.ValueAsString(attrFileName)
 
 
-        ' The path is built as <Directory>\<ID>\<ID>.SmgXml. For example, "C:\Work" and "P100"
-        ' give "C:\Work\P100\P100.SmgXml".
-        DocFile = Directory & "\" & Proj.Data.ValueAsString(MySettings.IDAttributeName) & "\" & Proj.Data.ValueAsString(MySettings.IDAttributeName) & ".SmgXml"
+        ' The path is built as <Directory>\<ID>\<ID>.smgXml. For example, "C:\Work" and "P100"
+        ' give "C:\Work\P100\P100.smgXml".
+        DocFile = Directory & "\" & Proj.Data.ValueAsString(MySettings.IDAttributeName) & "\" & Proj.Data.ValueAsString(MySettings.IDAttributeName) & ".smgXml"
 
 
         Meta = New MetaProperties(GSession)
@@ -851,13 +851,13 @@ Imports SmarTeam.Std.Interop.SmarTeam
 
         ' For the root, "<name>_<ext>.smgXml" is preferred. Only if it is missing are
         ' "<name>.smgXml" and "<name>.smgGeom" copied instead. FileCopy overwrites existing
-        ' targets.
-        If Dir(MySettings.ComposerGeomFilesLocation & "\" & dstring & ".smgxml") <> "" Then
+        ' targets. Each test spells the extension as the copy does, for a file system that minds case.
+        If Dir(MySettings.ComposerGeomFilesLocation & "\" & dstring & ".smgXml") <> "" Then
             FileCopy(MySettings.ComposerGeomFilesLocation & "\" & dstring & ".smgXml", fPath & "\" & dstring & ".smgXml")
 
         Else
             singlefile = True
-            If Dir(MySettings.ComposerGeomFilesLocation & "\" & GeomName & ".smgxml") <> "" Then
+            If Dir(MySettings.ComposerGeomFilesLocation & "\" & GeomName & ".smgXml") <> "" Then
                 FileCopy(MySettings.ComposerGeomFilesLocation & "\" & GeomName & ".smgXml", fPath & "\" & GeomName & ".smgXml")
             End If
             If Dir(MySettings.ComposerGeomFilesLocation & "\" & GeomName & ".smgGeom") <> "" Then
@@ -1435,9 +1435,9 @@ Imports SmarTeam.Std.Interop.SmarTeam
                 System.IO.File.Copy(IO.Path.Combine(MySettings.ComposerGeomFilesLocation, tfilename), IO.Path.Combine(Text, tfilename), True)
                 'CopyGeometry - defined definition file
                 If tfilename <> "" Then
-                    ' For example, "Pump_CATProduct.smgXml" gives "Pump_CATProduct.SmgGeom", taken
+                    ' For example, "Pump_CATProduct.smgXml" gives "Pump_CATProduct.smgGeom", taken
                     ' from the same geometry folder.
-                    filenm = System.IO.Path.ChangeExtension(tfilename, ".SmgGeom")
+                    filenm = System.IO.Path.ChangeExtension(tfilename, ".smgGeom")
                     System.IO.File.Copy(IO.Path.Combine(MySettings.ComposerGeomFilesLocation, filenm), IO.Path.Combine(Text, IO.Path.GetFileName(filenm)), True)
                 End If
             Catch Ex As Exception
@@ -2519,8 +2519,8 @@ Imports SmarTeam.Std.Interop.SmarTeam
         '-----------------------------------------------------
         'Step 3: Update the meta properties in the xml file
         compfile = doc.FileName
-        ' The metadata file is <folder>\<name>\<name>.SmgXml, derived from the open project file.
-        filename2 = IO.Path.Combine(path, IO.Path.GetFileNameWithoutExtension(directory) + "\" + IO.Path.GetFileNameWithoutExtension(directory) + ".SmgXml")
+        ' The metadata file is <folder>\<name>\<name>.smgXml, derived from the open project file.
+        filename2 = IO.Path.Combine(path, IO.Path.GetFileNameWithoutExtension(directory) + "\" + IO.Path.GetFileNameWithoutExtension(directory) + ".smgXml")
         Dim Meta As MetaProperties
         Meta = New MetaProperties(GSession)
         Meta.UpdateSmgXmlValuesFromSmarTeam(filename2)

@@ -178,7 +178,7 @@ Public Class fStructure
             Dim sExt As String = Path.GetExtension(Filename)
             sExt = Replace(sExt, ".", "_")
             Dim theFile As String
-            Filename = Path.GetFileNameWithoutExtension(Filename) & sExt & ".smgxml"
+            Filename = Path.GetFileNameWithoutExtension(Filename) & sExt & ".smgXml"
             theFile = System.IO.Path.Combine(ProjectPath, Filename) 'Project geometry
             Dim x As New cXmlDoc(theFile)
             If x.Load Then
@@ -328,7 +328,7 @@ Public Class fStructure
         sExt = Path.GetExtension(Filename)
         sExt = Replace(sExt, ".", "_")
         ' Example: CAD_REF_FILE_NAME "pump.CATPart" gives the extension "_CATPart" and the name
-        ' "pump_CATPart.smgGeom"; the metafile below becomes "pump_CATPart.smgxml".
+        ' "pump_CATPart.smgGeom"; the metafile below becomes "pump_CATPart.smgXml".
         theName = Path.GetFileNameWithoutExtension(Filename) & sExt & ".smgGeom"
         theFile = System.IO.Path.Combine(ProjectPath, theName) 'Project geometry
         If theFile <> "" And File.Exists(theFile) Then
@@ -344,7 +344,7 @@ Public Class fStructure
                 End If
             End If
         End If
-        theName = Path.GetFileNameWithoutExtension(Filename) & sExt & ".smgxml"
+        theName = Path.GetFileNameWithoutExtension(Filename) & sExt & ".smgXml"
         theFile = System.IO.Path.Combine(ProjectPath, theName) 'Project meta file
         If theFile <> "" And File.Exists(theFile) Then
             LocalDate = File.GetLastWriteTime(theFile)
