@@ -86,7 +86,8 @@ Public Class PortalJobsTests
 
         [Call](Page, "btnFind_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
 
-        Assert.Equal({"1 | 63 | 420 | DOC-000003 | A | Released | Bumper detail drawing"}, Lines(Field(Page, "dtDocuments")))
+        ' Other tests' copies of it may be found too.
+        Assert.Contains("1 | 63 | 420 | DOC-000003 | A | Released | Bumper detail drawing", Lines(Field(Page, "dtDocuments")))
     End Sub
 
     ' tasklinksubproject's Find by progress and cost, numbers matched as text: of the schedules 101
@@ -124,8 +125,8 @@ Public Class PortalJobsTests
 
         [Call](Page, "GetProjectList", User)
 
-        Assert.Equal({"Sedan S1 Front Bumper | UserPortalInfo.aspx?key=S52&uid=13 | frUserPortalDetail"},
-                     User.ChildNodes.Cast(Of TreeNode).Select(Function(N) N.Text & " | " & N.NavigateUrl & " | " & N.Target))
+        Assert.Contains("Sedan S1 Front Bumper | UserPortalInfo.aspx?key=S52&uid=13 | frUserPortalDetail",
+                        User.ChildNodes.Cast(Of TreeNode).Select(Function(N) N.Text & " | " & N.NavigateUrl & " | " & N.Target))
     End Sub
 
     ' The user tables the searches fill, as their Page_Load makes them.
@@ -198,12 +199,16 @@ Public Class PortalJobsTests
         CType(Ctl(Page, "cboSourceGroup"), DropDownList).Items.Add("GRP-10 , Bumper Programs")
         Using Kept("tn_pms", "tn_schedule", "tn_task", "pms_tree", "tn_pms_projects", "tn_users_projects", "pms_taskuser", "pms_prectask", "sm_sequence")
             [Call](Page, "cboSourceGroup_SelectedIndexChanged", Nothing, Nothing)
-            Assert.Equal({". / Sedan S1 Front Bumper , PRJ-101"}, CType(Ctl(Page, "cboSourceProject"), DropDownList).Items.Cast(Of ListItem).Select(Function(I) I.Text))
+            Dim Listed As String() = CType(Ctl(Page, "cboSourceProject"), DropDownList).Items.Cast(Of ListItem).Select(Function(I) I.Text).ToArray()
+            Assert.Contains(". / Sedan S1 Front Bumper , PRJ-101", Listed)
+            Assert.DoesNotContain(Listed, Function(I) I.EndsWith("PRJ-102"))
 
+            Dim Last As Object = Sql("select max(object_id) from tn_pms")
             [Call](Page, "btnStart_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
 
+            ' The rows of this copy (other tests may have copied into PRJ-102 before).
             Assert.Equal({"Front Bumper Development | -", "Planning | 01", "Requirements | 0101", "Concept design | 0102", "Design | 02", "Detail design | 0201", "Design review | 0202"},
-                         Lines(Table("select cn_pms_name, cn_wbs_code from tn_pms where cn_project_id = @p0 order by cn_wbs_code nulls first", 53)))
+                         Lines(Table("select cn_pms_name, cn_wbs_code from tn_pms where cn_project_id = @p0 and object_id > @p1 order by cn_wbs_code nulls first", 53, Last)))
         End Using
     End Sub
 
