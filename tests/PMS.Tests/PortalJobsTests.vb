@@ -86,8 +86,8 @@ Public Class PortalJobsTests
 
         [Call](Page, "btnFind_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
 
-        ' Other tests' copies of it may be found too.
-        Assert.Contains("1 | 63 | 420 | DOC-000003 | A | Released | Bumper detail drawing", Lines(Field(Page, "dtDocuments")))
+        ' Other tests' copies of it may be found too, numbered before it.
+        Assert.Contains("63 | 420 | DOC-000003 | A | Released | Bumper detail drawing", Lines(Field(Page, "dtDocuments")).Select(Function(L) L.Substring(L.IndexOf("| ") + 2)))
     End Sub
 
     ' tasklinksubproject's Find by progress and cost, numbers matched as text: of the schedules 101
