@@ -10,19 +10,6 @@ Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 ' sets the fields that Page_Load sets behind it, then calls the job as the postback does.
 Public Class PageJobsTests
 
-    ' Each row's columns (those named, else all) joined by " | ", NULL as "-".
-    Private Shared Function Lines(ByVal Rows As DataTable, ByVal ParamArray Columns() As String) As String()
-        If Columns.Length = 0 Then Columns = Rows.Columns.Cast(Of DataColumn).Select(Function(C) C.ColumnName).ToArray()
-        Return Rows.Rows.Cast(Of DataRow).Select(Function(R) String.Join(" | ", Columns.Select(Function(C) If(TypeOf R(C) Is DBNull, "-", Convert.ToString(R(C), CultureInfo.InvariantCulture))))).ToArray()
-    End Function
-
-    ' Page T for the object of the query, its Page_Load run up to the licence check.
-    Private Shared Function Loaded(Of T As Web.UI.Page)(ByVal Query As String) As T
-        Dim Page As T = NewPage(Of T)(Query)
-        [Call](Page, "Page_Load", Nothing, EventArgs.Empty)
-        Return Page
-    End Function
-
     ' BuildDocDefaultStructure on PRJ-102: Start copies the project picked in the group's list
     ' (PRJ-101) into it. Its documents have no file and are checked in; the folder is not.
     <Fact>

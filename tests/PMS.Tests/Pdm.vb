@@ -3,6 +3,19 @@
 
 Module Pdm
 
+    ' Each row's columns (those named, else all) joined by " | ", NULL as "-".
+    Public Function Lines(ByVal Rows As DataTable, ByVal ParamArray Columns() As String) As String()
+        If Columns.Length = 0 Then Columns = Rows.Columns.Cast(Of DataColumn).Select(Function(C) C.ColumnName).ToArray()
+        Return Rows.Rows.Cast(Of DataRow).Select(Function(R) String.Join(" | ", Columns.Select(Function(C) If(TypeOf R(C) Is DBNull, "-", Convert.ToString(R(C), Globalization.CultureInfo.InvariantCulture))))).ToArray()
+    End Function
+
+    ' Page T for the query and the posted form, its Page_Load run up to the licence check.
+    Public Function Loaded(Of T As Web.UI.Page)(ByVal Query As String, Optional ByVal Form As Collections.Specialized.NameValueCollection = Nothing) As T
+        Dim Page As T = NewPage(Of T)(Query, Form)
+        [Call](Page, "Page_Load", Nothing, EventArgs.Empty)
+        Return Page
+    End Function
+
     ' A PMS object of the sample (class PMS).
     Public Function Task(ByVal Id As Integer) As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
         Return SmarTeam.Std.Foundation.SessionUtility.SmSession.ObjectStore.RetrieveObject(410, Id)

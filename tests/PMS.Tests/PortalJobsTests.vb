@@ -9,22 +9,9 @@ Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 ' Page_Load sets behind it, then calls the job as the postback does.
 Public Class PortalJobsTests
 
-    ' Each row's columns (those named, else all) joined by " | ", NULL as "-".
-    Private Shared Function Lines(ByVal Rows As DataTable, ByVal ParamArray Columns() As String) As String()
-        If Columns.Length = 0 Then Columns = Rows.Columns.Cast(Of DataColumn).Select(Function(C) C.ColumnName).ToArray()
-        Return Rows.Rows.Cast(Of DataRow).Select(Function(R) String.Join(" | ", Columns.Select(Function(C) If(TypeOf R(C) Is DBNull, "-", Convert.ToString(R(C), CultureInfo.InvariantCulture))))).ToArray()
-    End Function
-
     ' The rows of a server table below its header, each its cells' text without markup joined by " | ".
     Private Shared Function Cells(ByVal Table As Table) As String()
         Return Table.Rows.Cast(Of TableRow).Skip(1).Select(Function(R) String.Join(" | ", R.Cells.Cast(Of TableCell).Select(Function(C) Regex.Replace(CType(C.Controls(0), Web.UI.LiteralControl).Text, "<[^>]*>", "").Trim()))).ToArray()
-    End Function
-
-    ' Page T for the query, its Page_Load run up to the licence check.
-    Private Shared Function Loaded(Of T As Web.UI.Page)(ByVal Query As String, Optional ByVal Form As Specialized.NameValueCollection = Nothing) As T
-        Dim Page As T = NewPage(Of T)(Query, Form)
-        [Call](Page, "Page_Load", Nothing, EventArgs.Empty)
-        Return Page
     End Function
 
     ' A second schedule, 201, of PRJ-102 (53), not yet started.

@@ -12,19 +12,6 @@ Imports SmarTeam.Std.Interop.SmarTeam.SmApplic
 ' postback does.
 Public Class ScheduleJobsTests
 
-    ' Each row's columns (those named, else all) joined by " | ", NULL as "-".
-    Private Shared Function Lines(ByVal Rows As DataTable, ByVal ParamArray Columns() As String) As String()
-        If Columns.Length = 0 Then Columns = Rows.Columns.Cast(Of DataColumn).Select(Function(C) C.ColumnName).ToArray()
-        Return Rows.Rows.Cast(Of DataRow).Select(Function(R) String.Join(" | ", Columns.Select(Function(C) If(TypeOf R(C) Is DBNull, "-", Convert.ToString(R(C), CultureInfo.InvariantCulture))))).ToArray()
-    End Function
-
-    ' Page T for the query and the posted form, its Page_Load run up to the licence check.
-    Private Shared Function Loaded(Of T As Page)(ByVal Query As String, Optional ByVal Form As NameValueCollection = Nothing) As T
-        Dim P As T = NewPage(Of T)(Query, Form)
-        [Call](P, "Page_Load", Nothing, EventArgs.Empty)
-        Return P
-    End Function
-
     Private Shared ReadOnly Click As New ImageClickEventArgs(0, 0)
 
     ' The WBS codes of the sample's tasks, by id.
