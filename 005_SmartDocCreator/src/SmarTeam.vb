@@ -77,7 +77,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
         MySettings = New Settings
         If Not MySettings.Load(GSession) Then
             TheLicense.UnReleaseLUM()
-            Return False
+            Return ""
         End If
         WriteLog("Selecting Assembly...")
         Dim Assy As SmApplic.ISmObject = SelectAssemblyFromSmarTeam()
@@ -2376,7 +2376,6 @@ Imports SmarTeam.Std.Interop.SmarTeam
         Dim proj As SmApplic.ISmObject
         Dim Funcpool As FunctionPool
         Dim Session As SmApplic.SmSession = GSession
-        Dim Engine As SmApplic.SmEngine = GSession.Engine
         If Session Is Nothing Then
             ShowMessage("NoActiveSmarTeam", "Please activate SmarTeam")
             Return False
@@ -2752,7 +2751,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
     End Function
     Public Sub ShowMessage(ByVal ID As String, ByVal deftxt As String)
         Dim txt As String
-        txt = GetNLSText(GSession.DefaultLanguage, ID, deftxt)
+        txt = GetNLSText(If(GSession Is Nothing, "EN", GSession.DefaultLanguage), ID, deftxt)
         MsgBox(txt, MsgBoxStyle.Information, "3DSmartDocCreator Information")
     End Sub
     Public Function GetNLSString(ByVal ID As String, ByVal deftxt As String) As String

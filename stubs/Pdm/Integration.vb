@@ -26,8 +26,8 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmIntegrationTools
     End Class
 
     Public Class ISmIntegrationGUIStore
-        ' The profile card of a new object: its attributes' values as text; OK puts them in the
-        ' object's data (it is not inserted). False when cancelled.
+        ' The profile card of a new object: its attributes' values as text; OK puts those changed in
+        ' the object's data (it is not inserted). False when cancelled.
         Public Function OpenObjectForAdd(ByVal Obj As ISmObject, ByVal Parent As ISmObject, Optional ByVal Link As ISmObject = Nothing) As Boolean
             Dim Names As List(Of String) = Obj.SmClass.Attributes.Select(Function(A) A.Name).ToList()
             Dim Grid As New TableLayoutPanel With {.ColumnCount = 2, .AutoScroll = True}
@@ -40,7 +40,7 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmIntegrationTools
             Next
             If PlainWindows.Ask("Profile card - " & Obj.SmClass.Name, Grid, DialogResult.OK, DialogResult.Cancel) <> DialogResult.OK Then Return False
             For i As Integer = 0 To Names.Count - 1
-                Obj.Data.Value(Names(i)) = Boxes(i).Text
+                If Boxes(i).Text <> Obj.Data.ValueAsString(Names(i)) Then Obj.Data.Value(Names(i)) = Boxes(i).Text
             Next
             Return True
         End Function

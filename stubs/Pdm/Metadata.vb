@@ -89,12 +89,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             End Get
         End Property
 
-        ' The classes below this one that have none below them.
+        ' The classes of this one's tree that have none below them: this class itself when it has none.
         Public ReadOnly Property LeafClasses As ISmClasses
             Get
                 Dim All As List(Of ISmClass) = Meta.AllClasses()
                 Dim Result As New ISmClasses(Meta)
-                Result.AddRange(All.Where(Function(C) C.ClassId <> ClassId AndAlso C.IsA(ClassId) AndAlso Not All.Any(Function(D) D.SuperClassId = C.ClassId AndAlso D.ClassId <> C.ClassId)))
+                Result.AddRange(All.Where(Function(C) C.IsA(ClassId) AndAlso Not All.Any(Function(D) D.SuperClassId = C.ClassId AndAlso D.ClassId <> C.ClassId)))
                 Return Result
             End Get
         End Property
@@ -130,7 +130,6 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             If L Is Nothing OrElse Not L.IsHierarchical OrElse Not Owner.IsA(L.ClassId1) Then Return Result
             Dim Child As ISmClass = Meta.SmClass(L.ClassId2)
             Result.AddRange(Child.LeafClasses)
-            If Result.Count = 0 Then Result.Add(Child)
             Return Result
         End Function
     End Class

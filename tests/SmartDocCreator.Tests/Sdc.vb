@@ -29,6 +29,7 @@ Public Class Sdc
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Session.Close()
         Answers.Dispose()
         For Each Window As Form In System.Windows.Forms.Application.OpenForms.Cast(Of Form)().ToList()
             Window.Close()
@@ -48,13 +49,48 @@ Public Class Sdc
         Return Objs.Data
     End Function
 
+    ' An ID of its own for the next project, which its profile card gets.
+    Public Sub NewProjectId()
+        Answers.ProjectId = "T" & Guid.NewGuid().ToString("N").Substring(0, 8)
+    End Sub
+
     ' A project for the sample assembly, added by the add job; Nothing when it added none.
     Public Function AddProject(Optional ByVal DoOpenQuestion As Boolean = False) As ISmObject
-        Answers.ProjectId = "T" & Guid.NewGuid().ToString("N").Substring(0, 8)
+        NewProjectId()
         Smart.AddComposerProject(Session, Records(Obj(9002)), New SmRecordList, DoOpenQuestion)
         Dim Id As Object = Sql("select object_id from sdc_documents where tdm_id = @p0", Answers.ProjectId)
         If Id Is Nothing Then Return Nothing
         Return Obj(CInt(Id))
+    End Function
+
+    ' A project without an assembly as the PDM adds one: the script's before add makes its files from
+    ' the templates and tells where they are, then the PDM inserts the object, when told to.
+    Public Function EmptyProject(Optional ByVal Insert As Boolean = True) As ISmObject
+        NewProjectId()
+        Dim Project As ISmObject = Session.ObjectStore.NewObject(502)
+        Project.AddAllAttributes()
+        Project.Value("TDM_ID") = Answers.ProjectId
+        Dim Given As New SmRecordList
+        Smart.BeforeAddComposerProject(Session, Records(Project), Given)
+        For Each Name As String In {"DIRECTORY", "FILE_NAME", "FILE_TYPE"}
+            Project.Value(Name) = Given.Value(Name, 0)
+        Next
+        If Insert Then Project.InsertEx()
+        Return Project
+    End Function
+
+    ' The last added project's file.
+    Public Function ProjectFile() As String
+        Return Path.Combine(Work, Answers.ProjectId & ".smgProj")
+    End Function
+
+    ' The viewer's side: the SmarTeam class connected, which takes the PDM's session that runs (this
+    ' one), and a viewer with the project's file open, when it is given one.
+    Public Function Viewer(Optional ByVal File As String = Nothing) As DS3DVIAComposer.Application
+        Smart.Connect("admin")
+        Dim Composer As New DS3DVIAComposer.Application
+        If File IsNot Nothing Then Composer.Open(File)
+        Return Composer
     End Function
 
     Public Function LifeCycle(ByVal Project As ISmObject, ByVal Operation As String) As Boolean
