@@ -99,6 +99,12 @@ insert into sdc_file_types (object_id, tdm_name, tdm_description, value_order) v
   (4, 'Composer View File', 'Composer view (.smgView)', 4), (5, 'Composer Scene File', 'Composer scene (.smgSce)', 5)
 on conflict do nothing;
 
+-- The program of the file type Composer Project (tool type 0, the application module): the 3D
+-- viewer, by the name its program runs under. Save SMG starts it, then attaches to it.
+insert into sm_application_tool (tool_type, file_type_id, command_line) values
+  (0, 3, '3DVIAComposer.exe')
+on conflict do nothing;
+
 -- The IDs of new documents (saved view and scene files).
 insert into sm_sequence (seq_name, class_id, attr_name, current_value) values
   ('SDC Document ID', 500, 'TDM_ID', 'DOC-0000')
