@@ -1,13 +1,15 @@
 ' Stand-in for the 3D viewer program's automation objects (DS3DVIAComposer): the program is a plain
-' WinForms window that shows the open document and the products in it. A document is a project file
-' (.smgProj, whose ProductRoot names its product file relative to it) or a product file (.smgXml);
-' its products are the CLitAssyGroup elements under the product file's CLitAssyRoot, with their
-' file in IsInstanceOf and their name in Neutral/Actor.Name, as the project files hold them.
+' WinForms window that shows the open document and the products in it, below a menu that add-ins add
+' their commands to. A document is a project file (.smgProj, whose ProductRoot names its product file
+' relative to it) or a product file (.smgXml); its products are the CLitAssyGroup elements under the
+' product file's CLitAssyRoot, with their file in IsInstanceOf and their name in Neutral/Actor.Name, as
+' the project files hold them.
 ' Late-bound callers create it by its ProgID.
 <Runtime.InteropServices.ProgId("3DVIAComposer.Application")>
 Public Class Application
     Private Window As Form
     Private ReadOnly Products As New ListBox With {.Dock = DockStyle.Fill}
+    Private ReadOnly Commands As New ToolStripMenuItem("PDM")
     Private Document As Document
 
     ' Opens FileName as the active document; one that was open is closed without saving.
@@ -29,6 +31,14 @@ Public Class Application
         Return Document
     End Function
 
+    ' The menu of the add-ins' commands, in the window's menu bar; asking for it brings up the window.
+    Public ReadOnly Property Menu As ToolStripMenuItem
+        Get
+            ShowDocument()
+            Return Commands
+        End Get
+    End Property
+
     Friend Sub Closed(ByVal Doc As Document)
         If Document Is Doc Then Document = Nothing
         ShowDocument()
@@ -38,6 +48,10 @@ Public Class Application
         If Window Is Nothing Then
             Window = New Form With {.Width = 480, .Height = 360}
             Window.Controls.Add(Products)
+            Dim Bar As New MenuStrip
+            Bar.Items.Add(Commands)
+            Window.Controls.Add(Bar)
+            Window.MainMenuStrip = Bar
         End If
         Products.Items.Clear()
         If Document Is Nothing Then
