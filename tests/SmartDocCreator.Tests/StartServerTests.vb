@@ -177,6 +177,8 @@ Public Class StartServerTests
         Dim Info As New ProcessStartInfo(Exe, """" & Path.Combine(Sdc.BinDir, "ComposerFiles", "Pump_asm_CATProduct.smgXml") & """")
         Info.UseShellExecute = False
         Info.WorkingDirectory = Path.GetTempPath()
+        ' As a user's shell has it.
+        Info.EnvironmentVariables.Remove("MONO_IOMAP")
         Dim P As Process = Process.Start(Info)
         Dim Login As String = ""
         Dim Until As Date = Now.AddSeconds(30)
