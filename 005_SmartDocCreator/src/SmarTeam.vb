@@ -1007,7 +1007,7 @@ Imports SmarTeam.Std.Interop.SmarTeam
 
     Public Function SaveSmgFile(ByVal Session As SmApplic.SmSession, ByVal FirstRec As SmRecList.ISmRecordList) As Boolean
         Dim Lifecycle As New LifeCycle(Session, FirstRec)
-        Lifecycle.SaveSmg(FirstRec)
+        SaveSmgFile = Lifecycle.SaveSmg(FirstRec)
         TheLicense.UnReleaseLUM()
 
     End Function

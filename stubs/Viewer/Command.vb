@@ -5,9 +5,11 @@ Namespace Global.RunComposerCommand
     <Runtime.InteropServices.ProgId("RunComposerCommand.Command")>
     Public Class Command
 
-        ' Starts the program at ExePath.
+        ' Starts the viewer program (ExePath is taken as given): its stand-in runs in the caller, and
+        ' is the running instance that GetObject attaches to until it quits.
         Public Sub StartComposer(ByVal ExePath As String)
-            Process.Start(ExePath)
+            DS3DVIAComposer.Application.Running = New DS3DVIAComposer.Application
+            DS3DVIAComposer.Application.Running.ShowDocument()
         End Sub
 
         ' Saves Doc as the viewer file FileName; the level of detail (in percent) and the flag after

@@ -12,6 +12,9 @@ Public Class Application
     Private ReadOnly Commands As New ToolStripMenuItem("PDM")
     Private Document As Document
 
+    ' The viewer that was started as a program, until it quits (see RunningObjects).
+    Friend Shared Running As Application
+
     ' Opens FileName as the active document; one that was open is closed without saving.
     Public Sub Open(ByVal FileName As String)
         Dim Opened As New Document(Me, FileName)
@@ -38,6 +41,13 @@ Public Class Application
             Return Commands
         End Get
     End Property
+
+    ' Ends the program: its window closes, and it is no longer the running instance.
+    Public Sub Quit()
+        If Running Is Me Then Running = Nothing
+        If Window IsNot Nothing Then Window.Close()
+        Window = Nothing
+    End Sub
 
     Friend Sub Closed(ByVal Doc As Document)
         If Document Is Doc Then Document = Nothing
@@ -117,6 +127,11 @@ Public Class Document
 
     Public Sub Close(ByVal SaveChanges As Boolean)
         If SaveChanges Then Save()
+        Owner.Closed(Me)
+    End Sub
+
+    ' Closes the document without saving; the file name that a caller gives is taken as given.
+    Public Sub Close(ByVal FileName As String)
         Owner.Closed(Me)
     End Sub
 

@@ -119,4 +119,16 @@ Public Class LifeCycleTests
         Assert.Equal(1L, CLng(Sql("select count(*) from sdc_documents_tree where object_id1 = @p0", Project.ObjectId)))
     End Sub
 
+    ' No viewer runs, so the job starts the viewer's stand-in, saves the project as a viewer file beside
+    ' it and quits the viewer it started.
+    <Fact>
+    Public Sub SaveSmgWritesTheProjectsProductsBesideItThroughAViewerItStarts()
+        Dim Project As ISmObject = T.AddProject()
+        Assert.True(T.Smart.SaveSmgFile(T.Session, T.Records(Project)))
+        Dim Smg As New XmlDocument
+        Smg.Load(Path.ChangeExtension(T.ProjectFile(), "SMG"))
+        Assert.Equal({"PUMP"}, Smg.SelectNodes("//CLitAssyRoot/CLitAssyGroup/Neutral/Actor.Name/@Value").Cast(Of XmlNode).Select(Function(N) N.Value))
+        Assert.DoesNotContain(System.Windows.Forms.Application.OpenForms.Cast(Of Form), Function(F) F.Text.StartsWith("3D viewer"))
+    End Sub
+
 End Class
