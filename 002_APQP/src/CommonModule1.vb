@@ -20,9 +20,11 @@ Module CommonModule1
         Do While xt.Read()
             ' Only elements with text are matched by name; the first match wins, and "" is
             ' returned when none matches.
-            If xt.ReadString.Length > 0 Then
+            Dim Value As String = xt.ReadString
+            If Value.Length > 0 Then
                 If xt.Name = Key Then
-                    GetRealName = xt.ReadString
+                    GetRealName = Value
+                    xt.Close()
                     Exit Function
                 End If
             End If
@@ -43,9 +45,10 @@ Module CommonModule1
         ' Returns Nothing, not "", when Key is absent.
         GetRealName = Nothing
         Do While xt.Read()
-            If xt.ReadString.Length > 0 Then
+            Dim Value As String = xt.ReadString
+            If Value.Length > 0 Then
                 If xt.Name = Key Then
-                    GetRealName = xt.ReadString
+                    GetRealName = Value
                     Exit Do
                 End If
             End If
