@@ -556,8 +556,8 @@ Public Class ControlPlan
             If StrComp(FacilityString, "", CompareMethod.Binary) = 0 Then ControlPlanItemObj.Data.ValueAsString("CN_FACILITIES") = ControlPlanItemObj.Data.Value("CN_FACILITIES") Else ControlPlanItemObj.Data.ValueAsString("CN_FACILITIES") = FacilityString
             ControlPlanItemObj.UpdateEx(Behavior)
             AddItems()
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "SmScript", "<script language='javascript'>alert('" & APQPGetTranslatedMessage(MyNlsUtility, "PAGECONTROLPLAN.ALERTMSG4", "Update completed.") & "');</script>")
         End If
-        ClientScript.RegisterClientScriptBlock(Me.GetType(), "SmScript", "<script language='javascript'>alert('" & APQPGetTranslatedMessage(MyNlsUtility, "PAGECONTROLPLAN.ALERTMSG4", "Update completed.") & "');</script>")
 
 
     End Sub
@@ -732,9 +732,9 @@ Public Class ControlPlan
             ControlPlanElementObj.Data.ValueAsString("CN_REMARKS") = StringValue6
             ControlPlanElementObj.UpdateEx(Behavior)
             AddItems()
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "SmScript", "<script language='javascript'>alert('" & APQPGetTranslatedMessage(MyNlsUtility, "PAGECONTROLPLAN.ALERTMSG4", "Update completed.") & "');</script>")
         End If
 
-        ClientScript.RegisterClientScriptBlock(Me.GetType(), "SmScript", "<script language='javascript'>alert('" & APQPGetTranslatedMessage(MyNlsUtility, "PAGECONTROLPLAN.ALERTMSG4", "Update completed.") & "');</script>")
 
     End Sub
 
