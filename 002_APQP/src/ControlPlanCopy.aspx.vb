@@ -82,8 +82,8 @@ Public Class ControlPlanCopy
         node = Request.QueryString("nb")
 
         If OID = 0 Or cid = 0 Then
-            OID = 175
-            cid = 848
+            Response.StatusCode = 400
+            Response.End()
         End If
 
         lblPageSubject.Text = APQPGetTranslatedMessage(MyNlsUtility, "PAGECONTROLPLANCOPY.PAGESUBJECT", "Control Plan Copy")
@@ -253,7 +253,7 @@ Public Class ControlPlanCopy
 
                 If obj.ClassId = ProjectUnityClassId Then
                     If TargetID <> NewObj.ObjectId Then
-                        ProjectsList.Items.Add(vParents & " / " & NewObj.Data.ValueAsString(ProjectsName) & " , " & NewObj.Data.ValueAsString(GetRealName(SmSession, "PRJ_CODE")))
+                        ProjectsList.Items.Add(Parents & " / " & NewObj.Data.ValueAsString(ProjectsName) & " , " & NewObj.Data.ValueAsString(GetRealName(SmSession, "PRJ_CODE")))
                     End If
                 Else
                     vParents = Parents + " / " + NewObj.Data.ValueAsString("cn_PROJECT_NM")
@@ -274,7 +274,7 @@ Public Class ControlPlanCopy
 
         cell.ColumnSpan = 10
         cell.Text = "<input type='checkbox' id='Head" & CPHeaderObj.Data.Value("OBJECT_ID") & "' name='Head' value='" & CPHeaderObj.Data.Value("OBJECT_ID") _
-                & "' onclick=fnClick('H')>" & CPHeaderObj.Data.Value("CN_FMEA_NO") & " " & CPHeaderObj.Data.Value("TDM_DESCRIPTION")
+                & "' onclick=fnClick('H')>" & CPHeaderObj.Data.Value("CN_FMEA_NO") & " " & Server.HtmlEncode(Convert.ToString(CPHeaderObj.Data.Value("TDM_DESCRIPTION")))
 
         row.Cells.Add(cell)
 
@@ -379,7 +379,7 @@ Public Class ControlPlanCopy
 
                 Else
 
-                    CharacteristicsObj = SmSession.ObjectStore.RetrieveObject(ProcessFlowClass.ClassId, CharacteristicsID)
+                    CharacteristicsObj = SmSession.ObjectStore.RetrieveObject(CharacteristicsClass.ClassId, CharacteristicsID)
                     CharacteristicsObj.Retrieve()
 
                     cell.Text += " &nbsp; " & CharacteristicsObj.Data.Value("TDM_NAME")
@@ -457,7 +457,7 @@ Public Class ControlPlanCopy
 
                     ClassId = ProjectUnityClassId
                     txtstring = "select object_id from " & ProjectsClass.TableName _
-                            & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Trim(CodeStr(1)).Replace("'", "''") & "'"
+                            & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Trim(CodeStr(UBound(CodeStr))).Replace("'", "''") & "'"
 
                     SimpleQuery = SmSession.ObjectStore.NewSimpleQuery
                     SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
