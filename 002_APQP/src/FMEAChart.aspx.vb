@@ -72,8 +72,10 @@ Public Class FMEAChart
         Dim Nb As String = Request.QueryString("nb")
 
         If FmeaClassId = 0 Or FmeaObjectId = 0 Then
-            FmeaClassId = 923
-            FmeaObjectId = 21
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "SmScript", "<script language='javascript'>alert('" + _
+                CommonModule1.APQPGetTranslatedMessage(MyNlsUtility, "PAGEFMEACHART.NOOBJECT", "No analysis object was specified.") + _
+                "');</script>")
+            Exit Sub
         End If
 
         ' Any class id other than the design FMEA class is treated as a process FMEA.
@@ -334,7 +336,7 @@ Public Class FMEAChart
     Private Sub putDataChart()
         Dim n, rr As Integer
         Dim sev, Occur, Detec As Integer
-        Dim HeaderChart As String = ((FmeaObj.Data.ValueAsString("TDM_DESCRIPTION")) & " " & CommonModule1.APQPGetTranslatedMessage(MyNlsUtility, "PAGEFMEACHART.CHARTTITLE", "Analysis Chart"))
+        Dim HeaderChart As String = System.Security.SecurityElement.Escape((FmeaObj.Data.ValueAsString("TDM_DESCRIPTION")) & " " & CommonModule1.APQPGetTranslatedMessage(MyNlsUtility, "PAGEFMEACHART.CHARTTITLE", "Analysis Chart"))
         Dim dataSevOccur As String = CommonModule1.APQPGetTranslatedMessage(MyNlsUtility, "PAGEFMEACHART.Legend1", "Sev X Occur")
         Dim dataSevDetec As String = CommonModule1.APQPGetTranslatedMessage(MyNlsUtility, "PAGEFMEACHART.Legend2", "Sev X Detec")
         Dim dataRPN As String = CommonModule1.APQPGetTranslatedMessage(MyNlsUtility, "PAGEFMEACHART.Legend3", "R.P.N")
@@ -351,18 +353,18 @@ Public Class FMEAChart
             ' The category and the set values are appended in the same row loop, which keeps each
             ' dataset aligned with its category.
             dataHead += (vbTab & "<category name=' " & dtFMEAElements.Rows(n).Item("Label") & " ' />" & vbCrLf)
-            ' Columns are read by position: 2 Sev, 3 Occur, 4 Detec, 5 RPN. Each must hold text
-            ' that CInt accepts, so the lookup display names serve as the numeric ratings.
+            ' Columns are read by position: 2 Sev, 3 Occur, 4 Detec, 5 RPN. The lookup display
+            ' names serve as the numeric ratings, and a cell without a number is plotted as 0.
             For rr = 2 To 5
                 Select Case rr
                     Case 2
-                        sev = CInt(dtFMEAElements.Rows(n).Item(rr))
+                        sev = CellToInt(dtFMEAElements.Rows(n).Item(rr))
                     Case 3
-                        Occur = CInt(dtFMEAElements.Rows(n).Item(rr))
+                        Occur = CellToInt(dtFMEAElements.Rows(n).Item(rr))
                     Case 4
-                        Detec = CInt(dtFMEAElements.Rows(n).Item(rr))
+                        Detec = CellToInt(dtFMEAElements.Rows(n).Item(rr))
                     Case 5
-                        dataRPNd += " <set value='" & CInt(dtFMEAElements.Rows(n).Item(rr)) & "' />" & vbCrLf
+                        dataRPNd += " <set value='" & CellToInt(dtFMEAElements.Rows(n).Item(rr)) & "' />" & vbCrLf
                 End Select
             Next
             ' The two products are computed here, but the RPN series uses the stored value. Sev 7
@@ -386,6 +388,11 @@ Public Class FMEAChart
         Session("FMEAChartXmlData") = xmlData.ToString
 
     End Sub
+
+    Private Function CellToInt(ByVal cell As Object) As Integer
+        If IsNumeric(cell) Then Return CInt(cell)
+        Return 0
+    End Function
 
     Private Sub GenGraphContainer()
 
