@@ -460,12 +460,12 @@ Public Class FMEAExport
 
                 If IsDate(txtTemp) Then
                     If Year(txtTemp) = 1 Then
-                        rowTemp.Item("TargetComDate") = ""
+                        rowTemp.Item("TargetComDate") = EncodeText(tempOneItem.Data.Value("CN_RESPONSIBILITY"))
                     Else
                         rowTemp.Item("TargetComDate") += "<br>" + CStr(Year(txtTemp)) & "-" & Right("0" & Month(txtTemp), 2) & "-" & Right("0" & Day(txtTemp), 2)
                     End If
                 Else
-                    rowTemp.Item("TargetComDate") = ""
+                    rowTemp.Item("TargetComDate") = EncodeText(tempOneItem.Data.Value("CN_RESPONSIBILITY"))
                 End If
 
 
