@@ -106,8 +106,7 @@ Public Class FMEACopy
         lClassID = CInt(Request.QueryString("cid"))
         sNaviString = Request.QueryString("nb")
         If lObjectID = 0 Or lClassID = 0 Then
-            lObjectID = 175
-            lClassID = 848
+            Response.End()
         End If
         SmSession = SessionUtility.SmSession
 
@@ -246,7 +245,7 @@ Public Class FMEACopy
                 tmpObj = SmSession.ObjectStore.RetrieveObject(tmpchkInstanceObj.ClassId, tmpchkInstanceObj.ObjectId)
                 If tmpchkInstanceObj.ClassId = ProjectUnityClassId Then
                     If Not TargetID = tmpObj.ObjectId Then
-                        ProjectsList.Items.Add(ProjParents + " / " & tmpObj.Data.ValueAsString(ProjectsName) & " , " & tmpObj.Data.ValueAsString(GetRealName(SmSession, "PRJ_CODE")))
+                        ProjectsList.Items.Add(Parents + " / " & tmpObj.Data.ValueAsString(ProjectsName) & " , " & tmpObj.Data.ValueAsString(GetRealName(SmSession, "PRJ_CODE")))
                     End If
 
                 Else
@@ -280,7 +279,7 @@ Public Class FMEACopy
         cell.ColumnSpan = 10
 
         cell.Text = "<input type='checkbox' id='" & fmeaClassName & fmeaObj.Data.Value("OBJECT_ID") & "' name='" & fmeaClassName & "' value='" & fmeaObj.Data.Value("OBJECT_ID") & "' onclick=fnClick('" & fmeaChkboxName & "')>" & _
-                        fmeaObj.Data.Value(FmeaIDFieldName) & " " & fmeaObj.Data.Value("TDM_DESCRIPTION")
+                        Server.HtmlEncode(fmeaObj.Data.ValueAsString(FmeaIDFieldName)) & " " & Server.HtmlEncode(fmeaObj.Data.ValueAsString("TDM_DESCRIPTION"))
 
         row.Cells.Add(cell)
         fhTable.Rows.Add(row)
@@ -331,7 +330,7 @@ Public Class FMEACopy
                     partObj = Me.SmSession.ObjectStore.RetrieveObject(partDescClass.ClassId, partId)
                     partObj.Retrieve()
                     cell.Text = "<input type='checkbox' id='" & fmeaElementClassName & fmeaObj.Data.Value("OBJECT_ID") & "' name='" & fmeaElementClassName & fmeaObj.Data.Value("OBJECT_ID") & "' value='" & tmpObj.Data.Value("OBJECT_ID") & "' onclick=fnClick('" & fmeaElementChkboxName & "')>" & _
-                                            partObj.Data.Value("CN_PART_NUMBER") & " " & partObj.Data.Value("TDM_DESCRIPTION")
+                                            Server.HtmlEncode(partObj.Data.ValueAsString("CN_PART_NUMBER")) & " " & Server.HtmlEncode(partObj.Data.ValueAsString("TDM_DESCRIPTION"))
                 End If
 
                 row.Cells.Add(cell)
@@ -344,7 +343,7 @@ Public Class FMEACopy
                 Else
                     modeObj = Me.SmSession.ObjectStore.RetrieveObject(fmeaFMLibClass.ClassId, modeID)
                     modeObj.Retrieve()
-                    cell.Text = modeObj.Data.Value("TDM_DESCRIPTION")
+                    cell.Text = Server.HtmlEncode(modeObj.Data.ValueAsString("TDM_DESCRIPTION"))
                 End If
                 row.Cells.Add(cell)
 
@@ -356,7 +355,7 @@ Public Class FMEACopy
                 Else
                     effectObj = Me.SmSession.ObjectStore.RetrieveObject(fmeaFELibClass.ClassId, effectID)
                     effectObj.Retrieve()
-                    cell.Text = effectObj.Data.Value("TDM_DESCRIPTION")
+                    cell.Text = Server.HtmlEncode(effectObj.Data.ValueAsString("TDM_DESCRIPTION"))
                 End If
                 row.Cells.Add(cell)
 
@@ -368,7 +367,7 @@ Public Class FMEACopy
                 Else
                     causeObj = Me.SmSession.ObjectStore.RetrieveObject(fmeaFCLibClass.ClassId, causeID)
                     causeObj.Retrieve()
-                    cell.Text = causeObj.Data.Value("TDM_DESCRIPTION")
+                    cell.Text = Server.HtmlEncode(causeObj.Data.ValueAsString("TDM_DESCRIPTION"))
                 End If
                 row.Cells.Add(cell)
 
@@ -380,6 +379,7 @@ Public Class FMEACopy
 
     Private Function CopyHeader(ByVal fmeaObj As ISmObject) As ISmObject
 
+        newFMEAObject = Nothing
         On Error GoTo Err_Err
 
         newFMEAObject = SmSession.ObjectStore.NewObject(fmeaObj.ClassId)
@@ -420,7 +420,7 @@ Public Class FMEACopy
 
         Return newFMEAObject
 Err_Err:
-        newFMEAObject.FailOperation()
+        If Not newFMEAObject Is Nothing Then newFMEAObject.FailOperation()
         Return Nothing
     End Function
 
@@ -491,7 +491,7 @@ Err_Err:
 
                     SourceClassID = Me.ProjectUnityClassId
                     sqlCmd = "select object_id from " + ProjectsTableName
-                    sqlCmd += " where " + GetRealName(SmSession, "PRJ_CODE") + " = '" + Replace(Trim(aSourceVals(1)), "'", "''") + "'"
+                    sqlCmd += " where " + GetRealName(SmSession, "PRJ_CODE") + " = '" + Replace(Trim(Mid(cboSourceProject.SelectedItem.Text, InStrRev(cboSourceProject.SelectedItem.Text, " , ") + 3)), "'", "''") + "'"
 
                     SimpleQuery = Me.SmSession.ObjectStore.NewSimpleQuery
                     SimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
