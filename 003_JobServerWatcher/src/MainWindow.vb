@@ -91,6 +91,7 @@ Partial Public Class MainWindow
         ' Elapsed runs on the form's thread because SynchronizingObject is the form, so the timer
         ' is paused for the whole check; a kill and wait must not overlap the next tick.
         WatchTimer.Stop()
+        Try
         If Not (EventLog.SourceExists("JobServerWatcher")) Then
             EventLog.CreateEventSource("JobServerWatcher", "JobServerWatcher Log")
         End If
@@ -108,7 +109,9 @@ Partial Public Class MainWindow
             CheckLifeSpan()
         End If
 
-        WatchTimer.Start()
+        Finally
+            WatchTimer.Start()
+        End Try
 
     End Sub
     Private Sub StartAutomationServer()
@@ -126,7 +129,11 @@ Partial Public Class MainWindow
         JobWrapper.StartInfo.UseShellExecute = True
         JobWrapper.StartInfo.WindowStyle = ProcessWindowStyle.Normal
         JobWrapper.StartInfo.CreateNoWindow = False
-        JobWrapper.Start()
+        Try
+            JobWrapper.Start()
+        Finally
+            JobWrapper.Dispose()
+        End Try
     End Sub
 
     Private Sub MainWindow_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -225,9 +232,12 @@ Partial Public Class MainWindow
 
     Private Sub TestKillAndRestartToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TestKillAndRestartToolStripMenuItem.Click
         ' Paused so a tick cannot run a check while the manual kill and restart is in progress.
+        Dim WasRunning As Boolean = WatchTimer.Enabled
         WatchTimer.Stop()
         KillAllProcs()
         StartAutomationServer()
-        WatchTimer.Start()
+        If WasRunning Then
+            WatchTimer.Start()
+        End If
     End Sub
 End Class
