@@ -414,6 +414,7 @@ Public Class AssignEngineer
         Dim aryObj() As String
         Dim aryRatio() As String
 
+        If flag = 0 Then Exit Sub
         flag = 1
         Try
 
@@ -494,6 +495,8 @@ Public Class AssignEngineer
                         If SmSession.DatabaseConnection.ExecSQL3(strSql) = 0 Then
                             SmSession.DatabaseConnection.TransactionCommit()
                             iUpdateTa += 1
+                        Else
+                            Throw New Exception("Failed to save the assignments.")
                         End If
                     End If
 
@@ -507,6 +510,8 @@ Public Class AssignEngineer
                         If SmSession.DatabaseConnection.ExecSQL3(strSql) = 0 Then
                             SmSession.DatabaseConnection.TransactionCommit()
                             iUpdateTa += 1
+                        Else
+                            Throw New Exception("Failed to save the assignments.")
                         End If
                     End If
                 Next
@@ -533,6 +538,8 @@ Public Class AssignEngineer
                         If SmSession.DatabaseConnection.ExecSQL3(strSql) = 0 Then
                             SmSession.DatabaseConnection.TransactionCommit()
                             iUpdateTa += 1
+                        Else
+                            Throw New Exception("Failed to save the assignments.")
                         End If
                     End If
                 Next

@@ -15,6 +15,7 @@ Public Class AssignEngineerTests
             Sql("insert into pms_taskuser (cn_task_id, cn_reluser_id, cn_prate, cn_delegate) values (107, 14, 10, 'N')")
             SetField(Page, "SmSession", SessionUtility.SmSession)
             SetField(Page, "SmObject", Task(107))
+            SetField(Page, "flag", 1)
             [Call](Page, "ShowOperators")
             [Call](Page, "btnSave_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
             Dim Rows As String() = Table("select cn_reluser_id || ' ' || cn_prate || ' ' || cn_delegate from pms_taskuser where cn_task_id = 107 order by 1").Rows.Cast(Of DataRow).Select(Function(R) CStr(R(0))).ToArray()
