@@ -24,6 +24,7 @@ Public Class BuildDocDefaultStructure
 
     Dim SourceProject As ISmObject
     Dim TargetProject As ISmObject
+    Dim LoadFailed As Boolean = False
 
 #Region "Web Form Designer Generated Code"
 
@@ -165,6 +166,7 @@ Public Class BuildDocDefaultStructure
             Me.lblDestProjectName.Text = CType(TargetProject.Data.Value(GetRealName(SmSession, "PRJ_NAME")), String)
         Catch ex As Exception
             ' Any failure in loading is shown as a browser alert instead of an error page.
+            LoadFailed = True
             SmShowAlert((Page), ex, False)
         End Try
     End Sub
@@ -240,7 +242,7 @@ Public Class BuildDocDefaultStructure
                     ' The current target project is left out of the list, so a project cannot be
                     ' chosen as its own source.
                     If TargetID <> SonObject.ObjectId Then
-                        ProjectsList.Items.Add(ParentsResult + " / " & SonObject.Data.ValueAsString(GetRealName(SmSession, "PRJ_NAME")) & " , " & SonObject.Data.ValueAsString(GetRealName(SmSession, "PRJ_CODE")))
+                        ProjectsList.Items.Add(Parents + " / " & SonObject.Data.ValueAsString(GetRealName(SmSession, "PRJ_NAME")) & " , " & SonObject.Data.ValueAsString(GetRealName(SmSession, "PRJ_CODE")))
                     End If
                 Else
                     ' The path is rebuilt from Parents rather than from ParentsResult, so sibling
@@ -260,6 +262,7 @@ Public Class BuildDocDefaultStructure
         Dim SmSimpleQuery As ISmSimpleQuery
 
         Try
+            If LoadFailed Then Exit Sub
             nProjectClassID = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId
 
             ' An empty list, such as a group with no leaf projects, stops here before any copy
@@ -270,13 +273,13 @@ Public Class BuildDocDefaultStructure
                 Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWBSCOPY.ALERTMSG2", "Cannot get Project ID"))
             End If
 
-            ' The source list item text is "path / name , code", so the code is taken from element
-            ' 1. The group list puts the code in element 0 instead.
+            ' The source list item text is "path / name , code", so the code is taken from the
+            ' last element. The group list puts the code in element 0 instead.
             sTempC = Split(cboSourceProject.SelectedItem.Text, ",")
             If sTempC.Length() > 1 Then
                 If sTempC(0) IsNot Nothing Then
                     sSql = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
-                    sSql = sSql & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(sTempC(1)), "'", "''") & "'"
+                    sSql = sSql & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(sTempC(UBound(sTempC))), "'", "''") & "'"
                     SmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
                     SmSimpleQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     SmSimpleQuery.SelectStatement = sSql
@@ -299,7 +302,7 @@ Public Class BuildDocDefaultStructure
                         ' Success is judged only by ErrString. Either way the window closes after
                         ' the alert.
                         If DOC.ErrString <> "" Then
-                            Page.ClientScript.RegisterStartupScript(Me.GetType, "SmScript", "<script language='javascript'>alert('" & DOC.ErrString & "');window.close();</script>")
+                            Page.ClientScript.RegisterStartupScript(Me.GetType, "SmScript", "<script language='javascript'>alert('" & HttpUtility.JavaScriptStringEncode(DOC.ErrString) & "');window.close();</script>")
                         Else
                             Page.ClientScript.RegisterStartupScript(Me.GetType, "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWBSCOPY.ALERTMSG4", "It is completed.") & "');window.close();</script>")
                         End If

@@ -17,6 +17,7 @@ Public Class PageJobsTests
         Dim Page As PMS.BuildDocDefaultStructure = Loaded(Of PMS.BuildDocDefaultStructure)("cid=402&oid=53")
         Dim S As ISmSession = Field(Page, "SmSession")
         SetField(Page, "TargetProject", S.ObjectStore.RetrieveObject(402, 53))
+        SetField(Page, "LoadFailed", False)
         CType(Ctl(Page, "cboSourceGroup"), DropDownList).Items.Add("GRP-10 , Bumper Programs")
         [Call](Page, "cboSourceGroup_SelectedIndexChanged", Nothing, Nothing)
         Dim Before As Integer = CInt(Sql("select max(object_id) from tn_document"))
