@@ -13,6 +13,7 @@ Public Class CalcAllProgress
     Protected ProjectObject As ISmObject
     Protected ProjectSchedule As ISmObject 'CN-OUT project schedule
     Dim MyNlsUtility As NlsUtility
+    Dim blnAuthorized As Boolean
 
 #Region " Web Form Designer Generated Code "
 
@@ -63,6 +64,7 @@ Public Class CalcAllProgress
             If Not CheckAuthorization(SmSession, ProjectSchedule, 2) Then
                 Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             End If
+            blnAuthorized = True
 
             Dim sqlQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
             sqlQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
@@ -76,8 +78,8 @@ Public Class CalcAllProgress
 
             ProjectObject = ProjectSchedule.GetReferencedObject("CN_PROJECT_ID")
 
-            ProjectObject.Retrieve() 'ProjectSchedule 
-            ProjectObject.Retrieve() 'ProjectSchedule 
+            If Not ProjectObject Is Nothing Then ProjectObject.Retrieve() 'ProjectSchedule 
+            If Not ProjectObject Is Nothing Then ProjectObject.Retrieve() 'ProjectSchedule 
 
             If ProjectObject Is Nothing Then
                 Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGECALCALLPROGRESS.ALERTMSG1", "There is no project info related. Please, synchronize project.") & "');</script>")
@@ -187,7 +189,7 @@ Public Class CalcAllProgress
         intScheduleClassId = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "Schedule")).ClassId
         Dim sqlQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
         sqlQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
-        sSelect = "select object_id1 from " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).TableName & " where "
+        sSelect = "select case when class_id1 = " & intScheduleClassId & " and object_id2 = " & ProjectObject.ObjectId & " then object_id1 else object_id2 end as object_id1 from " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PMS_PRJ_REL")).TableName & " where "
         sSelect = sSelect & " (class_id1 = " & intScheduleClassId & " and object_id2 = " & ProjectObject.ObjectId & ")"
         sSelect = sSelect & " or (class_id2 = " & intScheduleClassId & " and object_id1 = " & ProjectObject.ObjectId & ")"
         sqlQuery.SelectStatement = sSelect
@@ -216,6 +218,7 @@ Public Class CalcAllProgress
 
     Private Sub btnOk_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnOk.Click
         Try
+            If Not blnAuthorized Then Exit Sub
             Call RecalcAllProgressRate()
             Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>getRef('button').style.display='none';getRef('progress').style.display='none';alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGECALCALLPROGRESS.ALERTMSG4", "It is completed.") & "');window.close();</script>")
         Catch ex As Exception
