@@ -32,7 +32,7 @@ Public Class ChangeRatio
             lblPageSubject.Text = SmartProjectGetTranslatedMessage(oNlsUtil, "PAGECHANGERATIO.PAGESUBJECT", "Ratio Change")
             lblPageNav.Text = lblPageSubject.Text
             If strNavBP <> "" Then
-                lblPageNav.Text = strNavBP & ">" & lblPageNav.Text
+                lblPageNav.Text = Server.HtmlEncode(strNavBP) & ">" & lblPageNav.Text
             End If
             lblMsg.Text = SmartProjectGetTranslatedMessage(oNlsUtil, "PAGECHANGERATIO.LBLMSG", "Please, input participation ratio.")
             ' Add javascript
@@ -74,7 +74,7 @@ Public Class ChangeRatio
             jScript = jScript.Append(vbCr)
             jScript = jScript.Append("if (obj.value == '' || !fnValidOnlyNum(obj.value)) {")
             jScript = jScript.Append(vbCr)
-            jScript = jScript.Append("alert('" & SmartProjectGetTranslatedMessage(oNlsUtil, "PAGECHANGERATIO.ALERTMSG1", "Input value is not available. Please, retry.") & "   \n');")
+            jScript = jScript.Append("alert('" & HttpUtility.JavaScriptStringEncode(SmartProjectGetTranslatedMessage(oNlsUtil, "PAGECHANGERATIO.ALERTMSG1", "Input value is not available. Please, retry.")) & "   \n');")
             jScript = jScript.Append(vbCr)
             jScript = jScript.Append("//obj.value = '100';")
             jScript = jScript.Append(vbCr)
