@@ -120,7 +120,8 @@ Partial Class ConfigurationCheck
                 Dim sXMLNode As XmlElement = PMSModule.GetRealXML(SmSession, "CopyFields")
                 ' This loop has no Try of its own: a child without ClassName or fields makes Item
                 ' return Nothing, InnerText then throws, and the outer Catch ends the whole check
-                ' before Literal is set.
+                ' before Literal is set. A Nothing lookup skips this check without adding any row.
+                If Not sXMLNode Is Nothing Then
                 For i As Integer = 0 To sXMLNode.ChildNodes.Count - 1
                     If sXMLNode.ChildNodes(i).Item("ClassName").InnerText = sMetaInfo.Name Then
                         For j = 0 To sXMLNode.ChildNodes(i).Item("fields").ChildNodes.Count - 1
@@ -132,6 +133,7 @@ Partial Class ConfigurationCheck
                         Next
                     End If
                 Next
+                End If
             End If
 
             'DOC_FOLDER_CLASS
@@ -165,6 +167,7 @@ Partial Class ConfigurationCheck
 
                 ' Same CopyFields check as for the document class, run against the PMS class name.
                 Dim sXMLNode As XmlElement = PMSModule.GetRealXML(SmSession, "CopyFields")
+                If Not sXMLNode Is Nothing Then
                 For i As Integer = 0 To sXMLNode.ChildNodes.Count - 1
                     If sXMLNode.ChildNodes(i).Item("ClassName").InnerText = sMetaInfo.Name Then
                         For j = 0 To sXMLNode.ChildNodes(i).Item("fields").ChildNodes.Count - 1
@@ -176,6 +179,7 @@ Partial Class ConfigurationCheck
                         Next
                     End If
                 Next
+                End If
 
             End If
 
