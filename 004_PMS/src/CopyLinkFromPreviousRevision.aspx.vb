@@ -64,7 +64,10 @@ Partial Public Class CopyLinkFromPreviousRevision
             ScheduleObject = SmSession.ObjectStore.RetrieveObject(cid, oid)
 
             If ScheduleObject Is Nothing Then Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "COMMON.MSG1", "Can't retrieve object."))
-            If Not CheckAuthorization(SmSession, ScheduleObject, 2) Then Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
+            If Not CheckAuthorization(SmSession, ScheduleObject, 2) Then
+                ScheduleObject = Nothing
+                Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
+            End If
 
             qry = SmSession.ObjectStore.NewSimpleQuery()
             qry.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
@@ -78,7 +81,7 @@ Partial Public Class CopyLinkFromPreviousRevision
                 Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", _
                     "<script language='javascript'>alert('" & _
                     SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEREGENERATEWBS.ALERTMSG1", "There is no child of") & " " & _
-                    CType(ScheduleObject.Data.Value(GetRealName(SmSession, "PMS_ID")), String) & _
+                    HttpUtility.JavaScriptStringEncode(CType(ScheduleObject.Data.Value(GetRealName(SmSession, "PMS_ID")), String)) & _
                     ".');window.close();</script>")
                 Exit Sub
             End If
@@ -148,6 +151,7 @@ Partial Public Class CopyLinkFromPreviousRevision
             sql = sql & "'" & SqlText(SmSession.SessionName) & "')"
         End If
         DbResult = CType(SmSession.DatabaseConnection.ExecSQL3(sql), DatabaseOperationResultEnum)
+        If DbResult <> DatabaseOperationResultEnum.SmOperationSuccess Then Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "Database Error", "Database operation failed. Cannot perform the operation."))
         ' Each statement is committed on its own, so a failure at a later step leaves the earlier
         ' steps in place.
         SmSession.DatabaseConnection.TransactionCommit()
@@ -183,6 +187,7 @@ Partial Public Class CopyLinkFromPreviousRevision
                 sql = sql & "'" & SqlText(SmSession.SessionName) & "')"
             End If
             DbResult = CType(SmSession.DatabaseConnection.ExecSQL3(sql), DatabaseOperationResultEnum)
+            If DbResult <> DatabaseOperationResultEnum.SmOperationSuccess Then Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "Database Error", "Database operation failed. Cannot perform the operation."))
             SmSession.DatabaseConnection.TransactionCommit()
             qryCheck = SmSession.ObjectStore.NewSimpleQuery
             qryCheck.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
@@ -203,15 +208,18 @@ Partial Public Class CopyLinkFromPreviousRevision
                 qryCheck.Run()
                 ' The insert takes row 0 as the task and row 1 as the related task, following the
                 ' order of the two halves of the union. A link is copied only when this check
-                ' returns exactly two rows. Otherwise the method returns at once, so the update
-                ' and pms_expand cleanup below do not run, while links inserted in earlier passes
-                ' stay committed.
-                If qryCheck.QueryResult.RecordCount <> 2 Then Return MyOperationId
+                ' returns exactly two rows. Otherwise the link is skipped and the loop goes on
+                ' with the next one.
+                If qryCheck.QueryResult.RecordCount <> 2 Then
+                    qryCheck.QueryResult.Clear()
+                    Continue For
+                End If
                 sql = "insert into pms_prectask (CN_TASK_ID, CN_RELTASK_ID, CN_RELATION) values ( "
                 sql = sql & " " & CType(qryCheck.QueryResult.Value("OBJECT_ID", 0), String) & ","
                 sql = sql & " " & CType(qryCheck.QueryResult.Value("OBJECT_ID", 1), String) & ","
                 sql = sql & " '" & SqlText(qry.QueryResult.Value("CN_RELATION", i)) & "')"
                 DbResult = CType(SmSession.DatabaseConnection.ExecSQL3(sql), DatabaseOperationResultEnum)
+                If DbResult <> DatabaseOperationResultEnum.SmOperationSuccess Then Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "Database Error", "Database operation failed. Cannot perform the operation."))
                 SmSession.DatabaseConnection.TransactionCommit()
                 qryCheck.QueryResult.Clear()
             Next
@@ -223,6 +231,7 @@ Partial Public Class CopyLinkFromPreviousRevision
         sql = sql & " where session_name = '" & SqlText(SmSession.SessionName) & "'"
         sql = sql & " and current_id = " & CType(SmSession.UserMetaInfo.UserId, String) & ")"
         DbResult = CType(SmSession.DatabaseConnection.ExecSQL3(sql), DatabaseOperationResultEnum)
+        If DbResult <> DatabaseOperationResultEnum.SmOperationSuccess Then Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "Database Error", "Database operation failed. Cannot perform the operation."))
         SmSession.DatabaseConnection.TransactionCommit()
         sql = "delete from pms_expand where session_name = '" & SqlText(SmSession.SessionName) & "'"
         sql = sql & " and current_id = " & CType(SmSession.UserMetaInfo.UserId, String)
@@ -238,6 +247,7 @@ Partial Public Class CopyLinkFromPreviousRevision
         Try
             ' The value returned by CopyLinks is not used. Success is reported only when no
             ' exception is thrown.
+            If ScheduleObject Is Nothing Then Exit Sub
             CopyLinks()
             Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>getRef('button').style.display='none';getRef('progress').style.display='none';alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEREGENERATEWBS.ALERTMSG2", "It is completed.") & "');window.close();</script>")
         Catch excp As Exception
