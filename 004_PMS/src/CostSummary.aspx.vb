@@ -222,7 +222,7 @@ Public Class CostSummary
                 ' An empty result leaves the sub early, so dtOutput stays unset and the session
                 ' entry below is not written.
                 If rds.RecordCount < 1 Then
-                    Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "There is no child.")
+                    Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmNoChildScript", "alert('There is no child.');", True)
                     Exit Sub
                 End If
 
@@ -266,7 +266,7 @@ Public Class CostSummary
 
                     ' A null or empty name is stored as an empty string both in the table and in
                     ' the record list.
-                    If IsDBNull(simpleQuery.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), icount)) Or simpleQuery.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), icount) = "" Then
+                    If IsDBNull(simpleQuery.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), icount)) OrElse simpleQuery.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), icount) = "" Then
                         drOutput("Task Name") = ""
                         MMRecordList.ValueAsString("TASK_NAME", RecCount) = ""
                     Else
