@@ -176,7 +176,7 @@ Public Class DelParticipant
             sSql = sSql & "select" & _
                 " a.cn_task_id" & _
                 " as OBJECT_ID"
-            sSql = sSql & " ," & SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).ClassId & " as CLASS_ID"
+            sSql = sSql & " ,b.class_id as CLASS_ID"
             sSql = sSql & " from pms_taskuser a, tn_pms b, " & SmSession.MetaInfo.SmClassByName("Projects").TableName & " c"
             sSql = sSql & " where b.object_id = a.cn_task_id and"
             sSql = sSql & " c.object_id = b.cn_project_id and"
