@@ -61,7 +61,7 @@ Public Class DocTree
                 Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "COMMON.MSG1", "Can't retrieve object.") & "Reference Project ID")
             End Try
 
-            TreeView1.Nodes(0).Text = ClassName
+            TreeView1.Nodes(0).Text = HttpUtility.HtmlEncode(ClassName)
         Catch ex As Exception
             SmShowAlert(Me.Page, ex, False)
         End Try
@@ -127,7 +127,10 @@ Public Class DocTree
                     Dim Sn1 As New TreeNode
                     Dim LinkObject As ISmObject = SmObjects.Item(Scount).Clone
                     LinkObject.Retrieve()
-                    Sn1.Value = LinkObject.ObjectID & "," & LinkObject.ClassId & "," & LinkObject.Data.ValueAsString(ID) & LinkObject.Data.ValueAsString("REVISION") & Stateclass("K" & LinkObject.Data.ValueAsString("STATE")) & LinkObject.Data.ValueAsString(Name)
+                    Dim StateKey As String = "K" & LinkObject.Data.ValueAsString("STATE")
+                    Dim StateName As String = ""
+                    If Stateclass.Contains(StateKey) Then StateName = CStr(Stateclass(StateKey))
+                    Sn1.Value = LinkObject.ObjectID & "," & LinkObject.ClassId & "," & LinkObject.Data.ValueAsString(ID) & "¤ý" & LinkObject.Data.ValueAsString("REVISION") & "¤ý" & StateName & "¤ý" & LinkObject.Data.ValueAsString(Name)
                     Sn1.Text = LinkObject.Data.ValueAsString(ID) & " " & LinkObject.Data.ValueAsString(Name)
                     If LinkObject.Data.ValueAsString("CLASS_ID") = SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "DOC_FOLDER_CLASS")).ClassId Then
                         Sn1.ImageUrl = "images/treeimages/folder_close_16.gif"
@@ -174,6 +177,8 @@ Public Class DocTree
                 Try
                     SmSimpleQuery.Run()
                 Catch ex As Exception
+                    SmShowAlert(Me.Page, ex, False)
+                    Return
                 End Try
                 For i As Integer = 0 To SmSimpleQuery.QueryResult.RecordCount - 1
                     Dim Sn1 As New TreeNode
