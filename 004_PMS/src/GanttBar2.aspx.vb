@@ -88,6 +88,7 @@ Public Class GanttBar2
             ProjectSchedule = SmSession.ObjectStore.RetrieveObject(ClassID, ObjectID)
 
             If (Not MyPMSModule.CheckAuthorization(SmSession, ProjectSchedule, 14) Or Not MyPMSModule.CheckDevisionAuthorization(SmSession, ProjectSchedule)) Then
+                ProjectSchedule = Nothing
                 Throw New Exception(MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             End If
 
@@ -326,13 +327,13 @@ Public Class GanttBar2
         sb.Append("<Table cellSpacing='0' cellPadding='0' border='1' style='font-size:8pt;font-family:Arial;border-collapse:collapse;border:none;mso-border-alt:solid'><tr>")
         sb.Append("<td width='100%' nowrap rowspan='2' style='BORDER-TOP:medium none;BORDER-BOTTOM:medium none;'")
         If ProjectSchedule.Data.ValueAsString("CN_COMMENT_ISSUE") <> "" Then
-            sb.Append("onMouseOut = 'javascript:HideTip()' onMouseOver =""javascript:ShowTip('" & Replace(ProjectSchedule.Data.ValueAsString("CN_COMMENT_ISSUE"), vbNewLine, "\r\n") & "')"" ")
+            sb.Append("onMouseOut = 'javascript:HideTip()' onMouseOver =""javascript:ShowTip('" & JsAttr(ProjectSchedule.Data.ValueAsString("CN_COMMENT_ISSUE")) & "')"" ")
         End If
         sb.Append(">")
         If Sons.Count <> 0 Then
-            sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & (WBSLevel * 10) & "' border='0'><img src='./images/closed.gif' border='0' id='folder" & ProjectSchedule.Data.ValueAsString("CN_WBS_CODE") & "'>" & ProjectSchedule.Data.ValueAsString("CN_WBS_CODE") & " " & ProjectSchedule.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME")))
+            sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & (WBSLevel * 10) & "' border='0'><img src='./images/closed.gif' border='0' id='folder" & Server.HtmlEncode(ProjectSchedule.Data.ValueAsString("CN_WBS_CODE")) & "'>" & Server.HtmlEncode(ProjectSchedule.Data.ValueAsString("CN_WBS_CODE") & " " & ProjectSchedule.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))))
         Else
-            sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & (WBSLevel * 10) & "' border='0'><img src='./images/doc.gif' border='0'><a href='/WebEditor/PMS/GanttBar2.aspx?cid=" & Me.ClassID.ToString & "&oid=" & Me.ObjectID.ToString & "&Width=" & Me.ImageWidth.ToString & "&Height=" & Me.ImageHeight.ToString & "&nb=" & Server.UrlEncode(Me.nb) & "&sdate=" & StartDate_str & "&edate=" & EndDate_str & "'>" & ProjectSchedule.Data.ValueAsString("CN_WBS_CODE") & " " & ProjectSchedule.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME")) & "</a>")
+            sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" & (WBSLevel * 10) & "' border='0'><img src='./images/doc.gif' border='0'><a href='/WebEditor/PMS/GanttBar2.aspx?cid=" & Me.ClassID.ToString & "&oid=" & Me.ObjectID.ToString & "&Width=" & Me.ImageWidth.ToString & "&Height=" & Me.ImageHeight.ToString & "&nb=" & Server.UrlEncode(Me.nb) & "&sdate=" & StartDate_str & "&edate=" & EndDate_str & "'>" & Server.HtmlEncode(ProjectSchedule.Data.ValueAsString("CN_WBS_CODE") & " " & ProjectSchedule.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))) & "</a>")
         End If
         sb.Append("</td>")
         sb.Append("<td width='" & Me.ScreenWidth & "' nowrap vAlign='bottom'  style='BORDER-TOP:medium none;BORDER-BOTTOM:medium none;'><IMG height='8' src='./images/spacer_white.gif' width='" & DateDiff("d", StartDate, PlanStart) * Ratio & "' border='0'>")
@@ -408,7 +409,17 @@ Public Class GanttBar2
         End If
     End Sub
 
+    Private Function JsAttr(ByVal s As String) As String
+        s = Replace(s, "\", "\\")
+        s = Replace(s, "'", "\'")
+        s = Replace(s, vbNewLine, "\r\n")
+        s = Replace(s, vbCr, "\r")
+        s = Replace(s, vbLf, "\n")
+        Return Server.HtmlEncode(s)
+    End Function
+
     Protected Sub ibBack_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ibBack.Click
+        If ProjectSchedule Is Nothing Then Exit Sub
         Dim sDate As Date
         Dim eDate As Date
         Dim MonthDiff As Integer
@@ -440,6 +451,7 @@ Public Class GanttBar2
     End Sub
 
     Protected Sub ibForward_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ibForward.Click
+        If ProjectSchedule Is Nothing Then Exit Sub
         Dim sDate As Date
         Dim eDate As Date
         Dim MonthDiff As Integer
@@ -471,6 +483,7 @@ Public Class GanttBar2
 
     ' All click
     Protected Sub btAll_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btAll.Click
+        If ProjectSchedule Is Nothing Then Exit Sub
         Dim sDate As Date
         Dim eDate As Date
         Dim MonthDiff As Integer
@@ -519,6 +532,7 @@ Public Class GanttBar2
 
     ' Month click
     Protected Sub btMonth_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btMonth.Click
+        If ProjectSchedule Is Nothing Then Exit Sub
         Dim sDate As Date
         Dim eDate As Date
         Dim MonthDiff As Integer
@@ -548,6 +562,7 @@ Public Class GanttBar2
 
     ' Week click
     Protected Sub btWeek_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btWeek.Click
+        If ProjectSchedule Is Nothing Then Exit Sub
         Dim sDate As Date
         Dim eDate As Date
         Dim MonthDiff As Integer
@@ -576,6 +591,7 @@ Public Class GanttBar2
     End Sub
 
     Protected Sub ImageButton1_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ImageButton1.Click
+        If ProjectSchedule Is Nothing Then Exit Sub
         Dim sDate As Date
         Dim eDate As Date
         Dim MonthDiff As Integer
