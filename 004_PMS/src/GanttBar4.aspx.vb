@@ -309,8 +309,8 @@ Public Class GanttBar4
             End If
             If i <> SmQuery1.QueryResult.RecordCount - 1 Then
                 If SmQuery1.QueryResult.ValueAsInteger("depth", i) < SmQuery1.QueryResult.ValueAsInteger("depth", i + 1) And SmQuery1.QueryResult.ValueAsInteger("depth", i) <> 0 Then
-                    sb.Append("<div class='trigger' onClick='showBranch(""B" + CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i)) + """);" + _
-                                "swapFolder(""folder" + CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i)) + """)'>")
+                    sb.Append("<div class='trigger' onClick='showBranch(""B" + EscapeForScript(CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i))) + """);" + _
+                                "swapFolder(""folder" + EscapeForScript(CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i))) + """)'>")
                 End If
             End If
             sb.Append("<Table cellSpacing='0' cellPadding='0' border='1' style='font-size:8pt;" + _
@@ -320,14 +320,14 @@ Public Class GanttBar4
             If i <> SmQuery1.QueryResult.RecordCount - 1 Then 'If current record ot the last record in rs
                 If SmQuery1.QueryResult.ValueAsInteger("depth", i) < SmQuery1.QueryResult.ValueAsInteger("depth", i + 1) Then 'If current depth < next one depth than display folder
                     sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" + CType(CType(SmQuery1.QueryResult.ValueAsString("DEPTH", i), Double) * 14, String) + "' border='0'>")
-                    sb.Append("<img src='./images/closed.gif' border='0' id='folder" + CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i)) + "'>" + CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i)) + " " + SmQuery1.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i))
+                    sb.Append("<img src='./images/closed.gif' border='0' id='folder" + Server.HtmlEncode(CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i))) + "'>" + Server.HtmlEncode(CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i))) + " " + Server.HtmlEncode(SmQuery1.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i)))
                 Else
                     sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" + CType(CType(SmQuery1.QueryResult.ValueAsString("DEPTH", i), Double) * 14, String) + "' border='0'>")
-                    sb.Append("<img src='./images/doc.gif' border='0'>" + SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i) + " " + SmQuery1.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i))
+                    sb.Append("<img src='./images/doc.gif' border='0'>" + Server.HtmlEncode(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i)) + " " + Server.HtmlEncode(SmQuery1.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i)))
                 End If
             Else
                 sb.Append("<IMG height='1' src='./images/spacer_white.gif' width='" + CType(CType(SmQuery1.QueryResult.ValueAsString("DEPTH", i), Double) * 14, String) + "' border='0'>")
-                sb.Append("<img src='./images/doc.gif' border='0'>" + SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i) + " " + SmQuery1.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i))
+                sb.Append("<img src='./images/doc.gif' border='0'>" + Server.HtmlEncode(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i)) + " " + Server.HtmlEncode(SmQuery1.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i)))
             End If
             sb.Append("</td>")
             Dim BaseProjectObj As ISmObject
@@ -417,11 +417,24 @@ Public Class GanttBar4
             sb.Append("</Table>")
             If i <> SmQuery1.QueryResult.RecordCount - 1 Then
                 If SmQuery1.QueryResult.ValueAsInteger("depth", i) < SmQuery1.QueryResult.ValueAsInteger("depth", i + 1) Then
-                    sb.Append("</div><span class='branch' id='B" + SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i) + "'>")
+                    sb.Append("</div><span class='branch' id='B" + Server.HtmlEncode(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i)) + "'>")
                 End If
             End If
         Next
     End Sub
+
+    Private Function EscapeForScript(ByVal s As String) As String
+        If s Is Nothing Then Return ""
+        Dim r As New System.Text.StringBuilder(s.Length * 2)
+        For Each c As Char In s
+            If Char.IsLetterOrDigit(c) Then
+                r.Append(c)
+            Else
+                r.Append("\u" + AscW(c).ToString("x4"))
+            End If
+        Next
+        Return r.ToString()
+    End Function
 
     Protected Sub DrawLinePlan(ByRef sb As System.Text.StringBuilder, ByVal SmObject As ISmObject, ByVal StartDate As Date, ByVal Ratio As Double)
         Dim PlanEndDate As Date
