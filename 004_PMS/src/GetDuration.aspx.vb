@@ -52,7 +52,7 @@ Public Class GetDuration
             sbScript = sbScript.Append("<script language='javascript'>")
             dbResultDuration = GetDurationAsSingle(SmSession, iObjectId, sStartDates, sEndDates)
             ' The duration is written unquoted so the parent field receives a number.
-            sbScript = sbScript.Append("parent.getRef('txtDuration').value = " & dbResultDuration.ToString & ";")
+            sbScript = sbScript.Append("parent.getRef('txtDuration').value = " & dbResultDuration.ToString(System.Globalization.CultureInfo.InvariantCulture) & ";")
             sbScript = sbScript.Append("</script>")
 
             ' Both handlers register under the same key. Only one of them runs per postback.
