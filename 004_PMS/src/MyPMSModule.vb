@@ -224,8 +224,12 @@ Public Module MyPMSModule
         End If
 
         EL = New EventLog("Application", ".", "Application")
-        ' The log gets the original message, not the escaped text shown in the browser.
-        EL.WriteEntry(ex.Message.ToString())
+        Try
+            ' The log gets the original message, not the escaped text shown in the browser.
+            EL.WriteEntry(ex.Message.ToString())
+        Finally
+            EL.Dispose()
+        End Try
     End Sub
 
     Public Function CheckAuthorization(ByRef SmSession As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSession, ByVal SmObject As ISmObject, ByVal OperationID As Integer) As Boolean
