@@ -157,6 +157,7 @@ Public Class OnSendBefore
                                     GlbFlow = CType(SmartFlowStore, ISmFlowStore).RetrieveFlowProcess(MyNewSimpleQuery.QueryResult.ValueAsString("CLASS_ID", 0), MyNewSimpleQuery.QueryResult.ValueAsString("OBJECT_ID", 0))
                                     ' Only the first working node of the document's flow decides
                                     ' the stage.
+                                    If GlbFlow.GetWorkingNodes.Count > 0 Then
                                     Dim gotfromHere As ISmNode = GlbFlow.GetWorkingNodes(0)
                                     If PMSModule.GetRealName(SmSession, "NodeName25") = gotfromHere.Name Then
                                         nodeProgress = 0.25
@@ -168,6 +169,7 @@ Public Class OnSendBefore
                                         nodeProgress = 1
                                     Else
                                         nodeProgress = -1
+                                    End If
                                     End If
                                 End If
 
