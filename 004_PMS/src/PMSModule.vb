@@ -513,7 +513,7 @@ Public Module PMSModule
             Dim SCH_UPDATE As String
             SCH_UPDATE = GetRealName(SmSession, "SCH_UPDATE")
 
-            If Not SCH_UPDATE Is Nothing Then ' for compatibility with the old version
+            If Not SCH_UPDATE Is Nothing AndAlso sqlquery.QueryResult.RecordCount > 1 Then ' for compatibility with the old version
                 ' Only these three spellings turn the phase update on. Any other value leaves
                 ' tn_schedule untouched, including "." which ReadConfig returns as Nothing.
                 If SCH_UPDATE = "True" Or SCH_UPDATE = "TRUE" Or SCH_UPDATE = "true" Then
@@ -537,10 +537,9 @@ Public Module PMSModule
                         Case 5 '6th Phase
                             phase = "pp"
                         Case Else
-                            ' Codes outside 1 to 6 jump to the label at the end of the function.
-                            ' On that path the dependent-link update and Remove_Temp_Record are
-                            ' not reached, and the function returns 0.
-                            GoTo linksch
+                            ' Codes outside 1 to 6 skip the schedule phase update and continue
+                            ' with the dependent-link update and Remove_Temp_Record.
+                            GoTo skipphase
                     End Select
 
                     If SmSession.Database.DatabaseType = Smarteam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
@@ -569,6 +568,7 @@ Public Module PMSModule
                 End If
             End If
 
+skipphase:
             'Mark End of Project
             'Linking task 99 is called Schedule is end of project
             oThisObject = SmSession.ObjectStore.RetrieveObject(sqlquery.QueryResult.Value("CLASS_ID", sqlquery.QueryResult.RecordCount - 1), sqlquery.QueryResult.Value("PAR_OBJECT_ID", sqlquery.QueryResult.RecordCount - 1))
@@ -776,7 +776,7 @@ linksch:
         Dim SCH_UPDATE As String
         SCH_UPDATE = GetRealName(SmSession, "SCH_UPDATE")
 
-        If Not SCH_UPDATE Is Nothing Then ' for compatibility with the old version
+        If Not SCH_UPDATE Is Nothing AndAlso sqlquery.QueryResult.RecordCount > 1 Then ' for compatibility with the old version
             If SCH_UPDATE = "True" Or SCH_UPDATE = "TRUE" Or SCH_UPDATE = "true" Then
                 'update start/end date for schedule based on phase -wbs_code
                 Dim phase As String
@@ -797,9 +797,9 @@ linksch:
                     Case 5 '6th Phase
                         phase = "pp"
                     Case Else
-                        ' Codes outside 1 to 6 jump to LINKSCH, skipping the dependent-link update
-                        ' and Remove_Temp_Record. The function then returns 0.
-                        GoTo LINKSCH
+                        ' Codes outside 1 to 6 skip the schedule phase update and continue with
+                        ' the dependent-link update and Remove_Temp_Record.
+                        GoTo skipphase
                 End Select
 
                 If SmSession.Database.DatabaseType = Smarteam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
@@ -828,6 +828,7 @@ linksch:
             End If
         End If
 
+skipphase:
         'Mark End of Project
         'Linking task 99 is called Schedule is end of project
         Dim oThisObject1 As Smarteam.Std.Interop.SmarTeam.SmApplic.ISmObject
