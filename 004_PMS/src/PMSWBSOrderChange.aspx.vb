@@ -87,7 +87,7 @@ Public Class WBSOrderChange
             Me.lblPageSubject.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWBSORDERCHANGE.PAGESUBJECT", "Change WBS Code")
             Me.lblPageNav.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWBSORDERCHANGE.PAGESUBJECT", "Change WBS Code")
             If sNB <> "" Then
-                Me.lblPageNav.Text = sNB & ">" & Me.lblPageNav.Text
+                Me.lblPageNav.Text = Server.HtmlEncode(sNB) & ">" & Me.lblPageNav.Text
             End If
 
             Dim strInit As StringBuilder
@@ -215,7 +215,7 @@ Public Class WBSOrderChange
                     If SingleObject.Data.ValueAsString("CN_WBS_CODE") = "" Then
                         SingleObject.Data.ValueAsString("CN_WBS_CODE") = NewWbsCode
                     Else
-                        SingleObject.Data.ValueAsString("CN_WBS_CODE") = Left(SingleObject.Data.ValueAsString("CN_WBS_CODE"), (Len(SingleObject.Data.ValueAsString("CN_WBS_CODE")) - NewWbsCode.Length)) & NewWbsCode
+                        SingleObject.Data.ValueAsString("CN_WBS_CODE") = Left(SingleObject.Data.ValueAsString("CN_WBS_CODE"), Math.Max(0, Len(SingleObject.Data.ValueAsString("CN_WBS_CODE")) - NewWbsCode.Length)) & NewWbsCode
                     End If
 
                     SingleObject.UpdateEx(objBehavior)
