@@ -31,7 +31,7 @@ Public Class ProjectScheduleChart
 #End Region
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        coid = Request.QueryString("coid").Trim
+        coid = ("" & Request.QueryString("coid")).Trim
         ' With an empty id, ScheduleObject stays Nothing, so both chart functions return an empty
         ' string.
         If coid = "" Then
@@ -156,7 +156,7 @@ Public Class ProjectScheduleChart
 
                 objChildrenSetXML = SmSession.ObjectStore.RetrieveObject(objChildrenSet(i).ClassId, objChildrenSet(i).ObjectId)
                 ' Names are cut to 7 characters, and "..." is always added, even to shorter names.
-                strCategory &= "<category name='" & Left(objChildrenSetXML.Data.ValueAsString(GetRealName(SmSession, "PMS_NAME")), 7) & "...' />"
+                strCategory &= "<category name='" & System.Security.SecurityElement.Escape(Left(objChildrenSetXML.Data.ValueAsString(GetRealName(SmSession, "PMS_NAME")), 7)) & "...' />"
                 strPlanWork &= "<set value='" & objChildrenSetXML.Data.ValueAsString("CN_WEIGHT") & "' alpha='90' />"
 
 
@@ -185,9 +185,9 @@ Public Class ProjectScheduleChart
             strRetXML &= "<dataset  seriesName='Actual' color='" & strColor(2) & "' anchorBorderColor='" & strColor(2) & "' parentYAxis='P'>"
             strRetXML &= strActualWork & "</dataset>"
 
-            strRetXML &= "<dataset  seriesName='Plan' color='" & strColor(3) & "' anchorBorderColor='" & strColor(3) & "' parentYAxis='S'>"
+            strRetXML &= "<dataset  seriesName='Accumulate Plan' color='" & strColor(3) & "' anchorBorderColor='" & strColor(3) & "' parentYAxis='S'>"
             strRetXML &= strPlanWorkSum & "</dataset>"
-            strRetXML &= "<dataset  seriesName='Actual' color='" & strColor(4) & "' anchorBorderColor='" & strColor(4) & "' parentYAxis='S'>"
+            strRetXML &= "<dataset  seriesName='Accumulate Actual' color='" & strColor(4) & "' anchorBorderColor='" & strColor(4) & "' parentYAxis='S'>"
             strRetXML &= strActualWorkSum & "</dataset>"
 
             strRetXML &= "</graph>"
@@ -241,7 +241,7 @@ Public Class ProjectScheduleChart
             For i As Integer = 0 To objChildrenSet.Count - 1
 
                 objChildrenSetXML = SmSession.ObjectStore.RetrieveObject(objChildrenSet(i).ClassId, objChildrenSet(i).ObjectId)
-                strCategory &= "<category name='" & Left(objChildrenSetXML.Data.ValueAsString(GetRealName(SmSession, "PMS_NAME")), 7) & "...' />"
+                strCategory &= "<category name='" & System.Security.SecurityElement.Escape(Left(objChildrenSetXML.Data.ValueAsString(GetRealName(SmSession, "PMS_NAME")), 7)) & "...' />"
                 strBudget &= "<set value='" & objChildrenSetXML.Data.ValueAsString("CN_BUDGET") & "' alpha='90' />"
                 strCost &= "<set value='" & objChildrenSetXML.Data.ValueAsString("CN_COST") & "' alpha='90' />"
 
