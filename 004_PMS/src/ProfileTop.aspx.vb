@@ -30,13 +30,13 @@ Public Class ProfileTop
         Dim objUID As String = Request.QueryString("uid")
         Dim objCats As String = Request.QueryString("nb")
         Dim objNLSKEY As String = Request.QueryString("NLSKEY")
-        Dim objDef As String = Request.QueryString("Default")
+        Dim objDef As String = Server.HtmlEncode(Request.QueryString("Default"))
         Dim nlsObject As New SmarTeam.Std.Foundation.NlsUtility
 
         lblPageSubject.Text = SmartProjectGetTranslatedMessage(nlsObject, objNLSKEY, objDef)
         lblPageNav.Text = SmartProjectGetTranslatedMessage(nlsObject, objNLSKEY, objDef)
         If Not (objCats = "") Then
-            lblPageNav.Text = objCats & ">" & lblPageNav.Text
+            lblPageNav.Text = Server.HtmlEncode(objCats) & ">" & lblPageNav.Text
         End If
         If (objUID = "") Then
             lblPageNav.Text = "Smart Project>" & lblPageNav.Text
