@@ -75,7 +75,7 @@ Public Class ProjectBasicInfo
 
             SmSession = SessionUtility.SmSession
 
-            Dim coid As String = Request.QueryString("coid").Trim()
+            Dim coid As String = ("" & Request.QueryString("coid")).Trim()
             ' VB string comparison treats Nothing as an empty string, so "MODE=" with no value
             ' also leaves the page read-only.
             If Request.QueryString("MODE") = Nothing Then
