@@ -17,6 +17,7 @@ Partial Class ProjectCopy
     Protected Const ERR_NONE = 0
     Protected Const ERR_GEN = 1
     Protected sAlertMsg3 As String
+    Private PageReady As Boolean
 
     Private Sub Page_Init(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Init
         'CODEGEN: This method call is required by the Web Form Designer
@@ -79,6 +80,7 @@ Partial Class ProjectCopy
             If Not CheckAuthorization(SmSession, TargetProject, 2) Then
                 Throw New Exception(SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             End If
+            PageReady = True
             ' The group list is built only on the first request; postbacks leave it as it is.
             If Not IsPostBack Then
                 Dim strSql As String = ""
@@ -182,7 +184,7 @@ Partial Class ProjectCopy
                     ' The target project is left out so a project cannot be chosen as its own
                     ' source.
                     If TargetID <> obj.ObjectId Then
-                        ProjectsList.Items.Add(str & " / " & obj.Data.ValueAsString(GetRealName(SmSession, "PRJ_NAME")) & " , " & obj.Data.ValueAsString(GetRealName(SmSession, "PRJ_CODE")))
+                        ProjectsList.Items.Add(Parents & " / " & obj.Data.ValueAsString(GetRealName(SmSession, "PRJ_NAME")) & " , " & obj.Data.ValueAsString(GetRealName(SmSession, "PRJ_CODE")))
 
                     End If
 
@@ -205,6 +207,7 @@ Partial Class ProjectCopy
         Dim DOC As DOCClass
         Dim WBS As WBSClass
         Try
+            If Not PageReady Then Exit Sub
             cid = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId
 
             ' An empty group leaves the project list empty, so there is nothing to copy.
@@ -224,7 +227,7 @@ Partial Class ProjectCopy
             If ProjectID.Length > 1 Then
                 If Not ProjectID(0) Is Nothing Then
                     rstCollection = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
-                    rstCollection = rstCollection & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(ProjectID(1)), "'", "''") & "'"
+                    rstCollection = rstCollection & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(ProjectID(UBound(ProjectID))), "'", "''") & "'"
                     q1 = SmSession.ObjectStore.NewSimpleQuery
                     q1.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
                     q1.SelectStatement = rstCollection
@@ -251,7 +254,7 @@ Partial Class ProjectCopy
                         ' Success is judged only by DOC.ErrString; the results of the two copy
                         ' calls are not checked.
                         If DOC.ErrString <> "" Then
-                            Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>alert('" & DOC.ErrString & "');window.close();</script>")
+                            Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>alert('" & HttpUtility.JavaScriptStringEncode(DOC.ErrString) & "');window.close();</script>")
                             Exit Sub
                         Else
                             Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>alert('" & SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWBSCOPY.ALERTMSG4", "It is completed.") & "');window.close();</script>")

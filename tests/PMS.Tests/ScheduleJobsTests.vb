@@ -57,6 +57,7 @@ Public Class ScheduleJobsTests
     Public Sub ProjectCopyCopiesTheScheduleAndDocumentsWithTheirLinks()
         Dim Page As PMS.ProjectCopy = Loaded(Of PMS.ProjectCopy)("cid=402&oid=53")
         SetField(Page, "TargetProject", SmarTeam.Std.Foundation.SessionUtility.SmSession.ObjectStore.RetrieveObject(402, 53))
+        SetField(Page, "PageReady", True)
         CType(Ctl(Page, "cboSourceGroup"), DropDownList).Items.Add("GRP-10 , Bumper Programs")
         [Call](Page, "cboSourceGroup_SelectedIndexChanged", Nothing, Nothing)
         Assert.Equal({". / Sedan S1 Front Bumper , PRJ-101"}, CType(Ctl(Page, "cboSourceProject"), DropDownList).Items.Cast(Of ListItem).Select(Function(I) I.Text))
