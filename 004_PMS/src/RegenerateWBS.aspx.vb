@@ -89,6 +89,7 @@ Public Class RegenerateWBS
 
             simpleQuery.QueryResult.Clear()
         Catch ex As Exception
+            ScheduleObject = Nothing
             SmShowAlert(Page, ex, False)
         End Try
 
@@ -125,6 +126,7 @@ Public Class RegenerateWBS
 
         ' get_expand_pms fills pms_expand for this session name and user id. Every query below
         ' filters on the same pair. The commit comes before those queries read the rows.
+        Try
         Dim ExecRes As DatabaseOperationResultEnum = SmSession.DatabaseConnection.ExecSQL3(msg)
         SmSession.DatabaseConnection.TransactionCommit()
 
@@ -190,6 +192,9 @@ Public Class RegenerateWBS
         UpdateObjects = Nothing
         simpleQuery.QueryResult.Clear()
         simpleQuery = Nothing
+        Finally
+            PMS.PMSModule.Remove_Temp_Record(SmSession)
+        End Try
     End Function
 
     ''' <summary>
@@ -277,6 +282,7 @@ Public Class RegenerateWBS
 
     Private Sub btnOk_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnOk.Click
         Try
+            If ScheduleObject Is Nothing Then Exit Sub
             btnYes_Click()
             Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>getRef('button').style.display='none';getRef('progress').style.display='none';alert('" _
                                                 & MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility _
