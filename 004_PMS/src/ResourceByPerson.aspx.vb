@@ -137,7 +137,8 @@ Public Class ResourceByPerson
         Me.lblPageSubject.Text = NLSString
         ' Overwrites the navigation text set in Page_Load, this time with the translated subject
         ' and an encoded separator.
-        Me.lblPageNav.Text = Server.HtmlEncode(nb) & "&gt;" & NLSString
+        Me.lblPageNav.Text = NLSString
+        If nb <> "" Then Me.lblPageNav.Text = Server.HtmlEncode(nb) & "&gt;" & NLSString
 
         Dim SMQry As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
         SMQry = Me.SmSession.ObjectStore.NewSimpleQuery
@@ -183,12 +184,12 @@ Public Class ResourceByPerson
 
         SMQry.RunQueryMode = CInt(SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct)
         SMQry.Run()
-        If SMQry.QueryResult.RecordCount > 0 Then
+        If SMQry.QueryResult.RecordCount > 0 AndAlso SMQry.QueryResult.ValueAsString("CN_PLAN_START", 0) <> "" Then
 
             ' Chart start is the earlier of the planned and actual start. A zero value on one side
             ' makes the other side be used.
             If SMQry.QueryResult.ValueAsDate("CN_PLAN_START", 0) < SMQry.QueryResult.ValueAsDate("CN_RESULT_START", 0) Then
-                If SMQry.QueryResult.ValueAsDate("CN_PLAN_START", 0) = 0.0 Then
+                If SMQry.QueryResult.ValueAsDouble("CN_PLAN_START", 0) = 0.0 Then
                     StartDate = SMQry.QueryResult.Value("CN_RESULT_START", 0)
                 Else
                     StartDate = SMQry.QueryResult.Value("CN_PLAN_START", 0)
@@ -429,7 +430,7 @@ Public Class ResourceByPerson
                         ' tasks add into the same monthly total.
                         PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(MonthStart + t) + eachMM, MonthStart + t)
                     Else
-                        eachMM = (1 + DateDiff(Microsoft.VisualBasic.DateInterval.Day, PlanStartDate, DateSerial(Year(PlanStartDate), Month(PlanStartDate) + 1, 1))) * SMQry.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(Microsoft.VisualBasic.DateInterval.Month, t, PlanStartDate).Year, DateAdd(Microsoft.VisualBasic.DateInterval.Month, t, PlanStartDate).Month))
+                        eachMM = DateDiff(Microsoft.VisualBasic.DateInterval.Day, PlanStartDate, DateSerial(Year(PlanStartDate), Month(PlanStartDate) + 1, 1)) * SMQry.QueryResult.Value("CN_PRATE", i) / (100 * DateTime.DaysInMonth(DateAdd(Microsoft.VisualBasic.DateInterval.Month, t, PlanStartDate).Year, DateAdd(Microsoft.VisualBasic.DateInterval.Month, t, PlanStartDate).Month))
                         ExpenditureSum = ExpenditureSum + eachMM
 
                         PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(MonthStart + t) + eachMM, MonthStart + t)
@@ -443,9 +444,9 @@ Public Class ResourceByPerson
 
                         PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(MonthStart + t) + eachMM, (MonthStart + t))
                     Else
-                        eachMM = eachMM + 1
+                        eachMM = SMQry.QueryResult.Value("CN_PRATE", i) / 100
                         ExpenditureSum = ExpenditureSum + eachMM
-                        PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(MonthStart + t) + 1, MonthStart + t)
+                        PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(MonthStart + t) + eachMM, MonthStart + t)
                     End If
                 End If
 
@@ -507,7 +508,7 @@ Public Class ResourceByPerson
                         ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthStart + t) + eachMM, MonthStart + t)
                     Else
 
-                        eachMM = (1 + DateDiff(Microsoft.VisualBasic.DateInterval.Day, ResultStartDate, DateSerial(Year(ResultStartDate), Month(ResultStartDate) + 1, 1))) * SMQry.QueryResult.Value("CN_PRATE", i) * SMQry.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(DateAdd(Microsoft.VisualBasic.DateInterval.Month, t, ResultStartDate).Year, DateAdd(Microsoft.VisualBasic.DateInterval.Month, t, ResultStartDate).Month))
+                        eachMM = DateDiff(Microsoft.VisualBasic.DateInterval.Day, ResultStartDate, DateSerial(Year(ResultStartDate), Month(ResultStartDate) + 1, 1)) * SMQry.QueryResult.Value("CN_PRATE", i) * SMQry.QueryResult.Value("CN_PROGRESS", i) / (10000 * DateTime.DaysInMonth(DateAdd(Microsoft.VisualBasic.DateInterval.Month, t, ResultStartDate).Year, DateAdd(Microsoft.VisualBasic.DateInterval.Month, t, ResultStartDate).Month))
                         ResultExpenditureSum = ResultExpenditureSum + eachMM
                         ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthStart + t) + eachMM, MonthStart + t)
                     End If
@@ -518,9 +519,9 @@ Public Class ResourceByPerson
                         ResultExpenditureSum = ResultExpenditureSum + eachMM
                         ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthStart + t) + eachMM, MonthStart + t)
                     Else
-                        eachMM = eachMM + 1
+                        eachMM = SMQry.QueryResult.Value("CN_PRATE", i) * SMQry.QueryResult.Value("CN_PROGRESS", i) / 10000
                         ResultExpenditureSum = ResultExpenditureSum + eachMM
-                        ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthStart + t) + 1, MonthStart + t)
+                        ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthStart + t) + eachMM, MonthStart + t)
                     End If
                 End If
 
