@@ -38,6 +38,7 @@ Public Class Scheduling
     Protected WithEvents lbnAddOk As System.Web.UI.WebControls.LinkButton
 
     Private MyNlsUtility As NlsUtility
+    Private bAuthorized As Boolean
 
     'NOTE: The following placeholder declaration is required by the Web Form Designer.
     'Do not delete or move it.
@@ -76,6 +77,7 @@ Public Class Scheduling
             If MyPMSModule.CheckAuthorization(SmSession, ProjectSchedule, 2) = False Or MyPMSModule.CheckDevisionAuthorization(SmSession, ProjectSchedule) = False Then
                 Throw New Exception(MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             End If
+            bAuthorized = True
 
             ' Check Last Revision
             If PMSModule.IsLastRevision(SmSession, ProjectSchedule, "Plan Schedule") = 1 Then
@@ -104,7 +106,7 @@ Public Class Scheduling
             lblPageSubject.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGESCHEDULING.PAGESUBJECT", "Plan Schedule")
             lblPageNav.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGESCHEDULING.PAGESUBJECT", "Plan Schedule")
             If sTmpName <> "" Then
-                lblPageNav.Text = sTmpName & ">" & lblPageNav.Text
+                lblPageNav.Text = Server.HtmlEncode(sTmpName) & ">" & lblPageNav.Text
             End If
             lblProjectName.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGESCHEDULING.LBLPROJECTNAME", "Project Name :") _
                 & " " & ProjectObject.Data.ValueAsString(PMSModule.GetRealName(SmSession, "PRJ_NAME")) _
@@ -360,6 +362,11 @@ Public Class Scheduling
         RefineDate = CDate(Year(dInDate) & "-" & Month(dInDate) & "-" & Day(dInDate))
     End Function
 
+    Private Function IsInCurrentProject(ByVal obj As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject) As Boolean
+        Dim sProjectId As String = Convert.ToString(ProjectSchedule.Data.Value("CN_PROJECT_ID"))
+        Return sProjectId <> "" AndAlso Convert.ToString(obj.Data.Value("CN_PROJECT_ID")) = sProjectId
+    End Function
+
 
     Private Sub lbnSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lbnSave.Click
         Try
@@ -377,6 +384,9 @@ Public Class Scheduling
             Dim ProjectObject As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim intProjectOid As Integer
 
+            If Not bAuthorized Then
+                Exit Sub
+            End If
             NameValue = Me.Request.Form
             Behavior = SmSession.ObjectStore.DefaultBehavior.Clone
             Behavior.CheckAuthorization = False
@@ -393,6 +403,9 @@ Public Class Scheduling
 
             TaskObject = SmSession.ObjectStore.RetrieveObject(editCid, editOid)
             If Not TaskObject Is Nothing Then
+                If Not IsInCurrentProject(TaskObject) Then
+                    Throw New Exception(MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
+                End If
                 TaskObject.Data.Value(PMSModule.GetRealName(SmSession, "PMS_NAME")) = sTaskName
 
                 If sStartDate Is Nothing Or sEndDate Is Nothing Then
@@ -418,7 +431,7 @@ Public Class Scheduling
 
                     ProjectObject = TaskObject.GetReferencedObject("CN_PROJECT_ID")
                     If ProjectObject Is Nothing Then
-                        ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>alert('Couldn\'t get Project ID');</script>")
+                        ClientScript.RegisterStartupScript(Me.GetType(), "SmScriptNoProject", "<script language='javascript'>alert('Couldn\'t get Project ID');</script>")
                         Exit Sub
                     Else
                         intProjectOid = ProjectObject.ObjectId
@@ -454,6 +467,9 @@ Public Class Scheduling
             Behavior.InvokeScripts = False
             Behavior.ViewObjectAuthorization = SmarTeam.Std.Interop.SmarTeam.SmApplic.ViewObjectAuthorizationEnum.voaAccepted
 
+            If Not bAuthorized Then
+                Exit Sub
+            End If
             NameValue = Me.Request.Form
             DeleteObjectOId = CStr(NameValue.Get("ObjectId"))
             DeleteObjectClassId = CStr(NameValue.Get("ClassId"))
@@ -461,6 +477,10 @@ Public Class Scheduling
             targetObject = SmSession.ObjectStore.RetrieveObject(DeleteObjectClassId, DeleteObjectOId)
             If targetObject Is Nothing Then
                 Throw New Exception(MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "COMMON.MSG1", "Can't retrieve object."))
+            End If
+
+            If Not IsInCurrentProject(targetObject) Then
+                Throw New Exception(MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             End If
 
             UnlinkPrecedence(targetObject)
@@ -479,7 +499,7 @@ Public Class Scheduling
             targetObject.DeleteEx(Behavior)
 
             Call GetWbs(ProjectSchedule.ClassId, ProjectSchedule.ObjectId)
-            ClientScript.RegisterClientScriptBlock(Me.GetType(), "SmScript", "<script language='javascript'>fnReOpen();</script>")
+            ClientScript.RegisterClientScriptBlock(Me.GetType(), "SmScriptReOpen", "<script language='javascript'>fnReOpen();</script>")
 
         Catch ex As Exception
             SmShowAlert(Me.Page, ex, False)
@@ -620,6 +640,9 @@ Public Class Scheduling
             Dim WbsCodes As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObject
             Dim wbsNo As Integer
 
+            If Not bAuthorized Then
+                Exit Sub
+            End If
             NameValue = Me.Request.Form
             newClassId = CShort(NameValue.Get("cboClassType"))
             sTaskName = NameValue.Get("txtTaskName").Trim

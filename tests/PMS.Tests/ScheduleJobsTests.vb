@@ -165,6 +165,7 @@ Public Class ScheduleJobsTests
         SetField(Page, "ProjectSchedule", SmarTeam.Std.Foundation.SessionUtility.SmSession.ObjectStore.RetrieveObject(411, 101))
         SetField(Page, "ScheduleClassId", 411)
         SetField(Page, "TaskClassId", 412)
+        SetField(Page, "bAuthorized", True)
         Return Page
     End Function
 
