@@ -378,13 +378,14 @@ Public Class SetParticipants
                                                 "PAGESETPARTICIPANTS.PAGESUBJECT", _
                                                     "Project Participants Management") & _
                                                 " - Project : " & _
-                                                ProjectObject.Data.ValueAsString("CN_PROJECT_NM") & _
+                                                HttpUtility.JavaScriptStringEncode(ProjectObject.Data.ValueAsString("CN_PROJECT_NM")) & _
                                                 "'" & _
                                                 "</" + "script>")
 
             SmSimpleQuery.QueryResult.Clear()
             SmSimpleQuery = Nothing
         Catch ex As Exception
+            bExitPage = True
             SmShowAlert(Page, ex, False)
         End Try
 
@@ -563,6 +564,7 @@ Public Class SetParticipants
         Dim PLsDel As New Collection 'PL del user
 
 
+        If bExitPage Then Exit Sub
         Try
             Dim PartsNew As New Collection 'Participant new user
             Dim PartsDel As New Collection 'Participant del user
@@ -866,7 +868,7 @@ Public Class SetParticipants
                 ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                     strQuery = "update tn_pms set user_object_id = " & rObjectIdPL
                     strQuery = strQuery & " where object_id in (select son_object_id from pms_expand" & " where Session_name = '" & SmSession.SessionName & "'"
-                    strQuery = strQuery & " union all " & " select 120303 as son_object_id from dual)"
+                    strQuery = strQuery & " union all " & " select " & CStr(SmSimpleQuery.QueryResult.Value("OBJECT_ID", i)) & " as son_object_id from dual)"
                 End If
 
                 result = SmSession.DatabaseConnection.ExecSQL3(strQuery)
@@ -950,7 +952,7 @@ Public Class SetParticipants
         strQuery += " WHERE P.OBJECT_ID = T.CN_TASK_ID And P.CN_PROGRESS < 100 And P.CN_PROJECT_ID = " _
                 + ProjectObject.ObjectId.ToString _
                 + " And T.CN_RELUSER_ID = " _
-                + FromUser.ToString + ")"
+                + FromUser.ToString + ") AND CN_RELUSER_ID = " + FromUser.ToString
 
         SmSession.DatabaseConnection.ExecSQL3(strQuery)
         SmSession.DatabaseConnection.TransactionCommit()
@@ -959,6 +961,7 @@ Public Class SetParticipants
     End Function
 
     Protected Sub btnReplacePM_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnReplacePM.Click
+        If bExitPage Then Exit Sub
         If Request.Form("hidSelected") <> "" Then
             If Request.Form("hidToReplace") <> "" Then
                 ReplaceOwner(ProjectObject, _
@@ -971,6 +974,7 @@ Public Class SetParticipants
     End Sub
 
     Protected Sub btnReplacePL_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnReplacePL.Click
+        If bExitPage Then Exit Sub
         If Request.Form("hidSelected") <> "" Then
             If Request.Form("hidToReplace") <> "" Then
                 ReplaceOwner(ProjectObject, _
@@ -984,6 +988,7 @@ Public Class SetParticipants
     End Sub
 
     Protected Sub btnReplaceEng_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnReplaceEng.Click
+        If bExitPage Then Exit Sub
         If Request.Form("hidSelected") <> "" Then
             If Request.Form("hidToReplace") <> "" Then
                 ReplaceOwner(ProjectObject, _
