@@ -166,6 +166,7 @@ Public Class SetPrecedence
             NumOfPrecedence = SmQuery.QueryResult.RecordCount
         Catch ex As Exception
             NumOfPrecedence = 0
+            Throw
         End Try
 
         dtTask = New DataTable("tblTask")
@@ -216,6 +217,7 @@ Public Class SetPrecedence
     Private Sub btnSave_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnSave.Click
         Dim sQuery As String = ""
         Try
+            If dtTask Is Nothing Then Exit Sub
             Dim ObjectIds() As String = Request.Form("hidObjectIds").Split(",")
             Dim Relations() As String = Request.Form("hidRelations").Split(",")
 
