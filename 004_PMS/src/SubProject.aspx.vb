@@ -122,9 +122,9 @@ Public Class SubProject
                 ShowSubProjects()
 
                 If ScheduleObjectId = 0 Then
-                    Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>ifrTemp.location.href='blank.htm';</script>")
+                    Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScriptFrame", "<script language='javascript'>ifrTemp.location.href='blank.htm';</script>")
                 Else
-                    Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScript", "<script language='javascript'>ifrTemp.location.href='ProjectSchedule.aspx?coid=" & ScheduleClassId & "," & ScheduleObjectId & "';</script>")
+                    Page.ClientScript.RegisterStartupScript(Me.GetType(), "SmScriptFrame", "<script language='javascript'>ifrTemp.location.href='ProjectSchedule.aspx?coid=" & ScheduleClassId & "," & ScheduleObjectId & "';</script>")
                 End If
 
             End If
