@@ -73,7 +73,7 @@ Public Class TaskLinkOutput
             lblPageNav.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGETASKLINKOUTPUT.PAGESUBJECT", "Documents Link Output")
 
             If sNb <> "" Then
-                lblPageNav.Text = sNb & ">" & lblPageNav.Text
+                lblPageNav.Text = Server.HtmlEncode(sNb) & ">" & lblPageNav.Text
             End If
 
             ' Write the search attributes
