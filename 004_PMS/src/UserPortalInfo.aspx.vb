@@ -631,24 +631,24 @@ Public Class UserPortalInfo
                 End If
 
                 c = New System.Web.UI.WebControls.TableCell
-                c.Controls.Add(New LiteralControl(oSql.QueryResult.ValueAsString("schedule_name", j)))
+                c.Controls.Add(New LiteralControl(System.Web.HttpUtility.HtmlEncode(oSql.QueryResult.ValueAsString("schedule_name", j))))
                 c.CssClass = "off"
                 c.Wrap = False
                 oRow.Cells.Add(c)
 
                 c = New System.Web.UI.WebControls.TableCell
-                c.Controls.Add(New LiteralControl("<A HREF = ""javascript:fnGotoProfile('scn_" & System.Guid.NewGuid.ToString() & "'," & oSql.QueryResult.ValueAsString("CLASS_ID", j) & "," & oSql.QueryResult.ValueAsString("CN_TASK_ID", j) & ")"">" & oSql.QueryResult.ValueAsString("CN_WBS_CODE", j) & "</A>"))
+                c.Controls.Add(New LiteralControl("<A HREF = ""javascript:fnGotoProfile('scn_" & System.Guid.NewGuid.ToString() & "'," & oSql.QueryResult.ValueAsString("CLASS_ID", j) & "," & oSql.QueryResult.ValueAsString("CN_TASK_ID", j) & ")"">" & System.Web.HttpUtility.HtmlEncode(oSql.QueryResult.ValueAsString("CN_WBS_CODE", j)) & "</A>"))
                 c.CssClass = "off"
                 c.Wrap = False
                 oRow.Cells.Add(c)
 
                 c = New System.Web.UI.WebControls.TableCell
-                c.Controls.Add(New LiteralControl(oSql.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), j)))
+                c.Controls.Add(New LiteralControl(System.Web.HttpUtility.HtmlEncode(oSql.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), j))))
                 c.CssClass = "off"
                 c.Wrap = False
                 If oSql.QueryResult.ValueAsString("CN_COMMENT_ISSUE", j) <> "" Then
                     c.Attributes.Add("OnMouseOut", "javascript:HideTip()")
-                    c.Attributes.Add("onMouseOver", "javascript:ShowTip('" & oSql.QueryResult.ValueAsString("CN_COMMENT_ISSUE", j) & "')")
+                    c.Attributes.Add("onMouseOver", "javascript:ShowTip('" & System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.HtmlEncode(oSql.QueryResult.ValueAsString("CN_COMMENT_ISSUE", j))) & "')")
                 End If
                 oRow.Cells.Add(c)
 
@@ -750,7 +750,7 @@ Public Class UserPortalInfo
 
 		c = New System.Web.UI.WebControls.TableCell
 		c.Width = Unit.Percentage(80)
-		c.Text = SelectedUser.Data.ValueAsString("LOGIN")
+		c.Text = System.Web.HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("LOGIN"))
 		c.CssClass = "td4"
 		oRow.Cells.Add(c)
 
@@ -763,7 +763,7 @@ Public Class UserPortalInfo
 		c.CssClass = "td3"
 		oRow.Cells.Add(c)
 		c = New System.Web.UI.WebControls.TableCell
-		c.Text = SelectedUser.Data.ValueAsString("FIRST_NAME")
+		c.Text = System.Web.HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("FIRST_NAME"))
 		c.CssClass = "td4"
 		oRow.Cells.Add(c)
 		tblList.Rows.Add(oRow)
@@ -775,7 +775,7 @@ Public Class UserPortalInfo
 		c.CssClass = "td3"
 		oRow.Cells.Add(c)
 		c = New System.Web.UI.WebControls.TableCell
-		c.Text = SelectedUser.Data.ValueAsString("USER_TITLE")
+		c.Text = System.Web.HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("USER_TITLE"))
 		c.CssClass = "td4"
 		oRow.Cells.Add(c)
 		tblList.Rows.Add(oRow)
@@ -787,7 +787,7 @@ Public Class UserPortalInfo
 		c.CssClass = "td3"
 		oRow.Cells.Add(c)
 		c = New System.Web.UI.WebControls.TableCell
-        c.Text = SelectedUser.Data.ValueAsString("USER_DIVISION")
+        c.Text = System.Web.HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("USER_DIVISION"))
 		c.CssClass = "td4"
 		oRow.Cells.Add(c)
 		tblList.Rows.Add(oRow)
@@ -799,7 +799,7 @@ Public Class UserPortalInfo
         c.CssClass = "td3"
         oRow.Cells.Add(c)
         c = New System.Web.UI.WebControls.TableCell
-        c.Text = SelectedUser.Data.ValueAsString("CN_SKILL_CATEGORY1")
+        c.Text = System.Web.HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("CN_SKILL_CATEGORY1"))
         c.CssClass = "td4"
         oRow.Cells.Add(c)
         tblList.Rows.Add(oRow)
@@ -811,7 +811,7 @@ Public Class UserPortalInfo
         c.CssClass = "td3"
         oRow.Cells.Add(c)
         c = New System.Web.UI.WebControls.TableCell
-        c.Text = SelectedUser.Data.ValueAsString("CN_SKILL_CATEGORY2")
+        c.Text = System.Web.HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("CN_SKILL_CATEGORY2"))
         c.CssClass = "td4"
         oRow.Cells.Add(c)
         tblList.Rows.Add(oRow)
@@ -825,7 +825,7 @@ Public Class UserPortalInfo
         c = New System.Web.UI.WebControls.TableCell
         If SelectedUser.Data.Headers.HeaderExists("CN_SKILL_SUBCATEGORY1") Then
             If Not IsDBNull(SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY1")) Then
-                c.Text = SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY1")
+                c.Text = System.Web.HttpUtility.HtmlEncode(CStr(SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY1")))
             End If
         End If
 
@@ -842,7 +842,7 @@ Public Class UserPortalInfo
         c = New System.Web.UI.WebControls.TableCell
         If SelectedUser.Data.Headers.HeaderExists("CN_SKILL_SUBCATEGORY2") Then
             If Not IsDBNull(SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY2")) Then
-                c.Text = SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY2")
+                c.Text = System.Web.HttpUtility.HtmlEncode(CStr(SelectedUser.Data.Value("CN_SKILL_SUBCATEGORY2")))
             End If
         End If
 
@@ -857,7 +857,7 @@ Public Class UserPortalInfo
         c.CssClass = "td3"
         oRow.Cells.Add(c)
         c = New System.Web.UI.WebControls.TableCell
-        c.Text = SelectedUser.Data.ValueAsString("CN_ADDITIONAL_SKILL")
+        c.Text = System.Web.HttpUtility.HtmlEncode(SelectedUser.Data.ValueAsString("CN_ADDITIONAL_SKILL"))
         c.CssClass = "td4"
         oRow.Cells.Add(c)
         tblList.Rows.Add(oRow)
