@@ -31,7 +31,7 @@ Partial Public Class UserPortalTop
     Dim NavBar As String = Request.QueryString("nb")
 
     lblPageSubject.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEUSERPORTALTOP.PAGESUBJECT", "User Project")
-    lblPageNav.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEUSERPORTALTOP.PAGESUBJECT", "Project")
+    lblPageNav.Text = NlsUtility.GetTranslatedMessage("Ds.Bpc.NLS.Controls.SmartProject", "PAGEUSERPORTALTOP.PAGENAV", "Project")
     If NavBar <> "" Then
       lblPageNav.Text = Server.HtmlEncode(NavBar) & ">" & lblPageNav.Text
     End If
