@@ -300,21 +300,21 @@ Public Class UserSearch
             ' Role "All", or "Or" with division "All", both keep every user in a group whose name
             ' is listed in TN_USER_PMS_ROLE. Otherwise only members of the chosen group are kept.
             If Me.cboRole.SelectedValue = "All" Then
-                sSQL = sSQL & " where object_id in (select distinct(a.object_id) as object_id"
+                sSQL = sSQL & " where (object_id in (select distinct(a.object_id) as object_id"
                 sSQL = sSQL & " from users a, user_group b, (select c.object_id from auth_groups c, "
                 sSQL = sSQL & " TN_USER_PMS_ROLE d where d.description = c.group_name) f"
                 sSQL = sSQL & " Where a.object_id = b.usr_object_id"
                 sSQL = sSQL & " and b.grp_object_id = f.object_id)"
 
             ElseIf Me.cboAndOr.SelectedValue = "Or" And divisionText = "All" Then
-                sSQL = sSQL & " where object_id in (select distinct(a.object_id) as object_id"
+                sSQL = sSQL & " where (object_id in (select distinct(a.object_id) as object_id"
                 sSQL = sSQL & " from users a, user_group b, (select c.object_id from auth_groups c, "
                 sSQL = sSQL & " TN_USER_PMS_ROLE d where d.description = c.group_name) f"
                 sSQL = sSQL & " Where a.object_id = b.usr_object_id"
                 sSQL = sSQL & " and b.grp_object_id = f.object_id)"
 
             Else
-                sSQL = sSQL & " where object_id in (select distinct(a.object_id) as object_id"
+                sSQL = sSQL & " where (object_id in (select distinct(a.object_id) as object_id"
                 sSQL = sSQL & " from users a, user_group b, (select c.object_id from auth_groups c"
                 ' In modes 6 and 7 the role values come from auth_groups.group_name, so they
                 ' compare directly with it.
@@ -324,17 +324,18 @@ Public Class UserSearch
             End If
 
             ' The division clause goes after the closing parenthesis of the role subquery and is
-            ' joined by And or Or, as chosen in cboAndOr. SQL binds AND tighter than OR, so with
-            ' "Or" any later login, name or skill filter applies to the division test alone: role
-            ' Or (division And login).
+            ' joined by And or Or, as chosen in cboAndOr. Both tests are enclosed in parentheses, so
+            ' any later login, name or skill filter applies to them together: (role Or division)
+            ' And login.
             Select Case divisionText
                 Case "All"
 
                 Case "Others"
-                    sSQL = sSQL & " " & If(Me.cboAndOr.SelectedValue = "Or", "Or", "And") & " user_division = 'Others'"
+                    sSQL = sSQL & " " & If(Me.cboAndOr.SelectedValue = "Or", "Or", "And") & " (rtrim(user_division) is null or rtrim(user_division) = '')"
                 Case Else
                     sSQL = sSQL & " " & If(Me.cboAndOr.SelectedValue = "Or", "Or", "And") & " rtrim(user_division) = '" & divisionText.Replace("'", "''") & "'"
             End Select
+            sSQL = sSQL & ")"
 
             Select Case divisionText
                 Case "All"
@@ -346,19 +347,17 @@ Public Class UserSearch
                     If Trim(Me.txtSearchID.Text) <> "" Then
                         Dim str1 As String = Me.txtSearchID.Text
                         str1 = str1.Replace("'", "''")
-                        Me.txtSearchID.Text = str1
-                        sSQL = sSQL & " and login like '%" & Trim(Me.txtSearchID.Text) & "%'"
+                        sSQL = sSQL & " and login like '%" & Trim(str1) & "%'"
                     End If
 
                     If Trim(Me.txtSearchName.Text) <> "" Then
                         Dim str2 As String = Me.txtSearchName.Text
                         str2 = str2.Replace("'", "''")
-                        Me.txtSearchName.Text = str2
 
                         ' A name matches if the text is found in either the first or the last
                         ' name.
-                        sSQL = sSQL & " and (FIRST_NAME like '%" & Trim(Me.txtSearchName.Text) & "%'"
-                        sSQL = sSQL & " or LAST_NAME like '%" & Trim(Me.txtSearchName.Text) & "%')"
+                        sSQL = sSQL & " and (FIRST_NAME like '%" & Trim(str2) & "%'"
+                        sSQL = sSQL & " or LAST_NAME like '%" & Trim(str2) & "%')"
                     End If
 
                     ' Only the second skill category is searched.
@@ -370,18 +369,16 @@ Public Class UserSearch
                     If Trim(Me.txtSearchID.Text) <> "" Then
                         Dim str1 As String = Me.txtSearchID.Text
                         str1 = str1.Replace("'", "''")
-                        Me.txtSearchID.Text = str1
 
-                        sSQL = sSQL & " and login like '%" & Trim(Me.txtSearchID.Text) & "%'"
+                        sSQL = sSQL & " and login like '%" & Trim(str1) & "%'"
                     End If
 
                     If Trim(Me.txtSearchName.Text) <> "" Then
                         Dim str2 As String = Me.txtSearchName.Text
                         str2 = str2.Replace("'", "''")
-                        Me.txtSearchName.Text = str2
 
-                        sSQL = sSQL & " and (FIRST_NAME like '%" & Trim(Me.txtSearchName.Text) & "%'"
-                        sSQL = sSQL & " or LAST_NAME like '%" & Trim(Me.txtSearchName.Text) & "%')"
+                        sSQL = sSQL & " and (FIRST_NAME like '%" & Trim(str2) & "%'"
+                        sSQL = sSQL & " or LAST_NAME like '%" & Trim(str2) & "%')"
                     End If
 
                     If Trim(Me.txtSearchSkill.Text) <> "" Then
@@ -392,18 +389,16 @@ Public Class UserSearch
                     If Trim(Me.txtSearchID.Text) <> "" Then
                         Dim str1 As String = Me.txtSearchID.Text
                         str1 = str1.Replace("'", "''")
-                        Me.txtSearchID.Text = str1
 
-                        sSQL = sSQL & " and login like '%" & Trim(Me.txtSearchID.Text) & "%'"
+                        sSQL = sSQL & " and login like '%" & Trim(str1) & "%'"
                     End If
 
                     If Trim(Me.txtSearchName.Text) <> "" Then
                         Dim str2 As String = Me.txtSearchName.Text
                         str2 = str2.Replace("'", "''")
-                        Me.txtSearchName.Text = str2
 
-                        sSQL = sSQL & " and (FIRST_NAME like '%" & Trim(Me.txtSearchName.Text) & "%'"
-                        sSQL = sSQL & " or LAST_NAME like '%" & Trim(Me.txtSearchName.Text) & "%')"
+                        sSQL = sSQL & " and (FIRST_NAME like '%" & Trim(str2) & "%'"
+                        sSQL = sSQL & " or LAST_NAME like '%" & Trim(str2) & "%')"
                     End If
 
                     If Trim(Me.txtSearchSkill.Text) <> "" Then
