@@ -63,7 +63,7 @@ Partial Public Class Users
             objUserObj = objSmSession.UserMetaInfo.GetUserObject(intUserClassId, lngObjId)
 
             lblLoginValue.Text = objUserObj.Data("LOGIN")
-            If IsDBNull(objUserObj.Data("LAST_NAME") + "," + objUserObj.Data("FIRST_NAME")) Then
+            If IsDBNull(objUserObj.Data("LAST_NAME")) OrElse IsDBNull(objUserObj.Data("FIRST_NAME")) Then
                 lblNameValue.Text = ""
             Else
                 lblNameValue.Text = objUserObj.Data("LAST_NAME") + "," + objUserObj.Data("FIRST_NAME")
