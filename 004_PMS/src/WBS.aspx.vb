@@ -46,6 +46,7 @@ Public Class WBS
                         RootNode.Value = ProjectSchedule.ObjectId & "," & ProjectSchedule.ClassId
                         RootNode.Text = CType(ProjectSchedule.Data, SmarTeam.Std.Interop.SmarTeam.SmRecList.ISmRecord).ValueAsString(PMSModule.GetRealName(SmSession, "PMS_NAME"))
                         RootNode.ImageUrl = "images/treeimages/Projects.bmp"
+                        RootNode.PopulateOnDemand = True
                         TreeView1.Nodes.Add(RootNode)
                     End If
 
