@@ -109,7 +109,7 @@ Public Class WBSClass
                 ' example, -14 calendar days with 4 off days in range becomes -10.
                 If difference > 0 Then
                     difference = difference - query.QueryResult.Value("COUNT", 0)
-                Else
+                ElseIf difference < 0 Then
                     difference = difference + query.QueryResult.Value("COUNT", 0)
                 End If
             End If
