@@ -41,6 +41,8 @@ Public Class WBSCopy : Inherits System.Web.UI.Page
 
     Private CurIdx As Integer
 
+    Private IsAllowed As Boolean = False
+
     Private MyNlsUtility As SmarTeam.Std.Foundation.NlsUtility
 
     Protected sAlertMsg3 As String
@@ -99,6 +101,7 @@ Public Class WBSCopy : Inherits System.Web.UI.Page
             If CheckAuthorization(SmSession, TargetProject, 2) = False Then
                 Throw New Exception(MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "AUTHORIZATION.ALERTMSG", "You don't have permission. Contact system administrator."))
             End If
+            IsAllowed = True
 
             lblPageSubject.Text = SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWBSCOPY.PAGESUBJECT", "WBS Copy")
             lblPageNav.Text = SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGEWBSCOPY.PAGESUBJECT", "WBS Copy")
@@ -234,7 +237,7 @@ Public Class WBSCopy : Inherits System.Web.UI.Page
                 MyObject = SmSession.ObjectStore.RetrieveObject(MyRelationship.ClassId, MyRelationship.ObjectId)
                 If MyRelationship.ClassId = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId Then
                     If TargetID <> MyObject.ObjectId Then
-                        ProjectsList.Items.Add(ParentsCode & " / " & MyObject.Data.ValueAsString(GetRealName(SmSession, "PRJ_NAME")) & _
+                        ProjectsList.Items.Add(Parents & " / " & MyObject.Data.ValueAsString(GetRealName(SmSession, "PRJ_NAME")) & _
                             " , " & MyObject.Data.ValueAsString(GetRealName(SmSession, "PRJ_CODE")))
                     End If
                 Else
@@ -250,6 +253,9 @@ Public Class WBSCopy : Inherits System.Web.UI.Page
     Private Sub btnStart_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnStart.Click
         Dim SqlStr As String = ""
         Try
+            If IsAllowed = False Then
+                Exit Sub
+            End If
             Dim IsClass As Integer
             IsClass = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "PRJ_LEAF_CLASS")).ClassId
             ' SelectedItem is Nothing when the group has no leaf projects and the list is empty.
@@ -264,13 +270,13 @@ Public Class WBSCopy : Inherits System.Web.UI.Page
                 sprojvalue = cboSourceProject.SelectedItem.Text
                 Dim projvalue As String = ""
                 Dim projlist() As String
-                ' Here the code is after the comma, so this works only when the path and name
-                ' contain no comma. Otherwise projlist(1) holds part of a name.
+                ' Here the code is after the last comma, so a comma in the path or name does not
+                ' matter as long as the code itself contains none.
                 projlist = Split(sprojvalue, ",")
                 If projlist.Length > 1 Then
                     If projlist(0) Is Nothing = False Then
                         SqlStr = "select object_id from " & SmSession.MetaInfo.SmClassByName("Projects").TableName
-                        SqlStr = SqlStr & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(projlist(1)), "'", "''") & "'"
+                        SqlStr = SqlStr & " where " & GetRealName(SmSession, "PRJ_CODE") & " = '" & Replace(Trim(projlist(projlist.Length - 1)), "'", "''") & "'"
                         Dim projectId As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmSimpleQuery
                         projectId = SmSession.ObjectStore.NewSimpleQuery()
                         projectId.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct

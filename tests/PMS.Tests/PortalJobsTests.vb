@@ -183,6 +183,7 @@ Public Class PortalJobsTests
         Dim Page As PMS.WBSCopy = Loaded(Of PMS.WBSCopy)("oid=53&cid=402")
         Dim S As ISmSession = Field(Page, "SmSession")
         SetField(Page, "TargetProject", S.ObjectStore.RetrieveObject(402, 53))
+        SetField(Page, "IsAllowed", True)
         CType(Ctl(Page, "cboSourceGroup"), DropDownList).Items.Add("GRP-10 , Bumper Programs")
         Using Kept("tn_pms", "tn_schedule", "tn_task", "pms_tree", "tn_pms_projects", "tn_users_projects", "pms_taskuser", "pms_prectask", "sm_sequence")
             [Call](Page, "cboSourceGroup_SelectedIndexChanged", Nothing, Nothing)
