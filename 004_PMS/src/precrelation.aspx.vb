@@ -47,7 +47,7 @@ Public Class PrecRelation
             lblPageSubject.Text = SmartProjectGetTranslatedMessage(nlsObject, "PRECRELATION.PAGESUBJECT", "Precedence Relation")
             lblPageNav.Text = SmartProjectGetTranslatedMessage(nlsObject, "PRECRELATION.PAGENAV", "All Precedence Task")
             If Not (objCats = "") Then
-                lblPageNav.Text = objCats & ">" & lblPageNav.Text
+                lblPageNav.Text = Server.HtmlEncode(objCats) & ">" & lblPageNav.Text
             End If
             lblPrec1.Text = SmartProjectGetTranslatedMessage(nlsObject, "PRECRELATION.LBLPREC1", "FS : After Preceding Task finishes, Subsequent Task can start  (Finish to Start)")
             lblPrec2.Text = SmartProjectGetTranslatedMessage(nlsObject, "PRECRELATION.LBLPREC2", "FF : After Preceding Task finishes, Subsequent Task can finishes  (Finish to Finish)")
