@@ -31,6 +31,7 @@ Public Class Application
 
         ' Only keeps the Composer reference; nothing here opens or checks a session.
         Composer = Comp
+        InitIntegration = TRUE
 
     End Function
 
@@ -55,8 +56,9 @@ Public Class Application
             Exit Function
         End If
 
-        ' Only this reference is dropped; Engine keeps its value.
+        ' Both the session and the engine references are dropped.
         Session = Nothing 'try to release SmSession object
+        Engine = Nothing
 
         DisConnect = TRUE
 
