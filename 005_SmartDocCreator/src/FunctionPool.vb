@@ -345,10 +345,10 @@ Class FunctionPool
         End If
 
         If RefreshAllWindows Then
-            RefreshAllSmarteamWindows(ParentObject, RefreshActionEnum.raeInsert)        ' Refresh all open Smarteam windows
+            If ParentObject IsNot Nothing Then RefreshAllSmarteamWindows(ParentObject, RefreshActionEnum.raeInsert) ' Refresh all open Smarteam windows
             RefreshAllSmarteamWindows(obj, RefreshActionEnum.raeUpdate)
         ElseIf RefreshActiveWindow Then
-            RefreshActiveSmarteamWindow(ParentObject, RefreshActionEnum.raeInsert)      ' Refresh active Smarteam window
+            If ParentObject IsNot Nothing Then RefreshActiveSmarteamWindow(ParentObject, RefreshActionEnum.raeInsert) ' Refresh active Smarteam window
             RefreshActiveSmarteamWindow(obj, RefreshActionEnum.raeUpdate)            ' Refresh the current active window
         End If
 
@@ -1141,7 +1141,7 @@ L0:
                 End If
             Case Else
 
-                If result = NO_VALUE_ASSIGNED Then result = ""
+                If Convert.ToString(result) = CStr(NO_VALUE_ASSIGNED) Then result = ""
 
         End Select
         AttributeValue = result
