@@ -123,17 +123,19 @@ Public Class LifeCycle
 
         If DoZipJob(FullFileName, ZipFile, FileName, Directory) = False Then Return False
         '*** SmarTeam get's automatically CheckedOut when the file is opened
-        System.IO.File.Delete(System.IO.Path.Combine(Directory, FileName))
+        System.IO.File.Move(System.IO.Path.Combine(Directory, FileName), System.IO.Path.Combine(Directory, FileName) & ".bak")
         Dim NewFullName As String = (System.IO.Path.Combine(Directory, FileName))
         Dim ZipFileName As String = System.IO.Path.Combine(Directory, System.IO.Path.ChangeExtension(FileName, ".zip"))
         System.IO.File.Move(ZipFileName, NewFullName)
         Try
             util.CheckIn(Obj, secondrec.GetRecord(0))
         Catch ex As Exception
-            System.IO.File.Delete(ZipFile)
+            System.IO.File.Delete(NewFullName)
+            System.IO.File.Move(NewFullName & ".bak", NewFullName)
             MsgBox("Checkin Failed")
             Return False
         End Try
+        System.IO.File.Delete(NewFullName & ".bak")
         Try
             System.IO.File.Delete(System.IO.Path.Combine(Directory, System.IO.Path.ChangeExtension(FileName, ".smg")))
         Catch
@@ -190,9 +192,15 @@ Public Class LifeCycle
             Try
                 ZipProc.Start()
                 ZipProc.WaitForExit()
-                ZipProc.StartInfo.Arguments = " /m /r /p """ & zipfile & """ """ & TempDir & "\*.*"" >" & TempDir & "\log.txt"
+                If ZipProc.ExitCode <> 0 Then Return False
+                ZipProc.StartInfo.Arguments = " /m /r /p """ & zipfile & """ """ & TempDir & "\*.*"""
                 ZipProc.Start()
                 ZipProc.WaitForExit()
+                If ZipProc.ExitCode <> 0 Then Return False
+            Catch ex As Exception
+                Return False
+            End Try
+            Try
                 ' The delete is non-recursive, so it fails if files remain. Errors are swallowed
                 ' and DoZipJob still returns True.
                 System.IO.Directory.Delete(System.IO.Path.Combine(TempDir, System.IO.Path.ChangeExtension(Filename, Nothing)))
@@ -232,17 +240,19 @@ Public Class LifeCycle
 
         ' Nothing converts to False in a Boolean function.
         If DoZipJob(FullFileName, ZipFile, FileName, Directory) = False Then Return Nothing
-        System.IO.File.Delete(System.IO.Path.Combine(Directory, FileName))
+        System.IO.File.Move(System.IO.Path.Combine(Directory, FileName), System.IO.Path.Combine(Directory, FileName) & ".bak")
         Dim NewFullName As String = (System.IO.Path.Combine(Directory, FileName))
         Dim ZipFileName As String = System.IO.Path.Combine(Directory, System.IO.Path.ChangeExtension(FileName, ".zip"))
         System.IO.File.Move(ZipFileName, NewFullName)
         Try
             util.Approve(Obj, secondrec.GetRecord(0))
         Catch ex As Exception
-            System.IO.File.Delete(ZipFile)
+            System.IO.File.Delete(NewFullName)
+            System.IO.File.Move(NewFullName & ".bak", NewFullName)
             MsgBox("Release Failed")
             Return False
         End Try
+        System.IO.File.Delete(NewFullName & ".bak")
         Try
             System.IO.File.Delete(System.IO.Path.Combine(Directory, System.IO.Path.ChangeExtension(FileName, ".smg")))
         Catch
@@ -296,8 +306,12 @@ Public Class LifeCycle
     End Function
 
     Function CopyFile(ByVal Secondrec As ISmRecordList) As Boolean
-        ' No value is returned, so this yields False.
-        UnZip(GetPath(Obj.Data), Secondrec.ValueAsString(attrDirectory, 0))
+        ' The vault file is copied under a .zip name first, because the shell opens archives only
+        ' by that extension. The result of UnZip is returned.
+        Dim TempZip As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), System.IO.Path.ChangeExtension(Obj.Data.ValueAsString(attrFileName), ".zip"))
+        System.IO.File.Copy(GetPath(Obj.Data), TempZip, True)
+        CopyFile = UnZip(TempZip, Secondrec.ValueAsString(attrDirectory, 0))
+        System.IO.File.Delete(TempZip)
     End Function
 
 
