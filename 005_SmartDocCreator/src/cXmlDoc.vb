@@ -224,6 +224,7 @@ Public Class cXmlDoc
             Dim xMeta As XmlElement = CreateMetaDescription("Meta." & PropName, PropLabel)
             MetaProp.AppendChild(xMeta)
         End If
+        Return True
     End Function
     ''' <summary>
     ''' Used only when no value element exists yet. It creates MetaProperties if needed and appends
@@ -384,7 +385,7 @@ Public Class cXmlDoc
         Neutral.AppendChild(ActorLoc)
         Dim frame As XmlElement = xDoc.CreateElement("Frame")
         ActorLoc.AppendChild(frame)
-        Dim FrameLoc As XmlElement = xDoc.CreateElement("Actor.Location")
+        Dim FrameLoc As XmlElement = frame
         Dim Origin As XmlElement = xDoc.CreateElement("Origin")
         xAttr = xDoc.CreateAttribute("X")
         xAttr.Value = "0"
@@ -407,7 +408,7 @@ Public Class cXmlDoc
         xAttr.Value = "0"
         VectorX.Attributes.Append(xAttr)
         FrameLoc.AppendChild(VectorX)
-        Dim VectorY As XmlElement = xDoc.CreateElement("VX")
+        Dim VectorY As XmlElement = xDoc.CreateElement("VY")
         xAttr = xDoc.CreateAttribute("X")
         xAttr.Value = "0"
         VectorY.Attributes.Append(xAttr)
@@ -435,7 +436,7 @@ Public Class cXmlDoc
     ''' </summary>
     Public Shared Function CreateIdent() As String
         Dim Ident As String = ""
-        Dim Random As New Random()
+        Static Random As New Random()
         Dim aBytes(7) As Byte
         Random.NextBytes(aBytes)
         Dim aByte As Byte
@@ -714,7 +715,7 @@ Public Class cXmlDoc
             If Not PNode Is Nothing Then
                 Dim theFile As cSmgXml
                 Try
-                    theFile = PNode.Tag
+                    theFile = theNode.Tag
                     FileCollection.Add(theFile.Filename)
                     FileCollection.Add(theFile.GeomFilename)
                 Catch ex As Exception
