@@ -306,6 +306,7 @@ Public Class fStructure
     ''' </summary>
     Private Function CheckForNewerVersion(ByVal obj As ISmObject) As Boolean
         AnalyzeState = 0
+        AnalyzeInfo = ""
         Dim NewDate As DateTime
         Dim LocalDate As DateTime
         Dim Test As Boolean
@@ -405,8 +406,8 @@ Public Class fStructure
         If Smart.CopyFileToWorking(RootObj, Obj, True, False, False) = True Then
             theNode.ToolTipText = "No Information"
             theNode.BackColor = Color.White
+            MsgBox("Files Copied")
         End If
-        MsgBox("Files Copied")
     End Sub
 
     Private Sub CopyMetafileToWorkingToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CopyMetafileToWorkingToolStripMenuItem.Click
@@ -418,8 +419,8 @@ Public Class fStructure
         If Smart.CopyFileToWorking(RootObj, Obj, False, False, False) = True Then
             theNode.ToolTipText = "No Information"
             theNode.BackColor = Color.White
+            MsgBox("File Copied")
         End If
-        MsgBox("File Copied")
     End Sub
 
     Private Sub CopyGeometryToWorkingToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CopyGeometryToWorkingToolStripMenuItem.Click
@@ -431,8 +432,8 @@ Public Class fStructure
         If Smart.CopyFileToWorking(RootObj, Obj, False, True, False) = True Then
             theNode.ToolTipText = "No Information"
             theNode.BackColor = Color.White
+            MsgBox("File Copied")
         End If
-        MsgBox("File Copied")
     End Sub
 
     Private Sub CloseToolStripMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CloseToolStripMenuItem.Click
@@ -530,6 +531,9 @@ Public Class fStructure
         Try
             If theSelectedNode.Index <> 0 Then
                 FillMetainformation(theMetaFile, theGeomFile)
+            Else
+                DGActualMeta.Rows.Clear()
+                DGLatestMeta.Rows.Clear()
             End If
         Catch ex As Exception
         End Try
