@@ -122,8 +122,8 @@ Public Class ControlPlan
         ControlObjectId = CInt(Request.QueryString("oid"))
 
         If ControlClassId = 0 Or ControlObjectId = 0 Then
-            ControlClassId = CotrolPlanHeaderClass.ClassId
-            ControlObjectId = 1
+            Response.StatusCode = 400
+            Response.End()
         End If
 
         Dim Lim As String = Request.QueryString("nb")

@@ -160,8 +160,8 @@ Public Class FMEAReport
         FmeaObjectId = Request.QueryString("oid")
         Dim PreAddress As String = Request.QueryString("nb")
         If FmeaClassId = 0 Or FmeaObjectId = 0 Then
-            FmeaClassId = DFmeaClassId
-            FmeaObjectId = 137
+            Response.StatusCode = 400
+            Response.End()
         End If
 
         If FmeaClassId = DFmeaClassId Then

@@ -86,8 +86,8 @@ Public Class GageReport
         Dim NickName As String = Request.QueryString.Item("nb")
 
         If GageHeadClassId = 0 Or GageHeadObjectId = 0 Then
-            GageHeadClassId = 981
-            GageHeadObjectId = 203
+            Response.StatusCode = 400
+            Response.End()
         End If
         lblTitle.Text = APQPGetTranslatedMessage(MyNlsUtility, "PAGEGAGEREPORT.LBLTITLE", "Gage R &amp; R Report")
         lblHead1.Text = APQPGetTranslatedMessage(MyNlsUtility, "PAGEGAGEREPORT.LBLHEAD1", "Part")
