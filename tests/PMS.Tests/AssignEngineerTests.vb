@@ -15,10 +15,14 @@ Public Class AssignEngineerTests
             Sql("insert into pms_taskuser (cn_task_id, cn_reluser_id, cn_prate, cn_delegate) values (107, 14, 10, 'N')")
             SetField(Page, "SmSession", SessionUtility.SmSession)
             SetField(Page, "SmObject", Task(107))
-            SetField(Page, "flag", 1)
             [Call](Page, "ShowOperators")
+            Dim Saved As String = "select cn_reluser_id || ' ' || cn_prate || ' ' || cn_delegate from pms_taskuser where cn_task_id = 107 order by 1"
+            ' With flag at 0, as Page_Load leaves it when its loading fails, Save changes nothing.
             [Call](Page, "btnSave_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
-            Dim Rows As String() = Table("select cn_reluser_id || ' ' || cn_prate || ' ' || cn_delegate from pms_taskuser where cn_task_id = 107 order by 1").Rows.Cast(Of DataRow).Select(Function(R) CStr(R(0))).ToArray()
+            Assert.Equal({"12 100.00 Y", "14 10.00 N"}, Table(Saved).Rows.Cast(Of DataRow).Select(Function(R) CStr(R(0))))
+            SetField(Page, "flag", 1)
+            [Call](Page, "btnSave_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
+            Dim Rows As String() = Table(Saved).Rows.Cast(Of DataRow).Select(Function(R) CStr(R(0))).ToArray()
             Assert.Equal({"12 60.00 N", "13 40.00 Y"}, Rows)
             ' No alert: the cost and the roll-up that follow the save ran too.
             Assert.Equal("", Output(Page))

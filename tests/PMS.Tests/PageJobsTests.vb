@@ -17,10 +17,13 @@ Public Class PageJobsTests
         Dim Page As PMS.BuildDocDefaultStructure = Loaded(Of PMS.BuildDocDefaultStructure)("cid=402&oid=53")
         Dim S As ISmSession = Field(Page, "SmSession")
         SetField(Page, "TargetProject", S.ObjectStore.RetrieveObject(402, 53))
-        SetField(Page, "LoadFailed", False)
         CType(Ctl(Page, "cboSourceGroup"), DropDownList).Items.Add("GRP-10 , Bumper Programs")
         [Call](Page, "cboSourceGroup_SelectedIndexChanged", Nothing, Nothing)
         Dim Before As Integer = CInt(Sql("select max(object_id) from tn_document"))
+        ' After the refused Page_Load (the licence stand-in refuses), Start copies nothing.
+        [Call](Page, "btnStart_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
+        Assert.Equal(Before, CInt(Sql("select max(object_id) from tn_document")))
+        SetField(Page, "LoadFailed", False)
 
         [Call](Page, "btnStart_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
 

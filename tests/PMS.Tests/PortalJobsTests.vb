@@ -183,7 +183,6 @@ Public Class PortalJobsTests
         Dim Page As PMS.WBSCopy = Loaded(Of PMS.WBSCopy)("oid=53&cid=402")
         Dim S As ISmSession = Field(Page, "SmSession")
         SetField(Page, "TargetProject", S.ObjectStore.RetrieveObject(402, 53))
-        SetField(Page, "IsAllowed", True)
         CType(Ctl(Page, "cboSourceGroup"), DropDownList).Items.Add("GRP-10 , Bumper Programs")
         Using Kept("tn_pms", "tn_schedule", "tn_task", "pms_tree", "tn_pms_projects", "tn_users_projects", "pms_taskuser", "pms_prectask", "sm_sequence")
             [Call](Page, "cboSourceGroup_SelectedIndexChanged", Nothing, Nothing)
@@ -192,6 +191,11 @@ Public Class PortalJobsTests
             Assert.DoesNotContain(Listed, Function(I) I.EndsWith("PRJ-102"))
 
             Dim Last As Object = Sql("select max(object_id) from tn_pms")
+            ' After the refused Page_Load (the licence stand-in refuses), Start copies nothing.
+            [Call](Page, "btnStart_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
+            Assert.Equal(Last, Sql("select max(object_id) from tn_pms"))
+            SetField(Page, "IsAllowed", True)
+
             [Call](Page, "btnStart_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
 
             ' The rows of this copy (other tests may have copied into PRJ-102 before).

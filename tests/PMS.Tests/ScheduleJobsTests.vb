@@ -57,13 +57,16 @@ Public Class ScheduleJobsTests
     Public Sub ProjectCopyCopiesTheScheduleAndDocumentsWithTheirLinks()
         Dim Page As PMS.ProjectCopy = Loaded(Of PMS.ProjectCopy)("cid=402&oid=53")
         SetField(Page, "TargetProject", SmarTeam.Std.Foundation.SessionUtility.SmSession.ObjectStore.RetrieveObject(402, 53))
-        SetField(Page, "PageReady", True)
         CType(Ctl(Page, "cboSourceGroup"), DropDownList).Items.Add("GRP-10 , Bumper Programs")
         [Call](Page, "cboSourceGroup_SelectedIndexChanged", Nothing, Nothing)
         Assert.Equal({". / Sedan S1 Front Bumper , PRJ-101"}, CType(Ctl(Page, "cboSourceProject"), DropDownList).Items.Cast(Of ListItem).Select(Function(I) I.Text))
         Dim Before As Integer = CInt(Sql("select max(object_id) from tn_pms"))
         Using Kept("tn_pms", "tn_task", "tn_schedule", "pms_tree", "tn_pms_projects", "pms_prectask", "pms_taskuser", "tn_document",
                    "tn_document_tree", "tn_document_projects", "tn_pms_documents", "tn_users_projects", "sm_sequence")
+            ' After the refused Page_Load (the licence stand-in refuses), Start copies nothing.
+            [Call](Page, "btnStart_Click", Nothing, Click)
+            Assert.Equal(Before, CInt(Sql("select max(object_id) from tn_pms")))
+            SetField(Page, "PageReady", True)
 
             [Call](Page, "btnStart_Click", Nothing, Click)
 
@@ -216,6 +219,11 @@ Public Class ScheduleJobsTests
     Public Sub SchedulingDeletesATaskWithItsLinks()
         Dim Page As PMS.Scheduling = Scheduling(New NameValueCollection From {{"ObjectId", "107"}, {"ClassId", "412"}})
         Using Kept("tn_pms", "tn_task", "pms_tree", "pms_prectask", "pms_expand")
+            ' Without Page_Load's authorization (refused here at the licence check), Delete deletes nothing.
+            SetField(Page, "bAuthorized", False)
+            [Call](Page, "lbnDelete_Click", Nothing, EventArgs.Empty)
+            Assert.Equal(1L, Sql("select count(*) from tn_pms where object_id = 107"))
+            SetField(Page, "bAuthorized", True)
 
             [Call](Page, "lbnDelete_Click", Nothing, EventArgs.Empty)
 
@@ -260,13 +268,36 @@ Public Class ScheduleJobsTests
         SetField(Page, "dtPL", Participants())
         SetField(Page, "dtPart", Participants())
         Using Kept("tn_users_projects")
+            ' After the refused Page_Load (the licence stand-in refuses), Save changes nothing.
+            Dim Links As String = "select u.object_id2, t.tdm_name from tn_users_projects u join tn_project_link_type t on t.object_id = u.cn_link_type where u.object_id1 = 52 order by 1"
+            Dim Before As String() = Lines(Table(Links))
+            [Call](Page, "btnSave_Click", Nothing, Click)
+            Assert.Equal(Before, Lines(Table(Links)))
+            SetField(Page, "bExitPage", False)
 
             [Call](Page, "btnSave_Click", Nothing, Click)
 
-            Assert.Equal({"11 | Project Manager", "12 | Project Leader", "13 | Project Leader"},
-                         Lines(Table("select u.object_id2, t.tdm_name from tn_users_projects u join tn_project_link_type t on t.object_id = u.cn_link_type where u.object_id1 = 52 order by 1")))
+            Assert.Equal({"11 | Project Manager", "12 | Project Leader", "13 | Project Leader"}, Lines(Table(Links)))
             Assert.Equal({"pms_pl | 1", "pms_eng1 | 2"}, Lines(Field(Page, "dtPL"), "LOGIN", "TASKNUM"))
             Assert.Contains("1 members have been added to the project.\n1 members have been removed from the project.", Output(Page))
+        End Using
+    End Sub
+
+    ' SetParticipants' engineer replacement of pms_eng1 (13) by pms_pl (12) on PRJ-101: pms_eng1's rows
+    ' of the open tasks go to pms_pl, and pms_eng2's row on the same task stays theirs.
+    <Fact>
+    Public Sub SetParticipantsReplacesAnEngineerInTheirOwnRowsOnly()
+        Dim Page As PMS.SetParticipants = Loaded(Of PMS.SetParticipants)("cid=402&oid=52", New NameValueCollection From {{"hidSelected", "13"}, {"hidToReplace", "12"}})
+        SetField(Page, "ProjectObject", SmarTeam.Std.Foundation.SessionUtility.SmSession.ObjectStore.RetrieveObject(402, 52))
+        SetField(Page, "bExitPage", False)
+        SetField(Page, "dtPM", Participants())
+        SetField(Page, "dtPL", Participants())
+        SetField(Page, "dtPart", Participants())
+        Using Kept("tn_users_projects", "pms_taskuser")
+
+            [Call](Page, "btnReplaceEng_Click", Nothing, Click)
+
+            Assert.Equal({"104 | 13", "105 | 12", "105 | 14", "106 | 14", "107 | 12"}, Lines(Table("select cn_task_id, cn_reluser_id from pms_taskuser where cn_task_id between 101 and 107 order by 1, 2")))
         End Using
     End Sub
 

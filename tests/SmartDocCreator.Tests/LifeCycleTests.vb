@@ -40,6 +40,21 @@ Public Class LifeCycleTests
         Assert.False(File.Exists(Path.Combine(T.Work, Id & ".zip")))
     End Sub
 
+    ' Copy file unpacks the vault's file of a checked-in project into the folder given, and says so.
+    <Fact>
+    Public Sub CopyFileUnpacksTheVaultsFileIntoTheFolderGiven()
+        Dim Project As ISmObject = T.AddProject()
+        Dim Id As String = T.Answers.ProjectId
+        Dim Before As String() = Sdc.Files(Path.Combine(T.Work, Id))
+        T.LifeCycle(Project, "CHECKIN")
+        Dim Target As New SmRecordList
+        Target.AddHeader("DIRECTORY", 255, SmDataTypesEnum.smString)
+        Target.Value("DIRECTORY", 0) = Path.Combine(T.Work, "copy")
+
+        Assert.True(T.Smart.LifeCycleComposerProject(T.Session, "CopyFile", T.Records(Project), Target, Nothing))
+        Assert.Equal({Id & ".smgProj"}.Concat(Before.Select(Function(F) Id & "/" & F)).OrderBy(Function(N) N, StringComparer.Ordinal), Sdc.Files(Path.Combine(T.Work, "copy")))
+    End Sub
+
     ' A checked-out project is packed as at check-in, then released; deleting a released project keeps
     ' its file.
     <Fact>
