@@ -153,6 +153,17 @@ Public Class StartServerTests
         Assert.Equal({"PUMP", "Impeller_CATPart"}, Products())
     End Sub
 
+    <Fact>
+    Public Sub ConnectionButtonOpensTheCheckedOutProjectChosenInThePdm()
+        Dim Project As ISmObject = T.AddProject()
+        T.LifeCycle(Project, "CHECKIN")
+        T.CheckOut(Project)
+        Start("")
+        T.Answers.Pick = T.Answers.ProjectId
+        Press("Create SmarTeam Connection")
+        Assert.Equal(T.ProjectFile(), Server.Composer.ActiveDocument.FileName)
+    End Sub
+
     ' The start command twice: the second ends once it has started, the first runs on. Each logs in
     ' through the PDM's login window.
     <Fact>
