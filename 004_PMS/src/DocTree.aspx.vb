@@ -160,12 +160,12 @@ Public Class DocTree
 
                 If Not IsSafe Then
                     Zo = Nothing
-                ElseIf SmSession.Database.DatabaseType = 4 Then
+                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                     Zo = "select a.object_id OBJECT_ID, a.class_id CLASS_ID, a." & ID & ", a.REVISION, c.TDM_NAME AS STATE, a." & Name & " from "
                     Zo = Zo & ClassTbleName & " a INNER JOIN " & TreeClassTableName & " b ON a.object_id = b.son_object_id "
                     Zo = Zo & " LEFT OUTER JOIN " & Stateclasstablename & " c ON a.STATE = c.OBJECT_ID "
                     Zo = Zo & " Where b.par_object_id = " & ParentObjectId
-                ElseIf SmSession.Database.DatabaseType = 2 Then
+                ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                     Zo = "select a.object_id OBJECT_ID, a.class_id CLASS_ID, a." & ID & ", a.REVISION, c.TDM_NAME AS STATE, a." & Name & " from "
                     Zo = Zo & ClassTbleName & " a, " & TreeClassTableName & " b, " & Stateclasstablename & " c "
                     Zo = Zo & " Where a.object_id = b.son_object_id" _

@@ -217,12 +217,12 @@ Public Class OutputReport
 
         Dim ProjectClassID As Integer = SmSession.MetaInfo.SmClassByName(GetRealName(SmSession, "TASK_CLASS")).ClassId
         Dim SmQuery As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             'SQLServer
             p_StrSelect = "exec get_expand_pms " & Me.ProjectSchedule.ObjectId & ","
             p_StrSelect = p_StrSelect & SmSession.UserMetaInfo.UserId & ","
             p_StrSelect = p_StrSelect & "'" & SmSession.SessionName & "'"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             'Oracle
             p_StrSelect = "call get_expand_pms (" & Me.ProjectSchedule.ObjectId & ","
             p_StrSelect = p_StrSelect & SmSession.UserMetaInfo.UserId & ","
@@ -235,7 +235,7 @@ Public Class OutputReport
         ' Committed before the expanded rows are read back by the separate query object below.
         SmSession.DatabaseConnection.TransactionCommit()
         p_StrSelect = ""
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             p_StrSelect = p_StrSelect + " select pms.depth, "
             p_StrSelect = p_StrSelect + " pms.cn_wbs_code, "
             p_StrSelect = p_StrSelect + " pms.class_id, "
@@ -274,7 +274,7 @@ Public Class OutputReport
             ' WBS code order gives parent-before-child tree order, which the depth indent relies
             ' on.
             p_StrSelect = p_StrSelect + " order by pms.cn_wbs_code"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             p_StrSelect = p_StrSelect + " select pms.depth,"
             p_StrSelect = p_StrSelect + " pms.cn_wbs_code,"
             p_StrSelect = p_StrSelect + " pms.class_id,"
@@ -441,13 +441,13 @@ Public Class OutputReport
         Dim SmQuery As ISmSimpleQuery
         SmQuery = SmSession.ObjectStore.NewSimpleQuery
         SmQuery.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             'SQLServer
             StrSelect = "select b.first_name, b.last_name"
             StrSelect = StrSelect & " from pms_taskuser a, users b"
             StrSelect = StrSelect & " where cn_task_id = " & ObjectID
             StrSelect = StrSelect & " and a.cn_reluser_id = b.object_id"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             'Oracle
             StrSelect = "select b.first_name, b.last_name"
             StrSelect = StrSelect & " from pms_taskuser a, users b"
@@ -478,7 +478,7 @@ Public Class OutputReport
         Dim StateClass As String = SmSession.MetaInfo.SmClassByName("State").TableName
         Dim SmQuery As ISmSimpleQuery
         SmQuery = SmSession.ObjectStore.NewSimpleQuery
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             'SQLServer
             strSelect = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & Selected.ID & ", dp.CN_WEIGHT, d.REVISION, d." & Selected.Name & ", s.TDM_NAME AS STATE, d.USER_OBJECT_ID"
             ' Outer join to the state table, so documents without a workflow state are still
@@ -486,7 +486,7 @@ Public Class OutputReport
             strSelect = strSelect & " FROM " & Selected.TableName & " d LEFT OUTER JOIN " & StateClass & " s ON d.STATE = s.OBJECT_ID, "
             strSelect = strSelect & Selected.LinkTableName & " dp"
             strSelect = strSelect & " WHERE d.OBJECT_ID IS NOT NULL"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             'Oracle
             strSelect = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & Selected.ID & ", dp.CN_WEIGHT, d.REVISION, d." & Selected.Name & ", s.TDM_NAME AS STATE, d.USER_OBJECT_ID"
             strSelect = strSelect & " FROM " & Selected.TableName & " d, " & StateClass & " s, " & Selected.LinkTableName & " dp"

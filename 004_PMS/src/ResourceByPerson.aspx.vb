@@ -156,12 +156,12 @@ Public Class ResourceByPerson
         Dim TempDateHolder As Date
         Dim ExpenditureSum As Double
 
-        ' Date literals are built as yyyyMMdd inside the database's own conversion call. Type 4
-        ' gets a T-SQL convert and type 2 an Oracle to_date.
-        If Me.SmSession.Database.DatabaseType = 4 Then
+        ' Date literals are built as yyyyMMdd inside the database's own conversion call. SQL Server
+        ' gets a T-SQL convert and Oracle a to_date.
+        If Me.SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             strStartDateBound = "convert(datetime, '" & StartDateBound.ToString("yyyyMMdd") & "', 120)"
             strEndDateBound = "convert(datetime, '" & EndDateBound.ToString("yyyyMMdd") & "', 120)"
-        ElseIf Me.SmSession.Database.DatabaseType = 2 Then
+        ElseIf Me.SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
             strStartDateBound = "to_date('" & StartDateBound.ToString("yyyyMMdd") & "', 'YYYYMMDD')"
             strEndDateBound = "to_date('" & EndDateBound.ToString("yyyyMMdd") & "', 'YYYYMMDD')"
         Else
@@ -352,10 +352,10 @@ Public Class ResourceByPerson
         Dim MonthStart As Integer
         Dim ElapsedStartDate As Date
         Dim ElapsedEndDate As Date
-        If Me.SmSession.Database.DatabaseType = 4 Then
+        If Me.SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             strStartDateBound = "convert(datetime, '" & StartDateBound.ToString("yyyyMMdd") & "', 120)"
             strEndDateBound = "convert(datetime, '" & EndDateBound.ToString("yyyyMMdd") & "', 120)"
-        ElseIf Me.SmSession.Database.DatabaseType = 2 Then
+        ElseIf Me.SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
             strStartDateBound = "to_date('" & StartDateBound.ToString("yyyyMMdd") & "', 'YYYYMMDD')"
             strEndDateBound = "to_date('" & EndDateBound.ToString("yyyyMMdd") & "', 'YYYYMMDD')"
         Else

@@ -143,11 +143,11 @@ Public Class SubProject
 
         Dim qrySearchdtCol As ISmSimpleQuery = SmSession.ObjectStore.NewSimpleQuery()
         Dim colCount As Integer
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             strSQL = "SELECT d.OBJECT_ID, d.CLASS_ID, d." + PMSModule.GetRealName(SmSession, "PMS_ID") + ", d.revision, dp.CN_WEIGHT, d.CN_TERM, d.CN_COST, d." + PMSModule.GetRealName(SmSession, "PMS_NAME") + ", d.CN_PROGRESS, p." + PMSModule.GetRealName(SmSession, "PRJ_NAME") + " as PRJNAME"
             strSQL += " FROM " + scReleation + " d , " & scDependOf & " dp, " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_CLASS")).TableName & " p "
             strSQL += " WHERE "
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             strSQL = "SELECT d.OBJECT_ID, d.CLASS_ID, d." + PMSModule.GetRealName(SmSession, "PMS_ID") + ", d.revision, dp.CN_WEIGHT, d.CN_TERM, d.CN_COST, d." + PMSModule.GetRealName(SmSession, "PMS_NAME") + ", d.CN_PROGRESS, p." + PMSModule.GetRealName(SmSession, "PRJ_NAME") + " as PRJNAME"
             strSQL += " FROM " + scReleation + " d, " & scDependOf & " dp, " & SmSession.MetaInfo.SmClassByName(PMSModule.GetRealName(SmSession, "PRJ_CLASS")).TableName & " p "
             strSQL += " WHERE "

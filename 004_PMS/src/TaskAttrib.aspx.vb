@@ -189,11 +189,11 @@ Public Class TaskAttrib
         query = SmSession.ObjectStore.NewSimpleQuery
         query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             sql = "exec pms_tree_imp " & SelectedTask.ObjectId & ","
             sql = sql & SmSession.UserMetaInfo.UserId & ","
             sql = sql & "'" & SmSession.SessionName & "'"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             sql = "call pms_tree_imp (" & SelectedTask.ObjectId & ","
             sql = sql & SmSession.UserMetaInfo.UserId & ","
             sql = sql & "'" & SmSession.SessionName & "')"
@@ -202,7 +202,7 @@ Public Class TaskAttrib
         ret = SmSession.DatabaseConnection.ExecSQL3(sql)
         SmSession.DatabaseConnection.TransactionCommit()
 
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             sql = "select a.ilevel, b.class_id, b.object_id as object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             sql = sql & "c.class_id as son_class_id, c.object_id as son_object_id,"
             sql = sql & "c." & GetRealName(SmSession, "PMS_ID") & " as son_pms_id, c." & GetRealName(SmSession, "PMS_NAME") & " as son_pms_name,"
@@ -213,7 +213,7 @@ Public Class TaskAttrib
             sql = sql & " and b.object_id = a.par_object_id"
             sql = sql & " and c.object_id = a.son_object_id"
             sql = sql & " order by a.ilevel desc"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             sql = "select a.ilevel, b.class_id, b.object_id as object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             sql = sql & "c.class_id as son_class_id, c.object_id as son_object_id,"
             sql = sql & "c." & GetRealName(SmSession, "PMS_ID") & " as son_pms_id, c." & GetRealName(SmSession, "PMS_NAME") & " as son_pms_name,"
@@ -401,7 +401,7 @@ Public Class TaskAttrib
 
         query = SmSession.ObjectStore.NewSimpleQuery
         query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             sql = "select b.class_id, b.object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             sql += "convert(varchar(10), b.cn_plan_start, 120) as cn_plan_start,"
             sql += "convert(varchar(10), b.cn_plan_end, 120) as cn_plan_end,"
@@ -411,7 +411,7 @@ Public Class TaskAttrib
             sql += "a.cn_relation"
             sql += " from pms_prectask a, tn_pms b where a.cn_reltask_id = b.object_id"
             sql += " and cn_task_id = " & SelectedTask.ObjectId
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             sql = "select b.class_id, b.object_id, b." & GetRealName(SmSession, "PMS_ID") & ", b." & GetRealName(SmSession, "PMS_NAME") & ","
             sql += "to_char(b.cn_plan_start, 'yyyy-mm-dd') as cn_plan_start,"
             sql += "to_char(b.cn_plan_end, 'yyyy-mm-dd') as cn_plan_end,"
@@ -588,11 +588,11 @@ Public Class TaskAttrib
         query = SmSession.ObjectStore.NewSimpleQuery
         query.RunQueryMode = RunQueryModeEnum.SmConnectionAndStruct
 
-        If SmSession.Database.DatabaseType = 4 Then
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
             sql = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & ID & ", dp.CN_WEIGHT, d.REVISION, d." & Name & ", s.TDM_NAME AS STATE"
             sql += " FROM " & tableName & " d LEFT OUTER JOIN STATE s ON d.STATE = s.OBJECT_ID, " & linkTableName & " dp"
             sql += " WHERE d.OBJECT_ID IS NOT NULL"
-        ElseIf SmSession.Database.DatabaseType = 2 Then
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
             sql = "SELECT d.OBJECT_ID, d.CLASS_ID, d." & ID & ", dp.CN_WEIGHT, d.REVISION, d." & Name & ", s.TDM_NAME AS STATE"
             sql += " FROM " & tableName & " d, STATE s, " & linkTableName & " dp"
             sql += " WHERE d.STATE = s.OBJECT_ID(+)"

@@ -102,7 +102,7 @@ Public Class Tasks
 
             objQuery.RunQueryMode = SmarTeam.Std.Interop.SmarTeam.SmApplic.RunQueryModeEnum.SmConnectionAndStruct
 
-            If SmSession.Database.DatabaseType = 4 Then
+            If SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 strSelect = "select a.cn_task_id as son_task_id,"
                 strSelect += "a.cn_prate as participant_rate,"
                 strSelect += "b." & PMSModule.GetRealName(SmSession, "PMS_ID") & " as son_task_code,"
@@ -124,7 +124,7 @@ Public Class Tasks
                 strSelect += " and b.cn_project_id = e.object_id"
                 strSelect += " and b.cn_project_id = " & intProjectOID
                 strSelect += " order by b.cn_wbs_code"
-            ElseIf SmSession.Database.DatabaseType = 2 Then
+            ElseIf SmSession.Database.DatabaseType = SmarTeam.Std.Interop.SmarTeam.SmApplic.DatabaseTypeEnum.SmDbTypeOracle Then
                 strSelect = "select a.cn_task_id as son_task_id,"
                 strSelect += "a.cn_prate as participant_rate,"
                 strSelect += "b." & PMSModule.GetRealName(SmSession, "PMS_ID") & " as son_task_code,"

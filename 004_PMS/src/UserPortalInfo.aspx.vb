@@ -481,10 +481,10 @@ Public Class UserPortalInfo
         If ViewOpt = "b" Then
             Dim TheDay As Date
             TheDay = Date.Today
-            If SmSession.Database.DatabaseType = 4 Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 sql = sql & " and b.cn_plan_start <= CONVERT(datetime, '" & Format(TheDay, "yyyy-MM-dd") & "', 120)"
                 sql = sql & " and b.cn_plan_end >= CONVERT(datetime, '" & Format(TheDay, "yyyy-MM-dd") & "', 120)"
-            ElseIf SmSession.Database.DatabaseType = 2 Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                 sql = sql & " and b.cn_plan_start <= to_date('" & Format(TheDay, "yyyy-MM-dd") & "')"
                 sql = sql & " and b.cn_plan_end >= to_date('" & Format(TheDay, "yyyy-MM-dd") & "') "
             End If
@@ -501,14 +501,14 @@ Public Class UserPortalInfo
             Dim weekEndsAt As Date = TheDay.AddDays(nextDay)
 
 
-            If SmSession.Database.DatabaseType = 4 Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 sql = sql & " and (( b.cn_plan_start <= CONVERT(datetime, '" & Format(weekStartsAt, "yyyy-MM-dd") & "', 120)"
                 sql = sql & " and b.cn_plan_end >= CONVERT(datetime, '" & Format(weekEndsAt, "yyyy-MM-dd") & "', 120))"
                 sql = sql & " or (b.cn_plan_start >= CONVERT(datetime, '" & Format(weekStartsAt, "yyyy-MM-dd") & "', 120)"
                 sql = sql & " and b.cn_plan_start <= CONVERT(datetime, '" & Format(weekEndsAt, "yyyy-MM-dd") & "', 120))"
                 sql = sql & " or (b.cn_plan_start <= CONVERT(datetime, '" & Format(weekStartsAt, "yyyy-MM-dd") & "', 120)"
                 sql = sql & " and b.cn_plan_end >= CONVERT(datetime, '" & Format(weekStartsAt, "yyyy-MM-dd") & "', 120))) "
-            ElseIf SmSession.Database.DatabaseType = 2 Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                 sql = sql & " and (( b.cn_plan_start <= to_date('" & Format(weekStartsAt, "yyyy-MM-dd") & "') "
                 sql = sql & " and b.cn_plan_end >= to_date('" & Format(weekEndsAt, "yyyy-MM-dd") & "')) "
                 sql = sql & " or (b.cn_plan_start >= to_date('" & Format(weekStartsAt, "yyyy-MM-dd") & "') "
@@ -881,7 +881,7 @@ Public Class UserPortalInfo
             ProjectRatio = Val(ProjectRatio).ToString(System.Globalization.CultureInfo.InvariantCulture)
             ObjectId = CInt(ObjectId).ToString()
             ClassId = CShort(ClassId).ToString()
-            If SmSession.Database.DatabaseType = 4 Then
+            If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                 If PlanStartDate = "" Then
                     PlanStartDate = "null"
                 Else
@@ -895,7 +895,7 @@ Public Class UserPortalInfo
 
                 sql = "UPDATE " & dbsql & " SET CN_PROGRESS = " & ProjectRatio & ", CN_RESULT_START = " & PlanStartDate & ", CN_RESULT_END = " & PlanEndDate
                 sql = sql & " WHERE OBJECT_ID = " & ObjectId & " AND CLASS_ID = " & ClassId
-            ElseIf SmSession.Database.DatabaseType = 2 Then
+            ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                 If PlanStartDate = "" Then
                     PlanStartDate = "null"
                 Else

@@ -61,7 +61,7 @@ Public Class PrecRelation
 
     Private Function ChkLooping(ByVal RelTaskID As Long, ByVal orgTaskID As Long) As Boolean
         Dim objSimpleQuery As ISmSimpleQuery, QueryResult As SmRecordList = New SmRecordList
-        If SmSession.Database.DatabaseType = 2 Then  'Oracle
+        If SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then  'Oracle
             Dim mQuery As String
             mQuery = "SELECT DISTINCT(CN_TASK_ID) FROM (SELECT LEVEL AS I_LEV, CN_TASK_ID, CN_RELTASK_ID " & _
                     " FROM PMS_PRECTASK START WITH CN_TASK_ID = " & RelTaskID & _
@@ -81,7 +81,7 @@ Public Class PrecRelation
             Else
                 ChkLooping = True
             End If
-        ElseIf SmSession.Database.DatabaseType = 4 Then  'SQL
+        ElseIf SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then  'SQL
             Dim ds As Long
             QueryResult.AddHeader("CNT", -1, SmDataTypesEnum.smDataTypeNumber)
             SmSession.DatabaseConnection.OpenQuery("EXEC GET_EXPAND_PRC " & RelTaskID & ", " & orgTaskID, Nothing, SelectModeEnum.SmSlctOnlyAtts, ds)

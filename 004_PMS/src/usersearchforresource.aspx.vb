@@ -165,10 +165,10 @@ Public Class UserSearchForResource
                     Case 6
                         cboDivision.Items.Clear()
                         txtSearchName.Text = ""
-                        If Me.SmSession.Database.DatabaseType = 4 Then
+                        If Me.SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeMSSQLServer Then
                             sSql = "select distinct ( case len(rtrim(user_division)) when 0 then 'Others'"
                             sSql = sSql & " else user_division end) as user_division from users order by 1"
-                        ElseIf Me.SmSession.Database.DatabaseType = 2 Then
+                        ElseIf Me.SmSession.Database.DatabaseType = DatabaseTypeEnum.SmDbTypeOracle Then
                             sSql = "select distinct (decode(length(user_division),1,'Others',user_division))"
                             sSql = sSql & " as user_division from users order by 1"
                         End If
