@@ -240,7 +240,6 @@ Public Class ControlPlanCopy
         Dim vResult As Integer
         Dim vParents As String
 
-        vParents = Parents
         objs = TempObject.RetrieveChildren()
         If objs.Count = 0 Then
             vResult = 0

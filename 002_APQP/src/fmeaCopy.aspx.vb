@@ -237,7 +237,6 @@ Public Class FMEACopy
         Dim ChildTotal As Integer
         Dim ProjChildren As ISmObjects
         Dim ProjParents As String
-        ProjParents = Parents
         ProjChildren = TempObject.RetrieveChildren()
         If ProjChildren.Count > 0 Then
             For counter = 0 To ProjChildren.Count - 1

@@ -229,7 +229,6 @@ Public Class BuildDocDefaultStructure
             Response.Write("AAA")
         End If
 
-        ParentsResult = Parents
         objQueryDef = Nothing
         SmObject = TempObject.RetrieveChildren(objQueryDef)
         If SmObject.Count > 0 Then

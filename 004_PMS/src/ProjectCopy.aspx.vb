@@ -169,7 +169,6 @@ Partial Class ProjectCopy
         Dim iResult As Integer
         Dim str As String
         If TempObject Is Nothing Then Response.Write("AAA")
-        str = Parents
         Dim FilterObj As ISmQueryDefinition
         FilterObj = Nothing
         ChildrenCollection = TempObject.RetrieveChildren(FilterObj)

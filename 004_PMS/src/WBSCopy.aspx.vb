@@ -226,7 +226,6 @@ Public Class WBSCopy : Inherits System.Web.UI.Page
         Dim MyObject As Object
         Dim MyResult As Integer
         Dim ParentsCode As String
-        ParentsCode = Parents
         Dim MyRelationship As Object
         Dim MyID As Integer
         Dim MyChildren As SmarTeam.Std.Interop.SmarTeam.SmApplic.ISmObjects
