@@ -136,7 +136,6 @@ Public Class RegenerateWBS
         ' as a son row in pms_expand.
         ret = RegenerateChildWBS(curObj, UpdateObjects)
         If ret = ERR_GEN Then
-            PMS.PMSModule.Remove_Temp_Record(SmSession)
             simpleQuery = Nothing
             msg = ""
             Exit Function
@@ -174,7 +173,6 @@ Public Class RegenerateWBS
         If simpleQuery.QueryResult.RecordCount < 1 Then
             simpleQuery.QueryResult.Clear()
             simpleQuery = Nothing
-            PMS.PMSModule.Remove_Temp_Record(SmSession)
             Exit Function
         End If
         Dim SonObj As ISmObject
