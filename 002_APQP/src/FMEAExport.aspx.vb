@@ -459,13 +459,9 @@ Public Class FMEAExport
                 End If
 
                 If IsDate(txtTemp) Then
-                    If Year(txtTemp) = 1 Then
-                        rowTemp.Item("TargetComDate") = EncodeText(tempOneItem.Data.Value("CN_RESPONSIBILITY"))
-                    Else
+                    If Year(txtTemp) <> 1 Then
                         rowTemp.Item("TargetComDate") += "<br>" + CStr(Year(txtTemp)) & "-" & Right("0" & Month(txtTemp), 2) & "-" & Right("0" & Day(txtTemp), 2)
                     End If
-                Else
-                    rowTemp.Item("TargetComDate") = EncodeText(tempOneItem.Data.Value("CN_RESPONSIBILITY"))
                 End If
 
 
