@@ -327,7 +327,7 @@ Public Class GanttBar2
         sb.Append("<Table cellSpacing='0' cellPadding='0' border='1' style='font-size:8pt;font-family:Arial;border-collapse:collapse;border:none;mso-border-alt:solid'><tr>")
         sb.Append("<td width='100%' nowrap rowspan='2' style='BORDER-TOP:medium none;BORDER-BOTTOM:medium none;'")
         If ProjectSchedule.Data.ValueAsString("CN_COMMENT_ISSUE") <> "" Then
-            sb.Append("onMouseOut = 'javascript:HideTip()' onMouseOver =""javascript:ShowTip('" & JsAttr(ProjectSchedule.Data.ValueAsString("CN_COMMENT_ISSUE")) & "')"" ")
+            sb.Append("onMouseOut = 'javascript:HideTip()' onMouseOver =""javascript:ShowTip('" & Server.HtmlEncode(HttpUtility.JavaScriptStringEncode(ProjectSchedule.Data.ValueAsString("CN_COMMENT_ISSUE"))) & "')"" ")
         End If
         sb.Append(">")
         If Sons.Count <> 0 Then
@@ -408,15 +408,6 @@ Public Class GanttBar2
             sb.Append("</span>")
         End If
     End Sub
-
-    Private Function JsAttr(ByVal s As String) As String
-        s = Replace(s, "\", "\\")
-        s = Replace(s, "'", "\'")
-        s = Replace(s, vbNewLine, "\r\n")
-        s = Replace(s, vbCr, "\r")
-        s = Replace(s, vbLf, "\n")
-        Return Server.HtmlEncode(s)
-    End Function
 
     Protected Sub ibBack_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ibBack.Click
         If ProjectSchedule Is Nothing Then Exit Sub

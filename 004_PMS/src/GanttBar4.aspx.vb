@@ -309,8 +309,8 @@ Public Class GanttBar4
             End If
             If i <> SmQuery1.QueryResult.RecordCount - 1 Then
                 If SmQuery1.QueryResult.ValueAsInteger("depth", i) < SmQuery1.QueryResult.ValueAsInteger("depth", i + 1) And SmQuery1.QueryResult.ValueAsInteger("depth", i) <> 0 Then
-                    sb.Append("<div class='trigger' onClick='showBranch(""B" + EscapeForScript(CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i))) + """);" + _
-                                "swapFolder(""folder" + EscapeForScript(CStr(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i))) + """)'>")
+                    sb.Append("<div class='trigger' onClick='showBranch(""B" + Server.HtmlEncode(HttpUtility.JavaScriptStringEncode(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i))) + """);" + _
+                                "swapFolder(""folder" + Server.HtmlEncode(HttpUtility.JavaScriptStringEncode(SmQuery1.QueryResult.ValueAsString("CN_WBS_CODE", i))) + """)'>")
                 End If
             End If
             sb.Append("<Table cellSpacing='0' cellPadding='0' border='1' style='font-size:8pt;" + _
@@ -422,19 +422,6 @@ Public Class GanttBar4
             End If
         Next
     End Sub
-
-    Private Function EscapeForScript(ByVal s As String) As String
-        If s Is Nothing Then Return ""
-        Dim r As New System.Text.StringBuilder(s.Length * 2)
-        For Each c As Char In s
-            If Char.IsLetterOrDigit(c) Then
-                r.Append(c)
-            Else
-                r.Append("\u" + AscW(c).ToString("x4"))
-            End If
-        Next
-        Return r.ToString()
-    End Function
 
     Protected Sub DrawLinePlan(ByRef sb As System.Text.StringBuilder, ByVal SmObject As ISmObject, ByVal StartDate As Date, ByVal Ratio As Double)
         Dim PlanEndDate As Date
