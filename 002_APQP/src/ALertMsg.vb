@@ -5,9 +5,8 @@ Public Class ALertMsg
         Dim Script As String = ""
         Dim page As System.Web.UI.Page
         Dim jScript As String = ""
-        ' Escape backslashes, single quotes and line breaks, since the message is placed inside a
-        ' single-quoted script string.
-        Script = message.Replace("\", "\\").Replace("'", "\'").Replace(vbCr, "\r").Replace(vbLf, "\n")
+        ' Encoded, since the message is placed inside a single-quoted script string.
+        Script = System.Web.HttpUtility.JavaScriptStringEncode(message)
         jScript = "<script type='text/javascript'>alert('" + Script + "');</script>"
         page = CType(System.Web.HttpContext.Current.CurrentHandler, System.Web.UI.Page)
         ' Only the first alert per page is registered.
