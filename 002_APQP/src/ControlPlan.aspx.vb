@@ -545,6 +545,7 @@ Public Class ControlPlan
         StringValue3 = Request.Form("txtProcessName")
         FacilityString = Request.Form("txtFacilities")
 
+        If Not IsInPlan(ClassId, ObjectId) Then Exit Sub
         ControlPlanItemObj = SmSession.ObjectStore.RetrieveObject(ClassId, ObjectId)
 
         If StrComp(ControlPlanItemObj.RetrieveDisplayValue("STATE", LText), "Released") = 0 Then
@@ -589,7 +590,7 @@ Public Class ControlPlan
 
         If array_size > 0 Then
             For i As Integer = 0 To array_size - 1
-
+                If Not IsInPlan(ClassIdArr(i), ObjectIdArr(i)) Then Continue For
                 Obj = SmSession.ObjectStore.RetrieveObject(ClassIdArr(i), ObjectIdArr(i))
                 Behavior = SmSession.ObjectStore.DefaultBehavior.Clone()
                 Behavior.InvokeScripts = False
@@ -604,6 +605,19 @@ Public Class ControlPlan
         AddItems()
 
     End Sub
+
+    ' True when the object is one of this control plan's items or one of their elements.
+    Private Function IsInPlan(ByVal ClassId As Short, ByVal ObjectId As Integer) As Boolean
+        Dim Items As ISmObjects = ControlPlanObj.RetrieveChildren(Nothing)
+        For i As Integer = 0 To Items.Count - 1
+            If Items(i).ClassId = ClassId And Items(i).ObjectId = ObjectId Then Return True
+            Dim Elements As ISmObjects = Items(i).RetrieveChildren(Nothing)
+            For j As Integer = 0 To Elements.Count - 1
+                If Elements(j).ClassId = ClassId And Elements(j).ObjectId = ObjectId Then Return True
+            Next
+        Next
+        Return False
+    End Function
 
     Public Function fnCheckExistElementNo(ByVal No As Integer) As Boolean
 
@@ -654,6 +668,7 @@ Public Class ControlPlan
         StringValue7 = Request.Form("txtReactionPlan")
         StringValue6 = Request.Form("txtRemarks")
 
+        If Not IsInPlan(CotrolPlanItemClass.ClassId, NumberValue) Then Exit Sub
         OS = SmSession.ObjectStore
         ElementClassId = CotrolPlanElementClass.ClassId
         If (fnCheckExistElementNo(ElementNoInt)) Then
@@ -712,6 +727,7 @@ Public Class ControlPlan
         StringValue7 = Request.Form("txtReactionPlan")
         StringValue6 = Request.Form("txtRemarks")
 
+        If Not IsInPlan(ClassId, ObjectId) Then Exit Sub
         ControlPlanElementObj = SmSession.ObjectStore.RetrieveObject(ClassId, ObjectId)
         If StrComp(ControlPlanElementObj.RetrieveDisplayValue("STATE", LText), "Released") = 0 Then
             'Header가 Release된 상태

@@ -301,7 +301,7 @@ Public Class FMEAReport
         DfCreatedDate = fmeaObj.Data.Value("CREATION_DATE")
 
         Dim DfDueDate As Date
-        DfDueDate = fmeaObj.Data.Value("CN_DUE_DATE")
+        If currDueDate <> "" Then DfDueDate = fmeaObj.Data.Value("CN_DUE_DATE") Else DfDueDate = DfCreatedDate
         If DfDueDate.Date < DfCreatedDate.Date Then
             ALertMsg.Show("Finish date is earlier than Start date while cretaing the header.\nPlease check and update before proceeding further.")
             flag = 1
@@ -738,6 +738,7 @@ Public Class FMEAReport
         FMValue = ""
 
         Dim fmeaObject As ISmObject
+        If Not IsElementOfFmea(ClassId, ObjectId) Then Exit Sub
         fmeaObject = SmSession.ObjectStore.RetrieveObject(ClassId, ObjectId)
 
         If StrComp(fmeaObject.RetrieveDisplayValue("STATE", 0), "Released") = 0 Then
@@ -839,7 +840,7 @@ Public Class FMEAReport
             End If
 
             'RPN update
-            If SevValue <> "" And OccurValue <> "" And DetecValue <> "" Then
+            If Val(SevValue) > 0 And Val(OccurValue) > 0 And Val(DetecValue) > 0 Then
                 fmeaObject.Data.ValueAsInteger("CN_RPN") = CInt(SevValue) * CInt(OccurValue) * CInt(DetecValue)
             End If
 
@@ -1122,8 +1123,15 @@ Public Class FMEAReport
             loopStartNum = selectedObjectId.Length
         End If
 
+        If StrComp(fmeaObj.RetrieveDisplayValue("STATE", 0), "Released") = 0 Then
+            result = String.Format(CommonModule1.APQPGetTranslatedMessage(MyNlsUtility, "PAGESATDFMEAREPORT.ALERTMSG7", "{0}`s state is released. Can not modify."), CStr(fmeaObj.Data.Value(FmeaIDFieldName)))
+            ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" + result + "');</script>")
+            Exit Sub
+        End If
+
         If loopStartNum > 0 Then
             For nbselect = 0 To loopStartNum - 1
+                If Not IsElementOfFmea(CShort(InvestChecked(nbselect)), CInt(selectedObjectId(nbselect))) Then Continue For
                 itemObj = SmSession.ObjectStore.RetrieveObject(CShort(InvestChecked(nbselect)), CInt(selectedObjectId(nbselect)))
                 sampleBehavior = SmSession.ObjectStore.DefaultBehavior.Clone
                 sampleBehavior.InvokeScripts = False
@@ -1140,6 +1148,15 @@ Public Class FMEAReport
 
         AddHeadElements()
     End Sub
+
+    ' True when the object is one of this FMEA's elements.
+    Private Function IsElementOfFmea(ByVal ClassId As Short, ByVal ObjectId As Integer) As Boolean
+        Dim Elements As ISmObjects = fmeaObj.RetrieveChildren(Nothing)
+        For i As Integer = 0 To Elements.Count - 1
+            If Elements(i).ClassId = ClassId And Elements(i).ObjectId = ObjectId Then Return True
+        Next
+        Return False
+    End Function
 
     Private Sub btnSaveHead_Click(ByVal sender As System.Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles btnSaveHead.Click
         Dim errmsg As String

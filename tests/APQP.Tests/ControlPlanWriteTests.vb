@@ -103,6 +103,20 @@ Public Class ControlPlanWriteTests
     End Sub
 
     <Fact>
+    Public Sub AnotherPlansItemsAndElementsAreNeitherChangedNorDeleted()
+        Dim Header As ISmObject = NewPlanObject(201, Nothing, "TDM_DESCRIPTION", "Own plan")
+        Dim Other As ISmObject = NewPlanObject(201, Nothing, "TDM_DESCRIPTION", "Other plan")
+        Dim It As ISmObject = Item(Other, 0)
+        Dim El As ISmObject = Element(It, 0)
+        [Call](Loaded(Header, ItemForm(It)), "lbnUpdate_Click", Nothing, EventArgs.Empty)
+        [Call](Loaded(Header, ElementForm("ObjectId", El.ObjectId)), "lbnUpdateElement_Click", Nothing, EventArgs.Empty)
+        [Call](Loaded(Header, ElementForm("ParentId", It.ObjectId)), "lbnInsertElement_Click", Nothing, EventArgs.Empty)
+        [Call](Loaded(Header, New NameValueCollection From {{"ClassId", "203,202"}, {"ObjectId", El.ObjectId & "," & It.ObjectId}}), "lbnDelete_Click", Nothing, EventArgs.Empty)
+        Assert.Equal({"Blanking", "2.00 mm"}, {Stored(It, "CN_NAME"), Stored(El, "CN_SPECIFICATION")})
+        Assert.Equal(1, It.RetrieveChildren(Nothing).Count)
+    End Sub
+
+    <Fact>
     Public Sub TheHeaderIsSavedAndShown()
         Dim Header As ISmObject = NewPlanObject(201, Nothing, "TDM_DESCRIPTION", "Save test", "CN_CUSTOMER_QUALITY_APPROVAL", New Date(2024, 3, 20))
         [Call](Loaded(Header, HeadForm(" Quality, Paint ")), "btnSaveHead_Click", Nothing, Nothing)

@@ -152,6 +152,63 @@ Public Class FmeaTests
         Assert.True(TypeOf Fmea(211, Released).Data.Value("CN_RESPONSIBLETEAM") Is DBNull)
     End Sub
 
+    ' An element under the Design FMEA Oid, with no ratings set (the "none" marker).
+    Private Shared Function NewElement(ByVal Oid As Integer) As Object
+        Dim El As Object = SessionUtility.SmSession.ObjectStore.NewObject(213)
+        El.AddAllAttributes()
+        Dim Values() As Object = {"CN_FUNCTION", "Hold the lamp", "CN_FAILURE_MODE", 361, "CN_FAILURE_EFFECT", 372, "CN_FAILURE_CAUSE", 381, "CN_PROC_NEEDS", "SC", "CN_PART", 401,
+                                  "CN_CURRENT_CONTROL", "Design review", "CN_CURRENT_CONTROL2", "Durability test", "CN_RECOMMAND_ACTION", "None", "CN_TAKEN_ACTION", "Not yet",
+                                  "CN_SEV", -2147483647, "CN_OCC", -2147483647, "CN_DET", -2147483647, "CN_RPN", -2147483647}
+        For i As Integer = 0 To Values.Length - 1 Step 2
+            El.Data.Value(Values(i)) = Values(i + 1)
+        Next
+        El.InsertEx()
+        Fmea(211, Oid).LinkToChildEx(215, El)
+        Return El
+    End Function
+
+    ' An element update or delete, as a postback of the FMEA Oid's page runs it.
+    Private Shared Sub Post(ByVal Oid As Integer, ByVal Handler As String, ByVal Form As NameValueCollection)
+        Dim Page As FMEAReport = Report("cid=211&oid=" & Oid, Form)
+        SetField(Page, "Behavior", SessionUtility.SmSession.ObjectStore.DefaultBehavior.Clone)
+        [Call](Page, Handler, Nothing, EventArgs.Empty)
+    End Sub
+
+    <Fact>
+    Public Sub AnElementWithNoRatingsIsUpdatedAndDeletedOnItsOwnFmeasPage()
+        Dim Oid As Integer = NewDesignFmea()
+        Dim El As Object = NewElement(Oid)
+        Post(Oid, "lbnUpdate_Click", ElementForm("ClassId", "213", "ObjectId", CStr(El.ObjectId), "txtRecomAction", "Add a rib"))
+        Assert.Equal({"Add a rib", -2147483647}, {Fmea(213, El.ObjectId).Data.Value("CN_RECOMMAND_ACTION"), Fmea(213, El.ObjectId).Data.Value("CN_RPN")})
+        Post(Oid, "lbnDelete_Click", ElementForm("ClassId", "213", "ObjectId", CStr(El.ObjectId)))
+        Assert.Equal(0, Fmea(213, El.ObjectId).Data.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AnotherFmeasElementOrAReleasedFmeasElementIsNeitherUpdatedNorDeleted()
+        Dim Released As Integer = NewDesignFmea(3)
+        Dim El As Object = NewElement(Released)
+        Post(NewDesignFmea(), "lbnUpdate_Click", ElementForm("ClassId", "213", "ObjectId", "702", "txtRecomAction", "Add a rib"))
+        Assert.Equal("Raise sheet thickness to 2.0 mm", Fmea(213, 702).Data.Value("CN_RECOMMAND_ACTION"))
+        Post(NewDesignFmea(), "lbnDelete_Click", ElementForm("ClassId", "213", "ObjectId", "702"))
+        Post(Released, "lbnDelete_Click", ElementForm("ClassId", "213", "ObjectId", CStr(El.ObjectId)))
+        Assert.NotEqual(0, Fmea(213, El.ObjectId).Data.Count)
+        Assert.NotEqual(0, Fmea(213, 702).Data.Count)
+    End Sub
+
+    <Fact>
+    Public Sub AHeaderWithNoDueDateIsShown()
+        Dim Oid As Integer = NewDesignFmea()
+        Dim Header As Object = Fmea(211, Oid)
+        Header.Data.Value("CN_VEHICLE") = 331
+        Header.Data.Value("CN_PART") = 401
+        Header.UpdateEx()
+        Dim Page As FMEAReport = Report("cid=211&oid=" & Oid)
+        [Call](Page, "AddHeader")
+        Assert.Equal("FMEA-T", Ctl(Page, "lblFMEANo").Text)
+        Assert.Equal("", Ctl(Page, "txtDateToFinish").Value)
+    End Sub
+
     ' FMEAExport after its Page_Load: the fields it sets behind the check, from the same keys and query.
     Private Shared Function Export(ByVal Query As String, Optional ByVal Form As NameValueCollection = Nothing) As FMEAExport
         Dim Page As FMEAExport = NewPage(Of FMEAExport)(Query, Form)
