@@ -346,13 +346,13 @@ Public Class TaskAttrib
                 tblRow.Attributes.Add("ondblclick", "fnLinkURL('" & "scn_" + System.Guid.NewGuid().ToString & "'," & query.QueryResult.ValueAsString("OBJECT_ID", i) & "," & query.QueryResult.ValueAsString("CLASS_ID", i) & ")")
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl("<img src='images/user.gif' width='14' height='14' border='0' align='absmiddle'> " & query.QueryResult.ValueAsString("LOGIN", i)))
+                tblcell.Controls.Add(New LiteralControl("<img src='images/user.gif' width='14' height='14' border='0' align='absmiddle'> " & Server.HtmlEncode(query.QueryResult.ValueAsString("LOGIN", i))))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("LAST_NAME", i) & "," & query.QueryResult.ValueAsString("FIRST_NAME", i)))
+                tblcell.Controls.Add(New LiteralControl(Server.HtmlEncode(query.QueryResult.ValueAsString("LAST_NAME", i) & "," & query.QueryResult.ValueAsString("FIRST_NAME", i))))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
@@ -364,19 +364,19 @@ Public Class TaskAttrib
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("USER_DIVISION", i)))
+                tblcell.Controls.Add(New LiteralControl(Server.HtmlEncode(query.QueryResult.ValueAsString("USER_DIVISION", i))))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("USER_PHONE", i)))
+                tblcell.Controls.Add(New LiteralControl(Server.HtmlEncode(query.QueryResult.ValueAsString("USER_PHONE", i))))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString("USER_EMAIL", i)))
+                tblcell.Controls.Add(New LiteralControl(Server.HtmlEncode(query.QueryResult.ValueAsString("USER_EMAIL", i))))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
@@ -519,7 +519,7 @@ Public Class TaskAttrib
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i)))
+                tblcell.Controls.Add(New LiteralControl(Server.HtmlEncode(query.QueryResult.ValueAsString(GetRealName(SmSession, "PMS_NAME"), i))))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
@@ -651,7 +651,7 @@ Public Class TaskAttrib
                 tblRow.Attributes.Add("ondblclick", "fnLinkURL('" & "scn_" + System.Guid.NewGuid().ToString & "'," & query.QueryResult.ValueAsString("OBJECT_ID", i) & "," & query.QueryResult.ValueAsString("CLASS_ID", i) & ")")
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl("<img src='images/user.gif' width='14' height='14' border='0' align='absmiddle'> " & query.QueryResult.ValueAsString(ID, i)))
+                tblcell.Controls.Add(New LiteralControl("<img src='images/user.gif' width='14' height='14' border='0' align='absmiddle'> " & Server.HtmlEncode(query.QueryResult.ValueAsString(ID, i))))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
@@ -675,7 +675,7 @@ Public Class TaskAttrib
                 tblRow.Cells.Add(tblcell)
 
                 tblcell = New TableCell
-                tblcell.Controls.Add(New LiteralControl(query.QueryResult.ValueAsString(Name, i)))
+                tblcell.Controls.Add(New LiteralControl(Server.HtmlEncode(query.QueryResult.ValueAsString(Name, i))))
                 tblcell.CssClass = "off"
                 tblcell.Wrap = False
                 tblRow.Cells.Add(tblcell)
@@ -743,7 +743,7 @@ Public Class TaskAttrib
         tblRow.Cells.Add(tblcell)
 
         tblcell = New TableCell
-        tblcell.Controls.Add(New LiteralControl(SelectedTask.Data.Value(GetRealName(SmSession, "PMS_NAME"))))
+        tblcell.Controls.Add(New LiteralControl(Server.HtmlEncode(SelectedTask.Data.Value(GetRealName(SmSession, "PMS_NAME")))))
         tblcell.CssClass = "off"
         tblRow.Cells.Add(tblcell)
 

@@ -910,6 +910,8 @@ Public Class UserPortalInfo
                 sql = "UPDATE " & dbsql & " SET CN_PROGRESS = " & ProjectRatio & ", CN_RESULT_START = " & PlanStartDate & ", CN_RESULT_END = " & PlanEndDate
                 sql = sql & " WHERE OBJECT_ID = " & ObjectId & " AND CLASS_ID = " & ClassId
             End If
+            ' A task is saved only by an engineer assigned to it, or by an administrator.
+            If Not IsLoginUserAdmin(SmSession) Then sql = sql & " AND OBJECT_ID IN (SELECT cn_task_id FROM pms_taskuser WHERE cn_reluser_id = " & SmSession.UserMetaInfo.UserId & ")"
 
             SmSession.DatabaseConnection.ExecSQL3(sql)
             SmSession.DatabaseConnection.TransactionCommit()

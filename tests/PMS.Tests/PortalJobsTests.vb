@@ -64,6 +64,49 @@ Public Class PortalJobsTests
         Assert.Equal({"DOC-000003 | 100.00 | A | Released | Bumper detail drawing"}, Cells(Ctl(Page, "tblDeliver")))
     End Sub
 
+    ' TaskAttrib shows markup stored in a task's or a predecessor's name, in the engineer's profile
+    ' and in a deliverable's name as text.
+    <Fact>
+    Public Sub TaskAttribShowsStoredMarkupAsText()
+        Using Kept("tn_pms", "users", "tn_document")
+            Sql("update tn_pms set cn_pms_name = '<b>' || cn_pms_name || '</b>' where object_id = 106 or cn_pms_id = 'PMS-000004'")
+            Sql("update users set user_division = '<i>Production</i>' where object_id = 14")
+            Sql("update tn_document set cn_doc_name = '<u>drawing</u>' where object_id = 63")
+            Dim Page As PMS.TaskAttrib = Loaded(Of PMS.TaskAttrib)("oid=106&cid=412")
+            SetField(Page, "SelectedTask", Task(106))
+
+            [Call](Page, "ShowInfo")
+            [Call](Page, "ShowOperator")
+            [Call](Page, "ShowPrecedence")
+            [Call](Page, "ShowDeliverables", "Document", "PMS Documents", "CN_DOC_ID", "CN_DOC_NAME", Ctl(Page, "tblDeliver"))
+
+            Assert.Contains("TASK NAME | &lt;b&gt;Detail design&lt;/b&gt;", Cells(Ctl(Page, "tblMsg")))
+            Assert.Contains("| &lt;i&gt;Production&lt;/i&gt; |", Cells(Ctl(Page, "tblOperator")).Single())
+            Assert.Contains(Cells(Ctl(Page, "tblPrecedence")), Function(L) L.StartsWith("PMS-000004 | &lt;b&gt;Requirements&lt;/b&gt; |"))
+            Assert.EndsWith("| &lt;u&gt;drawing&lt;/u&gt;", Cells(Ctl(Page, "tblDeliver")).Single())
+        End Using
+    End Sub
+
+    ' UserPortalInfo's save by pms_eng1 (13), no administrator: Concept design (105), assigned to
+    ' them, takes the progress; Detail design (106), pms_eng2's alone, keeps its own.
+    <Fact>
+    Public Sub UserPortalInfoSavesOnlyTheSignedInEngineersOwnTasks()
+        FreshDatabase()
+        Using Kept("tn_pms", "tn_task", "tn_schedule")
+            Dim Before As Object = Sql("select cn_progress from tn_pms where object_id = 106")
+            For Each Id As String In {"105", "106"}
+                Dim Form As New Specialized.NameValueCollection From {{"ObjectId", Id}, {"ClassId", "412"}, {"newRatio", "80"}, {"newAsDate", "2024-03-11"}, {"newAeDate", ""}}
+                Dim Page As PMS.UserPortalInfo = NewPage(Of PMS.UserPortalInfo)("key=ALLTASKS&vo=a", Form)
+                Dim Engineer As SmSession = New SmEngine().CreateSession("pms_eng1")
+                Engineer.UserLogin("pms_eng1")
+                Page.Session("PdmSession") = Engineer
+                [Call](Page, "Page_Load", Nothing, EventArgs.Empty)
+                [Call](Page, "lbnSubmit_Click", Nothing, EventArgs.Empty)
+            Next
+            Assert.Equal({80D, CDec(Before)}, {CDec(Sql("select cn_progress from tn_pms where object_id = 105")), CDec(Sql("select cn_progress from tn_pms where object_id = 106"))})
+        End Using
+    End Sub
+
     ' TaskLinkOutput's Find: the documents whose name holds the text, with their ID, revision and
     ' state.
     <Fact>
