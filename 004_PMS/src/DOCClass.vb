@@ -165,10 +165,9 @@ Public Class DOCClass
                     End If
                 End If
                 ConveyorChild.InsertEx(ObjectBehavior)
-                ' The key is the source object id, and a Visual Basic Collection refuses a
-                ' duplicate key. A source document reached twice in the tree therefore throws
-                ' here, after its copy has already been inserted.
-                ObjectCollection.Add(New STObject(ConveyorChild.ClassId, ConveyorChild.ObjectId, DocObject.ObjectId), CStr(DocObject.ObjectId))
+                ' The key is the source object id: a source document reached twice keeps its
+                ' first copy's entry.
+                If Not ObjectCollection.Contains(CStr(DocObject.ObjectId)) Then ObjectCollection.Add(New STObject(ConveyorChild.ClassId, ConveyorChild.ObjectId, DocObject.ObjectId), CStr(DocObject.ObjectId))
                 ' Top-level copies hang from the target project through the same relation class
                 ' used to find the source documents. Lower levels are linked to their copied
                 ' parent instead.
@@ -242,7 +241,7 @@ Public Class DOCClass
                             End If
                         End If
                         ConveyorChild2.InsertEx(ObjectBehavior)
-                        ObjectCollection.Add(New STObject(ConveyorChild2.ClassId, ConveyorChild2.ObjectId, DocObject2.ObjectId), CStr(DocObject2.ObjectId))
+                        If Not ObjectCollection.Contains(CStr(DocObject2.ObjectId)) Then ObjectCollection.Add(New STObject(ConveyorChild2.ClassId, ConveyorChild2.ObjectId, DocObject2.ObjectId), CStr(DocObject2.ObjectId))
                         ConveyorChild2.LinkToParentEx(0, ConveyorChild, SmRecord2, ObjectBehavior)
                         Dim Retval2 As Long
                         ' Deeper levels are copied before this child is checked in. In
@@ -347,7 +346,7 @@ Public Class DOCClass
                     End If
                 End If
                 ConveyorChild.InsertEx(ObjectBehavior)
-                ObjectCollection.Add(New STObject(ConveyorChild.ClassId, ConveyorChild.ObjectId, DocObject.ObjectId), CStr(DocObject.ObjectId))
+                If Not ObjectCollection.Contains(CStr(DocObject.ObjectId)) Then ObjectCollection.Add(New STObject(ConveyorChild.ClassId, ConveyorChild.ObjectId, DocObject.ObjectId), CStr(DocObject.ObjectId))
                 ConveyorChild.LinkToParentEx(0, DocumentObject, SmRecord2, ObjectBehavior)
                 Dim NewObject1 As ISmObject = Nothing
                 NewObject1 = ConveyorChild.Clone

@@ -419,13 +419,12 @@ Partial Public Class Images
                                 ' New Date(year, 13, 1) would throw, so a December start rolls
                                 ' over to January 1 of the next year instead.
                                 If pStartDate.Month < 12 Then
-                                    ' First month of a multi-month plan: counts from pStartDate up
-                                    ' to and including the first of the next month. For example,
-                                    ' the 21st of a 30-day month at rate 100 gives
-                                    ' (10+1)*100/(100*30) ≈ 0.367.
-                                    tmp = (1 + DateDiff(DateInterval.Day, pStartDate, New Date(pStartDate.Year, pStartDate.Month + 1, 1))) * MM1.Value("CN_PRATE", k) / (100 * Date.DaysInMonth(DateAdd(DateInterval.Month, j, pStartDate).Year, DateAdd(DateInterval.Month, j, pStartDate).Month))
+                                    ' First month of a multi-month plan: counts from pStartDate to
+                                    ' the end of its month. For example, the 21st of a 30-day
+                                    ' month at rate 100 gives 10*100/(100*30) ≈ 0.333.
+                                    tmp = DateDiff(DateInterval.Day, pStartDate, New Date(pStartDate.Year, pStartDate.Month + 1, 1)) * MM1.Value("CN_PRATE", k) / (100 * Date.DaysInMonth(DateAdd(DateInterval.Month, j, pStartDate).Year, DateAdd(DateInterval.Month, j, pStartDate).Month))
                                 Else
-                                    tmp = (1 + DateDiff(DateInterval.Day, pStartDate, New Date(pStartDate.Year + 1, 1, 1))) * MM1.Value("CN_PRATE", k) / (100 * Date.DaysInMonth(DateAdd(DateInterval.Month, j, pStartDate).Year, DateAdd(DateInterval.Month, j, pStartDate).Month))
+                                    tmp = DateDiff(DateInterval.Day, pStartDate, New Date(pStartDate.Year + 1, 1, 1)) * MM1.Value("CN_PRATE", k) / (100 * Date.DaysInMonth(DateAdd(DateInterval.Month, j, pStartDate).Year, DateAdd(DateInterval.Month, j, pStartDate).Month))
                                 End If
                                 PlanMMbyPerson.SetValue(PlanMMbyPerson.GetValue(iUserId) + tmp, iUserId)
                                 PlanMMbyMonth.SetValue(PlanMMbyMonth.GetValue(MonthDiffPlan2 + j) + tmp, MonthDiffPlan2 + j)
@@ -462,9 +461,9 @@ Partial Public Class Images
                                 PlanMMbyPersonUntilToday.SetValue(PlanMMbyPersonUntilToday.GetValue(iUserId) + tmp, iUserId)
                             Else
                                 If pStartDate.Month < 12 Then
-                                    tmp = (1 + DateDiff(DateInterval.Day, sStartD, New Date(sStartD.Year, sStartD.Month + 1, 1))) * MM1.Value("CN_PRATE", k) / (100 * Date.DaysInMonth(DateAdd(DateInterval.Month, j, sStartD).Year, DateAdd(DateInterval.Month, j, sStartD).Month))
+                                    tmp = DateDiff(DateInterval.Day, sStartD, New Date(sStartD.Year, sStartD.Month + 1, 1)) * MM1.Value("CN_PRATE", k) / (100 * Date.DaysInMonth(DateAdd(DateInterval.Month, j, sStartD).Year, DateAdd(DateInterval.Month, j, sStartD).Month))
                                 Else
-                                    tmp = (1 + DateDiff(DateInterval.Day, sStartD, New Date(sStartD.Year + 1, 1, 1))) * MM1.Value("CN_PRATE", k) / (100 * Date.DaysInMonth(DateAdd(DateInterval.Month, j, sStartD).Year, DateAdd(DateInterval.Month, j, sStartD).Month))
+                                    tmp = DateDiff(DateInterval.Day, sStartD, New Date(sStartD.Year + 1, 1, 1)) * MM1.Value("CN_PRATE", k) / (100 * Date.DaysInMonth(DateAdd(DateInterval.Month, j, sStartD).Year, DateAdd(DateInterval.Month, j, sStartD).Month))
                                 End If
                                 PlanMMbyPersonUntilToday.SetValue(PlanMMbyPersonUntilToday.GetValue(iUserId) + tmp, iUserId)
                             End If
@@ -493,9 +492,9 @@ Partial Public Class Images
                                 ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan1 + i) + tmp, MonthDiffPlan1 + i)
                             Else
                                 If rStartDate.Month < 12 Then
-                                    tmp = (1 + DateDiff(DateInterval.Day, rStartDate, New Date(rStartDate.Year, rStartDate.Month + 1, 1))) * MM1.Value("CN_PRATE", k) * TaskNode.Data.ValueAsString("CN_PROGRESS") / (10000 * Date.DaysInMonth(DateAdd(DateInterval.Month, i, rStartDate).Year, DateAdd(DateInterval.Month, i, rStartDate).Month))
+                                    tmp = DateDiff(DateInterval.Day, rStartDate, New Date(rStartDate.Year, rStartDate.Month + 1, 1)) * MM1.Value("CN_PRATE", k) * TaskNode.Data.ValueAsString("CN_PROGRESS") / (10000 * Date.DaysInMonth(DateAdd(DateInterval.Month, i, rStartDate).Year, DateAdd(DateInterval.Month, i, rStartDate).Month))
                                 Else
-                                    tmp = (1 + DateDiff(DateInterval.Day, rStartDate, New Date(rStartDate.Year + 1, 1, 1))) * MM1.Value("CN_PRATE", k) * TaskNode.Data.ValueAsString("CN_PROGRESS") / (10000 * Date.DaysInMonth(DateAdd(DateInterval.Month, i, rStartDate).Year, DateAdd(DateInterval.Month, i, rStartDate).Month))
+                                    tmp = DateDiff(DateInterval.Day, rStartDate, New Date(rStartDate.Year + 1, 1, 1)) * MM1.Value("CN_PRATE", k) * TaskNode.Data.ValueAsString("CN_PROGRESS") / (10000 * Date.DaysInMonth(DateAdd(DateInterval.Month, i, rStartDate).Year, DateAdd(DateInterval.Month, i, rStartDate).Month))
                                 End If
                                 ResultMMbyPerson.SetValue(ResultMMbyPerson.GetValue(iUserId) + tmp, iUserId)
                                 ResultMMbyMonth.SetValue(ResultMMbyMonth.GetValue(MonthDiffPlan1 + i) + tmp, MonthDiffPlan1 + i)

@@ -354,7 +354,7 @@ Public Class OutputReport
                         ' DivisionCollection is keyed by display name and holds the id. The
                         ' dropdown text therefore maps to the id that is compared with the task's
                         ' division column.
-                        If ddlDivision.SelectedValue = "All" Or SmQuery.QueryResult.Value(GetRealName(SmSession, "DivisionName"), i) = DivisionCollection(ddlDivision.SelectedValue) Then
+                        If ddlDivision.SelectedValue = "All" OrElse SmQuery.QueryResult.ValueAsString(GetRealName(SmSession, "DivisionName"), i) = DivisionCollection(ddlDivision.SelectedValue) Then
                             bln = True
                         Else
                             bln = False
@@ -402,7 +402,7 @@ Public Class OutputReport
                 ' ShowDocumentsPMS advances the same counter by reference.
                 dr.Item("No") = Format(icount, "000")
                 ' A null or empty name gives an empty cell with no indent.
-                If IsDBNull(SmQuery.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), i)) = True Or SmQuery.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), i) = "" Then
+                If IsDBNull(SmQuery.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), i)) = True OrElse SmQuery.QueryResult.Value(GetRealName(SmSession, "PMS_NAME"), i) = "" Then
                     dr.Item("Task Name") = ""
                 Else
                     ' Four non-breaking spaces per level. A row at depth 2 is indented by eight.

@@ -694,6 +694,8 @@ linksch:
 
         sqlquery.SelectStatement = sql
         sqlquery.Run()
+        ' With no rows there is nothing to roll up, and 1 is returned, as in Propagation2.
+        If sqlquery.QueryResult.RecordCount < 1 Then Return 1
 
         Dim i As Integer
         Dim ObjectId As Long

@@ -89,11 +89,11 @@ Public Class ProjectStat
             ' The lists are filled only on first load. On postback their items come back from view
             ' state, and adding them again would duplicate entries.
             If Not IsPostBack Then
-                ' Each item's value equals its translated text. Find compares these values with
-                ' "All", "In Progress" and "Finished".
-                Me.Finish.Items.Add(New ListItem(MyPMSModule.SmartProjectGetTranslatedMessage(objNLS, "PAGEPROJECTBASICINFO.LBLALL", "All")))
-                Me.Finish.Items.Add(New ListItem(MyPMSModule.SmartProjectGetTranslatedMessage(objNLS, "PAGEPROJECTBASICINFO.LBLINPROGRESS", "In Progress")))
-                Me.Finish.Items.Add(New ListItem(MyPMSModule.SmartProjectGetTranslatedMessage(objNLS, "PAGEPROJECTBASICINFO.LBLFINISHED", "Finished")))
+                ' Each item shows its translated text; its value, which Find compares, is
+                ' "All", "In Progress" or "Finished".
+                Me.Finish.Items.Add(New ListItem(MyPMSModule.SmartProjectGetTranslatedMessage(objNLS, "PAGEPROJECTBASICINFO.LBLALL", "All"), "All"))
+                Me.Finish.Items.Add(New ListItem(MyPMSModule.SmartProjectGetTranslatedMessage(objNLS, "PAGEPROJECTBASICINFO.LBLINPROGRESS", "In Progress"), "In Progress"))
+                Me.Finish.Items.Add(New ListItem(MyPMSModule.SmartProjectGetTranslatedMessage(objNLS, "PAGEPROJECTBASICINFO.LBLFINISHED", "Finished"), "Finished"))
 
                 Dim SmClass As ISmClass
                 SmClass = SmSession.MetaInfo.SmClassByName("Projects")
@@ -109,7 +109,7 @@ Public Class ProjectStat
 
                     ' "All" comes first. Find adds the OEM condition only when a different value
                     ' is selected.
-                    ddlType.Items.Add(New ListItem(MyPMSModule.SmartProjectGetTranslatedMessage(objNLS, "PAGEPROJECTBASICINFO.LBLALL", "All")))
+                    ddlType.Items.Add(New ListItem(MyPMSModule.SmartProjectGetTranslatedMessage(objNLS, "PAGEPROJECTBASICINFO.LBLALL", "All"), "All"))
                     For ImeiIndex1 = 0 To sqlQuery.QueryResult.RecordCount - 1
                         Me.ddlType.Items.Add(New ListItem(CStr(sqlQuery.QueryResult.Value("DESCRIPTION", ImeiIndex1))))
                     Next
@@ -210,7 +210,7 @@ Public Class ProjectStat
         ' OBJECT_ID and CLASS_ID.
         strSQL = "SELECT p.OBJECT_ID, p.CLASS_ID, B.OBJECT_ID AS SOBJECT_ID, B.CLASS_ID AS SCLASS_ID, "
 
-        If ProjectClass.AttributeExists("CN_STATUS") Then
+        If ProjectClass.AttributeExists("CN_OEM_NAME") Then
             strSQL = strSQL & "p.CN_OEM_NAME,"
         End If
         strSQL = strSQL & " p." & PMSModule.GetRealName(SmSession, "PRJ_NAME") & ",B.CN_PLAN_END, B.CN_RESULT_END ," & "B." & PMSModule.GetRealName(SmSession, "PMS_NAME") & ", B.CN_PROGRESS, B.CN_WBS_CODE"
@@ -218,7 +218,7 @@ Public Class ProjectStat
         If Division > 0 Then
             strSQL += ", TN_SCHEDULE S "
         End If
-        If ddlType.SelectedValue <> "All" Then
+        If ProjectClass.AttributeExists("CN_OEM_NAME") AndAlso ddlType.SelectedValue <> "All" Then
             strSQL += " , TN_OEM_NAME OEM_NAME"
         End If
         If ModeFlag = "U" Then
@@ -263,7 +263,7 @@ Public Class ProjectStat
                 strSQL += " AND OEM_NAME.OBJECT_ID=p.CN_OEM_NAME AND OEM_NAME.DESCRIPTION = '" & ddlType.SelectedValue.Replace("'", "''") & "'"
             End If
         End If
-        If ProjectClass.AttributeExists("CN_OEM_NAME") Then
+        If ProjectClass.AttributeExists("CN_STATUS") Then
             If LookupStatus.ItemByUniqueName(ddlStatus.SelectedValue) IsNot Nothing Then
                 strSQL += " AND p." & "CN_STATUS = " & LookupStatus.ItemByUniqueName(ddlStatus.SelectedValue).Id
             End If
@@ -311,8 +311,7 @@ Public Class ProjectStat
             ' the query. RecCount therefore includes them.
             If InStr(1, CStr(sqlQuerySearchProject.QueryResult.Value(PMSModule.GetRealName(SmSession, "PRJ_NAME"), Index)), "TEMPLATE", CompareMethod.Text) = 0 Then
                 ' Finished filter: "In Progress" keeps rows below 100, "Finished" keeps rows equal
-                ' to 100. The values compared are the literal English item texts added on first
-                ' load.
+                ' to 100. The values compared are the item values added on first load.
                 If Finish.SelectedValue = "All" Or (Finish.SelectedValue = "In Progress" And sqlQuerySearchProject.QueryResult.Value("CN_PROGRESS", Index) < 100) Or (Finish.SelectedValue = "Finished" And sqlQuerySearchProject.QueryResult.Value("CN_PROGRESS", Index) = 100) Then
                     Dim SmObj As ISmObject
                     Dim cn_result_end, cn_plan_end As Double

@@ -277,9 +277,9 @@ Public Class SetWeight
 
             NewWeightItems = 0
             For i As Integer = 0 To NumOfChild - 1
-                ' Only rows whose posted weight differs from PreWeight are written. PreWeight is
-                ' the weight as loaded, so an unchanged form makes no update.
-                If sWeight(i) <> Double.Parse(CStr(schedules.Rows(i).Item("PreWeight")), NumberFormat) Then
+                ' Only rows whose posted weight differs from PreWeight, or that had no weight, are
+                ' written. PreWeight is the weight as loaded, so an unchanged form makes no update.
+                If IsDBNull(schedules.Rows(i).Item("PreWeight")) OrElse sWeight(i) <> Double.Parse(CStr(schedules.Rows(i).Item("PreWeight")), NumberFormat) Then
                     NewWeightItems = NewWeightItems + 1
                     ' Formatting with the same "." separator keeps the SQL literal in a form the
                     ' database reads as a decimal number.

@@ -87,6 +87,7 @@ Public Class PrecRelation
             SmSession.DatabaseConnection.OpenQuery("EXEC GET_EXPAND_PRC " & RelTaskID & ", " & orgTaskID, Nothing, SelectModeEnum.SmSlctOnlyAtts, ds)
             SmSession.DatabaseConnection.GoFirstQueryRecord(ds)
             SmSession.DatabaseConnection.AppendRecordFromDBCursor(ds, QueryResult)
+            SmSession.DatabaseConnection.CloseQuery(ds)
             If QueryResult.Value("CNT", 0) > 0 Then
                 ChkLooping = False
             Else

@@ -58,6 +58,8 @@ function fnOk() {
   <tr>
     <td><asp:Label id="lblDocNo" runat="server"></asp:Label></td>
     <td><asp:TextBox id="txtDocNo" runat="server"></asp:TextBox></td>
+    <td><asp:Label id="lblRevision" runat="server"></asp:Label></td>
+    <td><asp:TextBox id="txtRevision" runat="server" Columns="6"></asp:TextBox></td>
     <td><asp:Label id="lblDescription" runat="server"></asp:Label></td>
     <td><asp:TextBox id="txtDescription" runat="server"></asp:TextBox></td>
   </tr>

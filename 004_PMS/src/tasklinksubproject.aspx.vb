@@ -72,6 +72,7 @@ Public Class TaskLinkSubProject
             lblDocNo.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGETASKLINKOUTPUT.LBLDOCNO", "Doc No.")
             lblCost.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGETASKLINKOUTPUT.LBLCOST", "Cost")
             lblProgress.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGETASKLINKOUTPUT.LBLPROGRESS", "Progress")
+            lblRevision.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGETASKLINKOUTPUT.LBLREVISION", "Revision")
             lblDescription.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGETASKLINKOUTPUT.LBLDESCRIPTION", "Description")
             lblSearchResult.Text = MyPMSModule.SmartProjectGetTranslatedMessage(MyNlsUtility, "PAGETASKLINKOUTPUT.LBLSEARCHRESULT", "Search Result")
 
@@ -139,6 +140,7 @@ Public Class TaskLinkSubProject
             End If
 
             If txtDocNo.Text.Trim <> "" Then strSql += " AND d." + GetRealName(SmSession, "PMS_ID") + " LIKE '%" & txtDocNo.Text.Trim.Replace("'", "''") & "%'"
+            If txtRevision.Text.Trim <> "" Then strSql += " AND d.REVISION LIKE '%" & txtRevision.Text.Trim.Replace("'", "''") & "%'"
             If txtCost.Text.Trim <> "" Then strSql += " AND d.CN_COST LIKE '%" & txtCost.Text.Trim.Replace("'", "''") & "%'"
             If txtProgress.Text.Trim <> "" Then strSql += " AND d.CN_PROGRESS LIKE '%" & txtProgress.Text.Trim.Replace("'", "''") & "%'"
             If txtDescription.Text.Trim <> "" Then strSql += " AND d." + GetRealName(SmSession, "PMS_NAME") + " LIKE '%" & txtDescription.Text.Trim.Replace("'", "''") & "%'"

@@ -226,20 +226,20 @@ Public Class UserSearchForResource
             'for role
             Select Case cboRole.SelectedValue
                 Case "All"
-                    sSql = sSql & " where object_id in (select distinct(a.object_id) as object_id"
+                    sSql = sSql & " where (object_id in (select distinct(a.object_id) as object_id"
                     sSql = sSql & " from users a, user_group b, (select c.object_id from auth_groups c, "
                     sSql = sSql & " TN_USER_PMS_ROLE d where d.description = c.group_name) f"
                     sSql = sSql & " Where a.object_id = b.usr_object_id"
                     sSql = sSql & " and b.grp_object_id = f.object_id)"
                 Case Else
                     If Me.cboAndOr.SelectedValue = "Or" And tmpDivision = "All" Then
-                        sSql = sSql & " where object_id in (select distinct(a.object_id) as object_id"
+                        sSql = sSql & " where (object_id in (select distinct(a.object_id) as object_id"
                         sSql = sSql & " from users a, user_group b, (select c.object_id from auth_groups c, "
                         sSql = sSql & " TN_USER_PMS_ROLE d where d.description = c.group_name) f"
                         sSql = sSql & " Where a.object_id = b.usr_object_id"
                         sSql = sSql & " and b.grp_object_id = f.object_id)"
                     Else
-                        sSql = sSql & " where object_id in (select distinct(a.object_id) as object_id"
+                        sSql = sSql & " where (object_id in (select distinct(a.object_id) as object_id"
                         sSql = sSql & " from users a, user_group b, (select c.object_id from auth_groups c"
                         sSql = sSql & " where c.group_name = '" & cboRole.SelectedValue.Replace("'", "''") & "' ) f"
                         sSql = sSql & " Where a.object_id = b.usr_object_id"
@@ -251,10 +251,11 @@ Public Class UserSearchForResource
             Select Case tmpDivision
                 Case "All"
                 Case "Others"
-                    sSql = sSql & " " & Me.cboAndOr.SelectedValue & " user_division = 'Others'"
+                    sSql = sSql & " " & Me.cboAndOr.SelectedValue & " (rtrim(user_division) is null or rtrim(user_division) = '')"
                 Case Else
                     sSql = sSql & " " & Me.cboAndOr.SelectedValue & " rtrim(user_division) = '" & tmpDivision.Replace("'", "''") & "'"
             End Select
+            sSql = sSql & ")"
 
             Select Case tmpDivision
                 Case "All"

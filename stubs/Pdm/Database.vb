@@ -36,10 +36,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
         ' The rows of the queries opened, by cursor, and the row each cursor is on.
         Private ReadOnly Cursors As New Dictionary(Of Long, DataTable)
         Private ReadOnly Positions As New Dictionary(Of Long, Integer)
+        Private LastCursor As Long
 
-        ' Runs the query; Cursor is then the number of its rows, on none yet.
+        ' Runs the query; Cursor is then a new number for its rows, on none yet.
         Public Sub OpenQuery(ByVal Sql As String, ByVal Parameters As Object, ByVal SelectMode As SelectModeEnum, ByRef Cursor As Long)
-            Cursor = Cursors.Count + 1
+            LastCursor += 1
+            Cursor = LastCursor
             Cursors(Cursor) = PdmDb.Table(PdmDb.Rewrite(Sql))
             Positions(Cursor) = -1
         End Sub
@@ -49,6 +51,12 @@ Namespace SmarTeam.Std.Interop.SmarTeam.SmApplic
             Positions(Cursor) = 0
             Return Cursors(Cursor).Rows.Count > 0
         End Function
+
+        ' Closes the cursor: its rows are let go.
+        Public Sub CloseQuery(ByVal Cursor As Long)
+            Cursors.Remove(Cursor)
+            Positions.Remove(Cursor)
+        End Sub
 
         ' Adds the cursor's row to the list (see ISmRecordList.AppendRow).
         Public Sub AppendRecordFromDBCursor(ByVal Cursor As Long, ByVal List As ISmRecordList)

@@ -32,6 +32,29 @@ Public Class PageJobsTests
                                  "where d.object_id > @p0 order by d.object_id", Before)))
     End Sub
 
+    ' The same Start when the detail drawing (63) hangs from PRJ-101 as well as from its folder: it is
+    ' copied at both places and the copy goes on.
+    <Fact>
+    Public Sub BuildDocDefaultStructureCopiesADocumentReachedTwiceAtBothPlaces()
+        Dim Page As PMS.BuildDocDefaultStructure = Loaded(Of PMS.BuildDocDefaultStructure)("cid=402&oid=53")
+        SetField(Page, "TargetProject", Field(Page, "SmSession").ObjectStore.RetrieveObject(402, 53))
+        CType(Ctl(Page, "cboSourceGroup"), DropDownList).Items.Add("GRP-10 , Bumper Programs")
+        [Call](Page, "cboSourceGroup_SelectedIndexChanged", Nothing, Nothing)
+        SetField(Page, "LoadFailed", False)
+        Dim Before As Integer = CInt(Sql("select max(object_id) from tn_document"))
+        Using Kept("tn_document_projects")
+            Sql("insert into tn_document_projects (class_id, class_id1, object_id1, class_id2, object_id2) values (433, 420, 63, 402, 52)")
+
+            [Call](Page, "btnStart_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
+
+            Assert.Equal({"Bumper detail drawing", "Design documents"},
+                         Lines(Table("select d.cn_doc_name from tn_document d join tn_document_projects p on p.object_id1 = d.object_id " &
+                                     "where p.object_id2 = 53 and d.object_id > @p0 order by 1", Before)))
+        End Using
+        Assert.Equal({"Bumper concept report", "Bumper detail drawing", "Bumper detail drawing", "Design documents"},
+                     Lines(Table("select cn_doc_name from tn_document where object_id > @p0 order by 1", Before)))
+    End Sub
+
     ' CalcAllProgress: every parent's progress becomes the sum of weight * progress / 100 of its
     ' children, the lower levels first. Concept design at 80 % and Design at 0: Design 70*20% + 30*0%
     ' = 14, Planning 50*100% + 50*80% = 90, the schedule 40*90% + 60*14% = 44.4, kept as 44.
@@ -134,7 +157,7 @@ Public Class PageJobsTests
         SetField(Page, "DivisionCollection", Divisions)
         CType(Ctl(Page, "ddlOEM"), DropDownList).Items.Add("All")
         CType(Ctl(Page, "ddlDivision"), DropDownList).Items.Add("All")
-        Using Kept("tn_document")
+        Using Kept("tn_document", "tn_task", "tn_pms")
             ' Document 62 checked in, as the sample has it (the workflow tests release it).
             Sql("update tn_document set state = (select object_id from state where tdm_name = @p1) where object_id = @p0", 62, "Checked In")
 
@@ -150,6 +173,16 @@ Public Class PageJobsTests
                           "006 | - | - | - | DOC-000003 | Bumper detail drawing | A | Released",
                           "007 | " & Level & Level & "Design review | 0 | Kang,Junho | - | - | - | -"},
                          Lines(Page.Session("dtOutput"), "No", "Task Name", "Progress", "Owner", "Output ID", "Output Name", "Output Revision", "Output W/F State"))
+
+            ' No OEMs configured, Design review with no division and Requirements with no name: both
+            ' are still listed, the name empty.
+            Sql("update tn_task set cn_division = null where object_id = 107")
+            Sql("update tn_pms set cn_pms_name = null where object_id = 104")
+            SetField(Page, "OEMCollection", New Collection)
+            [Call](Page, "ImageButton1_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
+            Dim Rows() As String = Lines(Page.Session("dtOutput"), "No", "Task Name", "Progress")
+            Assert.Contains("001 |  | 100", Rows)
+            Assert.Contains("007 | " & Level & Level & "Design review | 0", Rows)
         End Using
     End Sub
 

@@ -121,7 +121,7 @@ Public Class PortalJobsTests
     End Sub
 
     ' tasklinksubproject's Find by progress and cost, numbers matched as text: of the schedules 101
-    ' (38 %, 2400) and 201 (0 %, 0), 101.
+    ' (38 %, 2400) and 201 (0 %, 0), 101; and by revision.
     <Fact>
     Public Sub TaskLinkSubProjectFindsTheSchedulesByProgressAndCost()
         Dim Page As PMS.TaskLinkSubProject = Loaded(Of PMS.TaskLinkSubProject)("oid=106&cid=412")
@@ -133,6 +133,14 @@ Public Class PortalJobsTests
             [Call](Page, "btnFind_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
 
             Assert.Equal({"1 | 101 | 411 | PMS-000001 | 20.0 | 2400.00 | 38 | Front Bumper Development | A | Sedan S1 Front Bumper"}, Lines(Field(Page, "dtDocuments")))
+
+            ' By revision: 201 at revision B.
+            Sql("update tn_pms set revision = 'B' where object_id = 201")
+            CType(Ctl(Page, "txtProgress"), TextBox).Text = ""
+            CType(Ctl(Page, "txtCost"), TextBox).Text = ""
+            CType(Ctl(Page, "txtRevision"), TextBox).Text = "B"
+            [Call](Page, "btnFind_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
+            Assert.Equal({"201"}, Lines(Field(Page, "dtDocuments"), "ObjectId"))
         End Using
     End Sub
 
@@ -204,6 +212,30 @@ Public Class PortalJobsTests
         [Call](Page, "btnFind_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
 
         Assert.Equal({"14 | pms_eng2 | Oh Seojin | Process Engineer | Production | Manufacturing | Tooling"}, Lines(Field(Page, "dtUser")))
+    End Sub
+
+    ' usersearchforresource's Find: Or joins the role and the division before the name applies
+    ' (Project Leader Or Production, named Oh); Others finds the users with a blank division.
+    <Fact>
+    Public Sub UserSearchForResourceJoinsRoleAndDivisionBeforeTheNameAndFindsOthers()
+        FreshDatabase()
+        Using Kept("users")
+            Sql("update users set user_division = '' where object_id = 11")
+            Dim Page As PMS.UserSearchForResource = Loaded(Of PMS.UserSearchForResource)("AddMode=6")
+            SetField(Page, "dtUser", Users())
+            Choose(Page, "Project Leader", "Or", "Production")
+            CType(Ctl(Page, "txtSearchName"), TextBox).Text = "Oh"
+            [Call](Page, "btnFind_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
+            Assert.Equal({"14"}, Lines(Field(Page, "dtUser"), "OBJECT_ID"))
+
+            Page = Loaded(Of PMS.UserSearchForResource)("AddMode=6")
+            SetField(Page, "dtUser", Users())
+            Choose(Page, "All", "And", "All")
+            CType(Ctl(Page, "cboDivision"), DropDownList).Items.Add("Others")
+            CType(Ctl(Page, "cboDivision"), DropDownList).SelectedValue = "Others"
+            [Call](Page, "btnFind_Click", Nothing, New Web.UI.ImageClickEventArgs(0, 0))
+            Assert.Equal({"11"}, Lines(Field(Page, "dtUser"), "OBJECT_ID"))
+        End Using
     End Sub
 
     ' WBS: a node opened shows the children of its object in WBS order, each a task to select and

@@ -82,6 +82,18 @@ Public Class RollUpTests
         End Using
     End Sub
 
+    ' PropagationWeb on the schedule, which has no parent to roll up into: nothing to do, as in
+    ' Propagation2.
+    <Fact>
+    Public Sub PropagationWebOnAnObjectWithNoParentsReturnsOne()
+        Dim S As ISmSession = SessionUtility.SmSession
+        Dim Script As New Text.StringBuilder
+        Using Kept("tn_pms", "tn_schedule")
+            Assert.Equal(1, PropagationWeb(S, Task(101), 411, Script, 0))
+        End Using
+        Assert.Equal("", Script.ToString())
+    End Sub
+
     ' The labor cost is only worked out from both actual dates; without them the stored one stays.
     ' A negative additional cost is stored as 0; the cost is labor plus additional cost.
     <Fact>

@@ -110,6 +110,41 @@ Public Class ScheduleJobsTests
         Assert.Contains("src='./images/delayed.gif' width='38%'", Rows(0))
     End Sub
 
+    ' ProjectStat's search when the project class lacks one of its status and OEM attributes: the
+    ' same single row of PRJ-101, with its OEM when that attribute is there.
+    <Theory>
+    <InlineData("CN_STATUS", True)>
+    <InlineData("CN_OEM_NAME", False)>
+    Public Sub ProjectStatSearchesAProjectClassWithoutAStatusOrOEM(ByVal Missing As String, ByVal ShowsOEM As Boolean)
+        FreshDatabase()
+        Using Kept("sm_attribute")
+            Sql("delete from sm_attribute where class_id = 400 and attr_name = @p0", Missing)
+            Dim Page As PMS.ProjectStat = Loaded(Of PMS.ProjectStat)("")
+            CType(Ctl(Page, "txtProjectNo"), HtmlInputText).Value = "PRJ-101"
+            CType(Ctl(Page, "Finish"), DropDownList).Items.Add("In Progress")
+            If ShowsOEM Then CType(Ctl(Page, "ddlType"), DropDownList).Items.Add("All")
+
+            [Call](Page, "Find")
+
+            Dim Rows() As String = Split(CType(Ctl(Page, "LiteralResult"), Literal).Text, "<tr>").Skip(1).ToArray()
+            Assert.Single(Rows)
+            Assert.Equal(ShowsOEM, Rows(0).Contains("BORDER-TOP:medium none;'>41</td>"))
+        End Using
+    End Sub
+
+    ' Images' resource image with Requirements planned from Wednesday 21 February to 8 March: its
+    ' February holds 9 of 29 days at 100 % for pms_eng1.
+    <Fact>
+    Public Sub ImagesCountsAPlansFirstMonthFromItsStartToTheMonthsEnd()
+        FreshDatabase()
+        Using Kept("tn_pms")
+            Sql("update tn_pms set cn_plan_start = '2024-02-21' where object_id in (101, 102, 104)")
+            Dim Page As PMS.Images = NewPage(Of PMS.Images)("Type=RSRC&cid=411&oid=101&Width=685&Height=100&RowHeight=20&ColumnWidth=625&UserNo=1&UserID0=13")
+            [Call](Page, "Page_Load", Nothing, EventArgs.Empty)
+            Assert.Equal(9 / 29, CDbl(Field(Page, "PlanMMbyMonth").GetValue(0)), 6)
+        End Using
+    End Sub
+
     ' ResourceByPerson for pms_eng1 from 1 to 10 March: Requirements (planned 4-8 March, done on
     ' time) alone lies inside; March is its one month, 5 days of 31 at 100 %: 0.16 planned and 0.16
     ' done, 0.2 in the sums.
@@ -327,12 +362,12 @@ Public Class ScheduleJobsTests
         Dim Page As PMS.SetWeight = Loaded(Of PMS.SetWeight)("cid=412&oid=102", New NameValueCollection From {{"txtWeight_104", "30"}, {"txtWeight_105", "70"}})
         SetField(Page, "ScheduleObject", SmarTeam.Std.Foundation.SessionUtility.SmSession.ObjectStore.RetrieveObject(412, 102))
         SetField(Page, "TaskClassId", 412S)
-        ' The children's rows as Page_Load lists them.
+        ' The children's rows as Page_Load lists them, Requirements' weight not yet set.
         Dim Children As New DataTable("schedules")
         Children.Columns.Add("ObjectId", GetType(Double))
         Children.Columns.Add("Weight", GetType(String))
         Children.Columns.Add("PreWeight", GetType(String))
-        Children.Rows.Add(104, "50.00", "50.00")
+        Children.Rows.Add(104, DBNull.Value, DBNull.Value)
         Children.Rows.Add(105, "50.00", "50.00")
         SetField(Page, "schedules", Children)
         SetField(Page, "NumOfChild", 2)
