@@ -513,7 +513,7 @@ Public Module PMSModule
             Dim SCH_UPDATE As String
             SCH_UPDATE = GetRealName(SmSession, "SCH_UPDATE")
 
-            If Not SCH_UPDATE Is Nothing AndAlso sqlquery.QueryResult.RecordCount > 1 Then ' for compatibility with the old version
+            If Not SCH_UPDATE Is Nothing Then ' for compatibility with the old version
                 ' Only these three spellings turn the phase update on. Any other value leaves
                 ' tn_schedule untouched, including "." which ReadConfig returns as Nothing.
                 If SCH_UPDATE = "True" Or SCH_UPDATE = "TRUE" Or SCH_UPDATE = "true" Then
@@ -778,7 +778,7 @@ linksch:
         Dim SCH_UPDATE As String
         SCH_UPDATE = GetRealName(SmSession, "SCH_UPDATE")
 
-        If Not SCH_UPDATE Is Nothing AndAlso sqlquery.QueryResult.RecordCount > 1 Then ' for compatibility with the old version
+        If Not SCH_UPDATE Is Nothing Then ' for compatibility with the old version
             If SCH_UPDATE = "True" Or SCH_UPDATE = "TRUE" Or SCH_UPDATE = "true" Then
                 'update start/end date for schedule based on phase -wbs_code
                 Dim phase As String

@@ -73,6 +73,7 @@ Public Class RollUpTests
     Public Sub ATaskRightUnderTheScheduleRollsUpIntoItsOwnPhase()
         Dim S As ISmSession = SessionUtility.SmSession
         Using Kept("tn_pms", "tn_schedule")
+            Sql("update tn_schedule set cn_plan_cd_s = null, cn_plan_cd_e = null where object_id = 101")
             Dim Design As ISmObject = Task(103)
             Assert.Equal(0, Propagation2(S, Design, Design.ClassId))
             Dim Schedule As ISmObject = Task(101)
