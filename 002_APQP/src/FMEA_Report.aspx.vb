@@ -742,7 +742,8 @@ Public Class FMEAReport
         fmeaObject = SmSession.ObjectStore.RetrieveObject(ClassId, ObjectId)
 
         If StrComp(fmeaObject.RetrieveDisplayValue("STATE", 0), "Released") = 0 Then
-            ' Continue Code
+            ClientScript.RegisterClientScriptBlock(Me.GetType, "SmScript", "<script language='javascript'>alert('" + String.Format(CommonModule1.APQPGetTranslatedMessage(MyNlsUtility, "PAGESATDFMEAREPORT.ALERTMSG7", "{0}`s state is released. Can not modify."), fmeaObject.Data.ValueAsString(FmeaIDFieldName)) + "');</script>")
+            Exit Sub
         Else
             'Function value update
             If StrComp(FunctionValue, "") = 0 Then

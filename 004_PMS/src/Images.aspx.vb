@@ -297,14 +297,14 @@ Partial Public Class Images
         'Planned Task Time
         If CInt(DateDiff("d", StartDate, pEndDate) * Ratio - DateDiff("d", StartDate, pStartDate) * Ratio) = 0 Then
             ' Each task gets a 10 px row: the planned bar fills the top 5 px and the actual bar
-            ' the lower 5 px.
-            g.DrawRectangle(p, 0, 10 * TaskIteration, 5, 5)
+            ' the lower 5 px. A bar of no length is drawn as a 5 px mark at its start.
+            g.DrawRectangle(p, CInt(DateDiff("d", StartDate, pStartDate) * Ratio), 10 * TaskIteration, 5, 5)
         Else
             g.DrawRectangle(p, CInt(DateDiff("d", StartDate, pStartDate) * Ratio), 10 * TaskIteration, CInt(DateDiff("d", StartDate, pEndDate) * Ratio - DateDiff("d", StartDate, pStartDate) * Ratio), 5)
         End If
         'Task Result Time	    
         If CInt(DateDiff("d", StartDate, rEndDate) * Ratio - DateDiff("d", StartDate, rStartDate) * Ratio) = 0 Then
-            g.DrawRectangle(p, 0, 10 * TaskIteration + 5, 5, 5)
+            g.DrawRectangle(p, CInt(DateDiff("d", StartDate, rStartDate) * Ratio), 10 * TaskIteration + 5, 5, 5)
         Else
             g.DrawRectangle(p, CInt(DateDiff("d", StartDate, rStartDate) * Ratio), 10 * TaskIteration + 5, CInt(DateDiff("d", StartDate, rEndDate) * Ratio - DateDiff("d", StartDate, rStartDate) * Ratio), 5)
         End If

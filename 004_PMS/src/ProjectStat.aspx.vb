@@ -253,10 +253,10 @@ Public Class ProjectStat
             txtProjectName.Value = myStoreNewValue
         End If
         If ModeFlag = "U" Then
-            ' In mode U only projects linked to the current user are kept. The user link is also
-            ' matched in both directions.
-            strSQL += " AND ((p.OBJECT_ID = PMUser.OBJECT_ID1 AND PMUser.CLASS_ID1 = p.CLASS_ID AND PMUser.OBJECT_ID2 = " & SmSession.UserMetaInfo.UserId & ")"
-            strSQL += " OR (p.OBJECT_ID = PMUser.OBJECT_ID2 AND PMUser.CLASS_ID2 = p.CLASS_ID AND PMUser.OBJECT_ID1 = " & SmSession.UserMetaInfo.UserId & "))"
+            ' In mode U only projects linked to the uid user (else the current user) are kept. The
+            ' user link is also matched in both directions.
+            strSQL += " AND ((p.OBJECT_ID = PMUser.OBJECT_ID1 AND PMUser.CLASS_ID1 = p.CLASS_ID AND PMUser.OBJECT_ID2 = " & user_id & ")"
+            strSQL += " OR (p.OBJECT_ID = PMUser.OBJECT_ID2 AND PMUser.CLASS_ID2 = p.CLASS_ID AND PMUser.OBJECT_ID1 = " & user_id & "))"
         End If
         If ProjectClass.AttributeExists("CN_OEM_NAME") Then
             If ddlType.SelectedValue <> "All" Then

@@ -331,6 +331,9 @@ Public Class LifeCycle
             For Each Item In DestinationDir.Items
                 SourceDir.CopyHere(Item)
             Next Item
+            ' Shell CopyHere returns before the copy ends, so this dialog holds the caller until
+            ' the user confirms. The caller then deletes the archive.
+            MsgBox("Confirm if UNZIPPING has finished", MsgBoxStyle.Exclamation, "3DSmartDocCreator")
         Else
             '*** if a ZIP program is specified then don't use ShellForm.Shell
             '*** it is important that all the generated files are in directory with only one 

@@ -55,6 +55,7 @@ Public Class FmeaTests
 
     ' A new Design FMEA header of the test's own, so that what a test writes is seen by no other test.
     Private Shared Function NewDesignFmea(Optional ByVal State As Integer = 0) As Integer
+        FreshDatabase()
         Dim Header As Object = SessionUtility.SmSession.ObjectStore.NewObject(211)
         Header.Data.Value("CN_FMEA_NO") = "FMEA-T"
         Header.Data.Value("STATE") = State

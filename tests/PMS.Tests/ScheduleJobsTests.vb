@@ -92,10 +92,13 @@ Public Class ScheduleJobsTests
     End Sub
 
     ' ProjectStat's search of PRJ-101's schedules in progress, the other filters open: its schedule
-    ' with its progress bar, 38 % and delayed (its actual end is past).
-    <Fact>
-    Public Sub ProjectStatListsTheSchedulesWithTheirProgress()
-        Dim Page As PMS.ProjectStat = Loaded(Of PMS.ProjectStat)("")
+    ' with its progress bar, 38 % and delayed (its actual end is past). So too in mode U for
+    ' pms_eng1 (uid 13), whom PRJ-101 is linked to, though the signed-in admin is not.
+    <Theory>
+    <InlineData("")>
+    <InlineData("mode=U&uid=13")>
+    Public Sub ProjectStatListsTheSchedulesWithTheirProgress(ByVal Query As String)
+        Dim Page As PMS.ProjectStat = Loaded(Of PMS.ProjectStat)(Query)
         CType(Ctl(Page, "txtProjectNo"), HtmlInputText).Value = "PRJ-101"
         CType(Ctl(Page, "Finish"), DropDownList).Items.Add("In Progress")
         CType(Ctl(Page, "ddlType"), DropDownList).Items.Add("All")
